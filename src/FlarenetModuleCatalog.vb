@@ -1,0 +1,35 @@
+Imports Microsoft.Practices.Composite.Modularity
+Imports BelneLia.Visualisation.CommonShell
+Imports FlarenetInfrastructure
+Imports BelneLia.HtmlHelp.HelpIntegration
+
+Public Class FlarenetModuleCatalog
+    Inherits ModuleCatalog
+
+#Region " Constructors "
+
+    Public Sub New()
+    End Sub
+
+#End Region
+
+#Region " ModuleCatalog - Overrides "
+
+    ''' <summary>
+    ''' The base catalog loads first. Then every module in this assembly is added, and the help
+    ''' module is added by name and assembly-qualified type.
+    ''' </summary>
+    Protected Overrides Sub InnerLoad()
+        MyBase.InnerLoad()
+
+        ' Load all modules from this assembly.
+        Me.AddModulesFromAssembly(Me.GetType().Assembly)
+
+        ' Load the Htmlhelp module.
+        Me.AddModule("BelneLia.HtmlHelp.HelpIntegration.HtmlHelpIntegrationModule", GetType(HtmlHelpIntegrationModule).AssemblyQualifiedName)
+
+    End Sub
+
+#End Region
+
+End Class
