@@ -290,7 +290,7 @@ Partial Public Class FlarenetMainWindow
     End Sub
 
     Private Sub PopulateRecentDocuments()
-        Dim settings As My.MySettings = My.MySettings.Default
+        Dim settings As MySettings = MySettings.Default
         ' first delete the old config recent file item
         While (applicationMenu.RecentItems.Count > 2)
             If TypeOf applicationMenu.RecentItems.Item(2) Is ButtonTool Then
@@ -334,7 +334,7 @@ Partial Public Class FlarenetMainWindow
         ' Normalised to a full path so that the same file reached by a relative path matches its
         ' existing entry.
         filePath = Path.GetFullPath(filePath)
-        Dim settings As My.MySettings = My.MySettings.Default
+        Dim settings As MySettings = MySettings.Default
         Dim recentFiles As New List(Of String)(20)
         Dim ki As Integer = 1
         Do

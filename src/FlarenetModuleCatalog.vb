@@ -1,7 +1,7 @@
 Imports Microsoft.Practices.Composite.Modularity
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports FlarenetInfrastructure
-Imports BelneLia.HtmlHelp.HelpIntegration
+Imports AspenTech.HtmlHelp.HelpIntegration
 
 Public Class FlarenetModuleCatalog
     Inherits ModuleCatalog
@@ -26,7 +26,7 @@ Public Class FlarenetModuleCatalog
         Me.AddModulesFromAssembly(Me.GetType().Assembly)
 
         ' Load the Htmlhelp module.
-        Me.AddModule("BelneLia.HtmlHelp.HelpIntegration.HtmlHelpIntegrationModule", GetType(HtmlHelpIntegrationModule).AssemblyQualifiedName)
+        Me.AddModule("AspenTech.HtmlHelp.HelpIntegration.HtmlHelpIntegrationModule", GetType(HtmlHelpIntegrationModule).AssemblyQualifiedName)
 
     End Sub
 
