@@ -1,4 +1,4 @@
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports Microsoft.Practices.Unity
 
 Imports WpfDialogs

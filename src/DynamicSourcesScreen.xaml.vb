@@ -1,8 +1,8 @@
 Imports System.Windows.Threading
 
 Imports Microsoft.Practices.Unity
-Imports BelneLia.Visualisation.CommonShell
-Imports BelneLia.Visualisation.CommonShell.Infrastructure.Wpf
+Imports AspenTech.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell.Infrastructure.Wpf
 Imports WpfDialogs
 Imports Microsoft.Practices.Composite.Events
 Imports FlarenetInfrastructure

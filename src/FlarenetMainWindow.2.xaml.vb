@@ -1,5 +1,5 @@
-Imports BelneLia.Visualisation.CommonShell
-Imports BelneLia.Visualisation.CommonShell.Wpf
+Imports AspenTech.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell.Wpf
 Imports FlarenetFramework
 Imports FlarenetFramework.Common
 Imports FlarenetInfrastructure
@@ -15,7 +15,7 @@ Imports System.Globalization
 Imports System.Windows
 
 Partial Public Class FlarenetMainWindow
-    Inherits BelneLia.Visualisation.CommonShell.CommonShellWindow
+    Inherits AspenTech.Visualisation.CommonShell.CommonShellWindow
 
 #Region "Handle of Value Changed"
 

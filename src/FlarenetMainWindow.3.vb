@@ -1,4 +1,4 @@
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 
 Partial Public Class FlarenetMainWindow
     Inherits CommonShellWindow

@@ -6,7 +6,7 @@ Imports WpfDialogs
 Imports FnetUtilities
 Imports FlarenetInfrastructure
 Imports System.Windows.Threading
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports System.Windows.Markup
 Imports System.ComponentModel
 Imports BelneLia.Windows.WaitAndWorkingLib
@@ -15,7 +15,7 @@ Imports InfragisticsWPF.Controls
 Imports WpfDialogs.Dialog
 
 Partial Public Class FlarenetMainWindow
-    Inherits BelneLia.Visualisation.CommonShell.CommonShellWindow
+    Inherits AspenTech.Visualisation.CommonShell.CommonShellWindow
 
 #Region "File Open Completed"
     ''' <summary>

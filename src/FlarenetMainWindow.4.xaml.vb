@@ -25,8 +25,8 @@ Partial Public Class FlarenetMainWindow
         If btnToggleDynamic.IsChecked.Value Then
             OpenDynamicAssistantWizard()
         Else
-            If MessageBox.Show(FnetResources.My.Resources.Dynamics_VerifyReturnSteadyState,
-                       FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer,
+            If MessageBox.Show(FnetResources.Resources.Dynamics_VerifyReturnSteadyState,
+                       FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
                        MessageBoxButtons.YesNo,
                        MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then
                 ' The click has already unchecked the toggle, so answering No checks it again and
@@ -176,7 +176,7 @@ Partial Public Class FlarenetMainWindow
         DoneStatus()
     End Sub
     Private Sub UpdateRatedFlow()
-        Dim r As Windows.MessageBoxResult = Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_UpdateRatedFlow, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.YesNoCancel, Windows.MessageBoxImage.Question)
+        Dim r As Windows.MessageBoxResult = Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_UpdateRatedFlow, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.YesNoCancel, Windows.MessageBoxImage.Question)
         ' Dirty tracking is switched off before the branch and back on after it. Cancel runs
         ' neither update, but tracking is still turned back on.
         FlarenetApplication.Instance.CurrentCase.ScenManager.DisableDirty()
@@ -188,19 +188,19 @@ Partial Public Class FlarenetMainWindow
         FlarenetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
     End Sub
     Private Sub AddSingleSS()
-        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_AddSingleSS, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK Then
+        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_AddSingleSS, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK Then
             FlarenetApplication.Instance.CreateAllPossibleSingleSourceScenarios(False)
         End If
     End Sub
     Private Sub RefreshSourceOutletTemperature()
-        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_RefreshST, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK Then
+        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_RefreshST, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK Then
             FlarenetApplication.Instance.CurrentCase.UpdateSrcOutTempForAllSourcesAllScenarios()
         End If
     End Sub
     Private Sub IgnoreZFS()
         ' AndAlso means IgnoreZeroFlowSources runs only after OK. The PFD refresh and
         ' scenario-changed event follow only when it returns True.
-        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_IgnoreZFS, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK AndAlso FlarenetApplication.Instance.GetCurrentScenario.IgnoreZeroFlowSources() Then
+        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_IgnoreZFS, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK AndAlso FlarenetApplication.Instance.GetCurrentScenario.IgnoreZeroFlowSources() Then
             PFDRefreshTextForUnitOperation()
             FlarenetApplication.Instance.GetCurrentScenario.RaiseScenarioChangedEvent()
         End If
@@ -208,7 +208,7 @@ Partial Public Class FlarenetMainWindow
     Private Sub RestoreZFS()
         ' AndAlso means RestoreZeroFlowSources runs only after OK. The PFD refresh and
         ' scenario-changed event follow only when it returns True.
-        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_RestoreZFS, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK AndAlso FlarenetApplication.Instance.GetCurrentScenario.RestoreZeroFlowSources() Then
+        If Windows.MessageBox.Show(FnetResources.ResourcesMessage.Message_RestoreZFS, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, Windows.MessageBoxButton.OKCancel, Windows.MessageBoxImage.Question) = Windows.MessageBoxResult.OK AndAlso FlarenetApplication.Instance.GetCurrentScenario.RestoreZeroFlowSources() Then
             PFDRefreshTextForUnitOperation()
             FlarenetApplication.Instance.GetCurrentScenario.RaiseScenarioChangedEvent()
         End If
@@ -242,7 +242,7 @@ Partial Public Class FlarenetMainWindow
         If ConfirmAbandonCurrentCase.HasValue Then
 
             Dim ofd = New OpenFileDialog
-            ofd.Title = FnetResources.My.Resources.Title_Open_File
+            ofd.Title = FnetResources.Resources.Title_Open_File
             ' The initial folder is used only when it exists; otherwise the dialog picks its own
             ' default.
             If Not String.IsNullOrEmpty(initPath) And Directory.Exists(initPath) Then
@@ -250,7 +250,7 @@ Partial Public Class FlarenetMainWindow
             End If
             ' The first filter entry combines all three extensions and is the default selection.
             ofd.Filter = String.Format(CultureInfo.InvariantCulture, "{0} (*.fnw,*.fnwx,*.fnwxml)|*.fnw;*.fnwx;*.fnwxml|{1} (*.fnw)|*.fnw|{2} (*.fnwx)|*.fnwx|{3} (*.fnwxml)|*.fnwxml",
-                FnetResources.My.Resources.Flarent_All_Files, FnetResources.My.Resources.Flarent_Binary_Files, FnetResources.My.Resources.Flarent_Binary_Files, FnetResources.My.Resources.Flarent_XML_Files)
+                FnetResources.Resources.Flarent_All_Files, FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_XML_Files)
             ' This puts the process's current directory back after the dialog closes, so relative
             ' paths elsewhere are unaffected.
             ofd.RestoreDirectory = True
@@ -293,7 +293,7 @@ Partial Public Class FlarenetMainWindow
             Dim count = scenToRates.Where(Function(scen) scen.DoMe() And scen.Dirty).Count()
             If count = 0 Then
                 If MessageBox.Show(FnetResources.ResourcesMessage.Message_CalculationAgain_Confirmation_Part1 & vbCrLf & FnetResources.ResourcesMessage.Message_CalculationAgain_Confirmation_Part2,
-                               FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer,
+                               FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
                                MessageBoxButtons.YesNo,
                                MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then
                     Exit Sub
@@ -317,7 +317,7 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Reset()
         m_SolveTimer.Start()
 
-        Dim message = String.Format(FnetResources.My.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
+        Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
         FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
         If pvSolver.SensibleToStart(message, Nothing) Then
             Select Case pvSolver.CalculationMode
@@ -336,7 +336,7 @@ Partial Public Class FlarenetMainWindow
             aThread.Priority = ThreadPriority.Highest
             aThread.Start()
         Else
-            MessageBox.Show(message, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of
             ' after a run.
             UpdateAfterFinishSolve()
@@ -354,7 +354,7 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Reset()
         m_SolveTimer.Start()
 
-        Dim message = String.Format(FnetResources.My.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
+        Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
         FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
 
         If pvSolver.SensibleToStart(message, scenarios) Then
@@ -364,7 +364,7 @@ Partial Public Class FlarenetMainWindow
             ' Object argument and cast it back to a list of scenarios.
             aThread.Start(scenarios)
         Else
-            MessageBox.Show(message, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of
             ' after a run.
             UpdateAfterFinishSolve()
@@ -391,7 +391,7 @@ Partial Public Class FlarenetMainWindow
         ' changes.
         If FlarenetApplication.Instance.CurrentCase.GetUnitOperations(Of SourceBase).Count <= 0 Then
             MessageBox.Show(FnetResources.ResourcesMessage.Message_CalculationDisable_Part1 & vbCrLf & FnetResources.ResourcesMessage.Message_CalculationDisable_Part2,
-                        FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer,
+                        FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
                         MessageBoxButtons.OK,
                         MessageBoxIcon.Information)
             Exit Sub
@@ -409,7 +409,7 @@ Partial Public Class FlarenetMainWindow
         Dim pvSolver As Solver = FlarenetApplication.Instance.GetSolver
         pvSolver.SynchronizationContext = SynchronizationContext.Current
 
-        Dim message = String.Format(FnetResources.My.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
+        Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
         FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
 
         If pvSolver.SensibleToStart(message, Nothing) Then
@@ -417,7 +417,7 @@ Partial Public Class FlarenetMainWindow
             aThread.Priority = ThreadPriority.Highest
             aThread.Start()
         Else
-            MessageBox.Show(message, FnetResources.My.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of
             ' after a run.
             UpdateAfterFinishSolve()

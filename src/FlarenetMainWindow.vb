@@ -1,6 +1,6 @@
 Imports FlarenetFramework
 Imports System.ComponentModel
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports FnetResources
 Imports System.Globalization
 Imports System.IO

@@ -1,4 +1,4 @@
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports WpfDialogs
 
 Imports Microsoft.Practices.Composite.Events
@@ -7,7 +7,7 @@ Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Composite.Presentation.Events
 Imports FnetResources
 Partial Public Class FlowMapScreen
-    Inherits BelneLia.Visualisation.CommonShell.ScreenContentControl
+    Inherits AspenTech.Visualisation.CommonShell.ScreenContentControl
     Private _viewmodel As FlowMapViewModel
     Private _Form As WPFFlowMap = Nothing
     Private _eventAggregator As IEventAggregator
@@ -114,25 +114,25 @@ Partial Public Class FlowMapScreen
     ''' </summary>
     Private Sub OnNodeUpdatedFromEditorEvent(ByVal e As NodeUpdatedFromEditorEventArgs)
 
-        If BelneLia.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
+        If AspenTech.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
             Me._viewmodel.RefreshData()
         End If
     End Sub
     Private Sub OnNodeUpdatedEvent(ByVal e As NodeUpdatedFromGridOrManagerEventArgs)
 
-        If BelneLia.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
+        If AspenTech.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
             Me._viewmodel.RefreshData()
         End If
     End Sub
     Private Sub OnCurrentScenarioChangedEvent(ByVal e As System.EventArgs)
-        If BelneLia.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
+        If AspenTech.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
             Me._viewmodel.RefreshData()
         End If
     End Sub
 
     Public Sub OnCalcOptionsEditedEvent()
         ' Update the graph on the screen
-        If BelneLia.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
+        If AspenTech.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
             Me._viewmodel.RefreshData()
         End If
     End Sub

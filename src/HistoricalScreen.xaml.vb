@@ -1,4 +1,4 @@
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports FlarenetFramework
 Imports FlarenetInfrastructure
 Imports Microsoft.Practices.Composite.Events
@@ -34,7 +34,7 @@ Public Class HistoricalScreen
    Public Overrides Sub InitializeScreen(
       container As Microsoft.Practices.Unity.IUnityContainer,
       screenSubject As ScreenSubject,
-      screenState As BelneLia.Visualisation.CommonShell.ScreenState)
+      screenState As AspenTech.Visualisation.CommonShell.ScreenState)
 
       MyBase.InitializeScreen(container, screenSubject, screenState)
 

@@ -1,5 +1,5 @@
 Imports System.Windows.Media.Imaging
-Imports BelneLia.Visualisation.CommonShell
+Imports AspenTech.Visualisation.CommonShell
 Imports Microsoft.Practices.Unity
 
 ''' <summary>

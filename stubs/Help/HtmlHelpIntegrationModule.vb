@@ -13,7 +13,9 @@ Namespace AspenTech.HtmlHelp.HelpIntegration
             _container = container
         End Sub
 
+        ' One help system for the application, resolved by whoever shows help.
         Public Sub Initialize() Implements IModule.Initialize
+            _container.RegisterType(Of HtmlHelpSystem)(New ContainerControlledLifetimeManager())
         End Sub
     End Class
 
