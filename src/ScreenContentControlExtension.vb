@@ -1,6 +1,7 @@
 Imports AspenTech.Visualisation.CommonShell
 Imports Microsoft.Practices.Unity
 
+Namespace Global.AspenTech.Visualisation.CommonShell
 Public Module ScreenContentControlExtension
 
 
@@ -9,6 +10,7 @@ Public Module ScreenContentControlExtension
     ''' window counts as not presented. The active window must be a CommonShellWindow or the cast
     ''' throws.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetIsPresented(screen As ScreenContentControl) As Boolean
 
         If screen Is Nothing Then
@@ -22,3 +24,4 @@ Public Module ScreenContentControlExtension
     End Function
 
 End Module
+End Namespace

@@ -1,7 +1,6 @@
 ' Stand-in for the CommonShell shell framework: the shell application, its preferences and its bootstrapper.
-Imports System.Windows
 Imports Microsoft.Practices.Composite.UnityExtensions
-Imports Microsoft.Practices.Unity
+Imports AspenTech.Visualisation.CommonShell.Infrastructure
 
 Namespace AspenTech.Visualisation.CommonShell
 
@@ -18,7 +17,6 @@ Namespace AspenTech.Visualisation.CommonShell
         Public Shared Property NavigationMode As ShellNavigationMode = ShellNavigationMode.Tabs
     End Class
 
-    ''' <summary>A main window of the shell.</summary>
     Public Interface IShellMainWindow
     End Interface
 
@@ -28,7 +26,7 @@ Namespace AspenTech.Visualisation.CommonShell
         Sub Run()
     End Interface
 
-    ''' <summary>Opens the main window of ShellMainWindowType, created through the container.</summary>
+    ' Opens the main window of ShellMainWindowType, created through the container.
     Public MustInherit Class CommonShellApplication
         Implements IShellApplication
 
@@ -57,22 +55,36 @@ Namespace AspenTech.Visualisation.CommonShell
 
         Public Sub Run() Implements IShellApplication.Run
             If _mainWindows.Count > 0 AndAlso Not CommonShellPreferences.MultipleMainWindowsEnabled Then Return
-            Dim window = DirectCast(Container.Resolve(ShellMainWindowType), IShellMainWindow)
+            Dim window = DirectCast(Container.Resolve(ShellMainWindowType), CommonShellWindow)
+            window.Application = Me
             Container.RegisterInstance(Of IShellMainWindow)(window)
             _mainWindows.Add(window)
-            AddHandler DirectCast(window, Window).Closed, Sub() _mainWindows.Remove(window)
-            DirectCast(window, Window).Show()
+            AddHandler window.Closed, Sub() _mainWindows.Remove(window)
+            window.Show()
+        End Sub
+
+        ' The open screens of the active window (factory key, pane, location, zoom, subject) as one XML string.
+        Public Function SaveShellSettings() As String
+            Return DirectCast(ActiveWindow, CommonShellWindow).ScreenManager.SaveScreens()
+        End Function
+
+        ' Closes the screens of the active window and opens the ones that SaveShellSettings wrote.
+        Public Sub RestoreShellSettings(settings As String)
+            DirectCast(ActiveWindow, CommonShellWindow).ScreenManager.RestoreScreens(settings)
         End Sub
     End Class
 
-    ''' <summary>
-    ''' Runs the composite bootstrapper, then, once the modules have registered the shell application, starts it.
-    ''' </summary>
+    ' Registers the shell services, loads the modules, then starts the shell application that a module registered.
     Public Class CommonShellBootstrapper
         Inherits UnityBootstrapper
 
+        Protected Overrides Sub ConfigureContainer()
+            MyBase.ConfigureContainer()
+            Container.RegisterType(Of ICommonShellViewRegistry, CommonShellViewRegistry)(New ContainerControlledLifetimeManager())
+            Container.RegisterType(Of IScreenFactoryCatalog, ScreenFactoryCatalog)(New ContainerControlledLifetimeManager())
+        End Sub
+
         Protected Overrides Function CreateShell() As Object
-            ' The shell application is registered by a module, so it is started after the modules load.
             Return Nothing
         End Function
 
