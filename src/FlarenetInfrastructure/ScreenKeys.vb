@@ -105,3 +105,18 @@ Public NotInheritable Class FlarenetPaneNames
         Next
     End Sub
 End Class
+
+''' <summary>The page a browser screen shows; the same page opens the same screen.</summary>
+Public Class BrowserScreenSubject
+    Inherits ScreenSubject
+
+    Public Property Address As String
+
+    Public Overrides Function Equals(obj As Object) As Boolean
+        Return TypeOf obj Is BrowserScreenSubject AndAlso DirectCast(obj, BrowserScreenSubject).Address = Address
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+        Return If(Address, "").GetHashCode()
+    End Function
+End Class

@@ -1,9 +1,11 @@
 ' The program's help, opened through the help system that the help module registers in the container.
 Public NotInheritable Class HTMLHelp
     Private Shared _help As HtmlHelpSystem
+    Private Shared _eventAggregator As IEventAggregator
 
     Public Shared Sub initHelpSystem(container As IUnityContainer)
         _help = container.Resolve(Of HtmlHelpSystem)()
+        _eventAggregator = container.Resolve(Of IEventAggregator)()
     End Sub
 
     ' True on the first start of each program version; a marker file in the working folder remembers it.
@@ -14,8 +16,11 @@ Public NotInheritable Class HTMLHelp
         Return True
     End Function
 
+    ' The topic's local page opens in the browser screen.
     Public Shared Sub HtmlHelpExecuted(topic As Integer)
-        _help.ShowTopic(topic)
+        _eventAggregator.GetEvent(Of ShowScreenEvent)().Publish(New ShowScreenEventArgs With {
+            .ScreenFactoryKey = FlarenetScreenFactoryKeys.BrowserScreenKey,
+            .ScreenSubject = New BrowserScreenSubject With {.Address = _help.TopicPage(topic)}})
     End Sub
 
     Public Shared Sub closeHelpSystem()

@@ -1,5 +1,4 @@
-' Stand-in for the HTML help system (AspenTech.HtmlHelp): a topic number maps to a local help page,
-' opened with the system's default program.
+' Stand-in for the HTML help system (AspenTech.HtmlHelp): a topic number maps to a local help page.
 Namespace AspenTech.HtmlHelp
 
     Public Class HtmlHelpSystem
@@ -14,10 +13,7 @@ Namespace AspenTech.HtmlHelp
             Return Path.Combine(HelpFolder, If(Pages.TryGetValue(topic, page), page, ContentsPage))
         End Function
 
-        Public Sub ShowTopic(topic As Integer)
-            Open(TopicPage(topic))
-        End Sub
-
+        ' Opens an address with the system's default program.
         Public Shared Sub Open(address As String)
             Process.Start(New ProcessStartInfo(address) With {.UseShellExecute = True})
         End Sub
