@@ -342,7 +342,7 @@ Partial Public Class FlarenetMainWindow
 
             ' Copy is offered only for a recognised case file format. Drops of anything else show
             ' the no-drop cursor.
-            If Not FileFormat.Invalid = CaseFileUtility.GetFileFormat(m_DragFilePullPath) Then
+            If Not FileFormatOption.Invalid = CaseFileUtility.GetFileFormat(m_DragFilePullPath) Then
                 e.Effects = DragDropEffects.Copy
             Else
                 e.Effects = DragDropEffects.None
@@ -366,7 +366,7 @@ Partial Public Class FlarenetMainWindow
             ' A case without unsaved changes is replaced without asking.
             If Not FlarenetApplication.Instance.CurrentCase.IsDirty Then
                 Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
-                    Case FileFormat.Invalid
+                    Case FileFormatOption.Invalid
                         Exit Sub
                     Case Else
                         Me.OpenFile(m_DragFilePullPath)
@@ -390,7 +390,7 @@ Partial Public Class FlarenetMainWindow
                     End If
 
                     Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
-                        Case FileFormat.Invalid
+                        Case FileFormatOption.Invalid
                             Exit Sub
                         Case Else
                             Me.OpenFile(m_DragFilePullPath)
@@ -398,7 +398,7 @@ Partial Public Class FlarenetMainWindow
                     Exit Sub
                 Case Forms.DialogResult.No
                     Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
-                        Case FileFormat.Invalid
+                        Case FileFormatOption.Invalid
                             Exit Sub
                         Case Else
                             Me.OpenFile(m_DragFilePullPath)

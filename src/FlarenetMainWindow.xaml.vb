@@ -20,7 +20,6 @@ Imports AspenTech.Flare
 Imports FlarenetInfrastructure
 
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class FlarenetMainWindow
     Inherits AspenTech.Visualisation.CommonShell.CommonShellWindow
 
@@ -65,7 +64,6 @@ Partial Public Class FlarenetMainWindow
 
 #End Region
 
-    Private _contentLoaded As Boolean
 
 
     ''' <summary>

@@ -42,7 +42,7 @@ Partial Public Class FlowMapScreen
         ShellHelpers.BindScaleTransformToZoom(Me)
 
         ' The tab caption comes from resources, not from the screen key.
-        Me.Header = Resources.Caption_Flow_Map
+        Me.Header = FnetResources.Resources.Caption_Flow_Map
 
     End Sub
 

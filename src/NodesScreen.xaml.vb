@@ -146,20 +146,20 @@ Partial Public Class NodesScreen : Inherits ScreenContentControl
   Public Sub OnNodeUpdatedFromEditorEvent(args As NodeUpdatedFromEditorEventArgs)
     ' Skips the refresh when the edit came from this screen or its own form, since that grid
     ' already shows it. Hidden screens also skip it.
-    If (args.Editor IsNot Me) And (args.Editor IsNot Me.Form) And GetIsPresented(Me) Then
+    If (args.Editor IsNot Me) And (args.Editor IsNot Me.Form) And GetIsPresented() Then
       Form.RefreshData()
     End If
   End Sub
 
   Public Sub OnPreferenceUpdatedEvent()
     ' Only a presented screen reloads, so hidden screens do no work on each preference edit.
-    If GetIsPresented(Me) Then
+    If GetIsPresented() Then
       Form.RefreshData()
     End If
   End Sub
 
   Public Sub OnCurrentScenarioChanged(args As CurrentScenarioChangedEventArgs)
-    If GetIsPresented(Me) Then
+    If GetIsPresented() Then
       Form.RefreshData()
     End If
   End Sub

@@ -634,7 +634,7 @@ Partial Public Class PFDScreen
             End If
             ' ShowDialog returns a nullable value. Closing without a result counts as False, and
             ' result tells the form whether the dragged-in operation is kept.
-            If editor.ShowDialog.GetValueOrDefault() Then
+            If editor Is Nothing OrElse editor.ShowDialog.GetValueOrDefault() Then
                 result = True
             Else
                 result = False
@@ -840,11 +840,10 @@ Partial Public Class PFDScreen
         If bordersNode.Count = 0 Then
             Return desiredSize
         Else
-            ' The size is measured between node locations only, not node extents. Nodes at X 100
-            ' and 500 give a width of 401. A single node gives 1 x 1, so zoom-all then uses a
-            ' factor equal to the smaller of the control's width and height.
-            desiredSize.Width = bordersNode(2).Location.X - bordersNode(0).Location.X + 1
-            desiredSize.Height = bordersNode(3).Location.Y - bordersNode(1).Location.Y + 1
+            ' The size spans from the leftmost/topmost node's location to the far edge of the
+            ' rightmost/lowest node.
+            desiredSize.Width = bordersNode(2).Location.X + bordersNode(2).Rect.Width - bordersNode(0).Location.X
+            desiredSize.Height = bordersNode(3).Location.Y + bordersNode(3).Rect.Height - bordersNode(1).Location.Y
             Return desiredSize
         End If
 
@@ -1154,10 +1153,10 @@ Partial Public Class PFDScreen
                     If Me.Bold.IsChecked = True Then
 
                         ' Click reaches here only after the toggle has flipped, so the annotation
-                        ' is expected to still hold the opposite state. If it already matches, an
-                        ' exception is thrown.
+                        ' is expected to still hold the opposite state. If it already matches,
+                        ' nothing is done.
                         If (frm.SelectedAnnotation.PfdFontStyle And System.Drawing.FontStyle.Bold) = System.Drawing.FontStyle.Bold Then
-                            Throw New Exception("Bold Error")
+                            Exit Sub
                         End If
 
 
@@ -1168,7 +1167,7 @@ Partial Public Class PFDScreen
                             frm.SelectedAnnotation.PfdFontStyle = (_Form.SelectedAnnotation.PfdFontStyle And (Not System.Drawing.FontStyle.Bold))
                             frm.m_PFDManager.UpdateAnnotation(frm.SelectedAnnotation)
                         Else
-                            Throw New Exception("UnBold Error")
+                            Exit Sub
                         End If
                     End If
                 Case "Italic"
@@ -1176,7 +1175,7 @@ Partial Public Class PFDScreen
                     If Me.Italic.IsChecked = True Then
 
                         If (frm.SelectedAnnotation.PfdFontStyle And System.Drawing.FontStyle.Italic) = System.Drawing.FontStyle.Italic Then
-                            Throw New Exception("Italic Error")
+                            Exit Sub
                         End If
 
 
@@ -1188,7 +1187,7 @@ Partial Public Class PFDScreen
                             frm.SelectedAnnotation.PfdFontStyle = (frm.SelectedAnnotation.PfdFontStyle And (Not System.Drawing.FontStyle.Italic))
                             frm.m_PFDManager.UpdateAnnotation(frm.SelectedAnnotation)
                         Else
-                            Throw New Exception("UnItalic Error")
+                            Exit Sub
                         End If
                     End If
 
@@ -1197,7 +1196,7 @@ Partial Public Class PFDScreen
                     If Me.Underline.IsChecked = True Then
 
                         If (frm.SelectedAnnotation.PfdFontStyle And System.Drawing.FontStyle.Underline) = System.Drawing.FontStyle.Underline Then
-                            Throw New Exception("Underline Error")
+                            Exit Sub
                         End If
 
                         frm.SelectedAnnotation.PfdFontStyle = (frm.SelectedAnnotation.PfdFontStyle Or System.Drawing.FontStyle.Underline)
@@ -1236,6 +1235,7 @@ Partial Public Class PFDScreen
 
 
                         FlarenetApplication.Instance.GetPreferences().ViewPortsList.Add(existingView)
+                        currentViewPort = existingView
                         Me.ComboboxFlowsheetLabel.SelectedIndex = 0
                     End If
 

@@ -44,7 +44,7 @@ Partial Public Class PressureFlowSummaryScreen
         AddHandler Form.RowDoubleClick, AddressOf Me.OnRowDoubleClick
 
         MyBase.Content = Form
-        BindScaleTransformToZoom(Me)
+        ShellHelpers.BindScaleTransformToZoom(Me)
 
         MyBase.Header = FnetResources.Resources.Caption_Pressure_Flow_Summary
 

@@ -153,26 +153,26 @@ Partial Public Class ScenarioSummaryScreen
     ''' Shared guard: the form reloads only while this screen is in the active shell window.
     ''' </summary>
     Private Sub RefreshData()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
 
 
     Public Sub OnSourceUOIgnoredChanged()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
 
     Public Sub OnCurrentScenarioChangedEvent(args As CurrentScenarioChangedEventArgs)
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
 
     Public Sub OnCalcOptionsEditedEvent()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub

@@ -142,7 +142,7 @@ Partial Public Class ScenariosScreen
     ''' reloads its form.
     ''' </summary>
     Public Sub OnPreferenceUpdatedEvent()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
@@ -157,7 +157,7 @@ Partial Public Class ScenariosScreen
     End Sub
 
     Private Sub OnScenarioChangedEvent()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
@@ -165,13 +165,13 @@ Partial Public Class ScenariosScreen
     Private Sub OnNodeUpdatedFromEditorEvent(args As NodeUpdatedFromEditorEventArgs)
         ' No refresh when the edit came from this screen or its own form, since the form already
         ' shows it. And does not short-circuit, so GetIsPresented runs on every call.
-        If Not args.Editor Is Me And Not args.Editor Is Form And GetIsPresented(Me) Then
+        If Not args.Editor Is Me And Not args.Editor Is Form And GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
 
     Public Sub OnSourceUOIgnoredChanged()
-        If GetIsPresented(Me) Then
+        If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub

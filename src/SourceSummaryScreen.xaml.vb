@@ -27,7 +27,7 @@ Public Class SourceSummaryScreen
     Content = _Form
 
     'This allows the ScreenContentControl to zoom together with the rest.
-    BindScaleTransformToZoom(Me)
+    ShellHelpers.BindScaleTransformToZoom(Me)
 
     Header = FnetResources.Resources.Caption_SourceSummary
   End Sub

@@ -30,7 +30,7 @@ Public Class SourcesScreen
     Content = _Form
 
     'This allows the ScreenContentControl to zoom together with the rest.
-    BindScaleTransformToZoom(Me)
+    ShellHelpers.BindScaleTransformToZoom(Me)
 
     ' UnregisterEvents also removes these three handlers. They therefore stay attached only until
     ' the aggregator is replaced or the screen closes.

@@ -24,6 +24,8 @@ Namespace FlarenetFramework
 
         Public Property CaseFileName As String = ""
         Public Property Description As String = ""
+        ''' <summary>Asked for when the case is opened; empty for none.</summary>
+        Public Property Password As String = ""
         ''' <summary>The shell's screen layout, kept with the case.</summary>
         Public Property WorkspaceXaml As String = ""
         Public Property IsDynamicMode As Boolean

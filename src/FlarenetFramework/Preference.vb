@@ -18,6 +18,7 @@ Namespace FlarenetFramework
                 CustomerLabelList.Add(label)
             Next
             If CustomerLabelList.Count = 0 Then CustomerLabelList.Add(New CustomerLabel With {.LabelName = "Default"})
+            FlarenetApplication.ApplyFormatConfig(Me)
         End Sub
 
         Public ReadOnly Property ViewPortsList As New ObservableCollection(Of ViewPort)

@@ -25,6 +25,8 @@ Public Enum NodeEditOperation
     Modified
     Created
     Deleted
+    Updated = Modified
+    Added = Created
 End Enum
 
 Public Class NodeUpdatedFromEditorEventArgs

@@ -1,0 +1,8 @@
+''' <summary>Sources from the relief valves of a steady-state simulation case, with their inlet streams' conditions.</summary>
+Public Class ImportSimulatorReliefValve
+    Inherits ImportSourcesBase
+
+    Public Sub New()
+        MyBase.New("Import Simulator Relief Valves", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("Hysys.Application", f, "reliefvalve", 1))
+    End Sub
+End Class

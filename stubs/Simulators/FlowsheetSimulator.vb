@@ -1,0 +1,13 @@
+' Stands in for the automation servers of the other process simulator: its steady-state flowsheet, whose streams
+' ImportAspenPlus reads, and its dynamic run, whose streams at the current time ImportAspenDynamics reads.
+Namespace Simulators
+    <ProgId("AspenPlus.Application")>
+    Public Class FlowsheetSimulator
+        Inherits SimulatorCase
+    End Class
+
+    <ProgId("AspenDynamics.Application")>
+    Public Class DynamicSimulator
+        Inherits SimulatorCase
+    End Class
+End Namespace
