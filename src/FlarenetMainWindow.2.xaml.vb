@@ -399,7 +399,7 @@ Partial Public Class FlarenetMainWindow
 #Region "Open file"
 
     Friend Sub OpenFile(filePath As String)
-        If DirectCast(Application.Current, Application).LoadAsync Then
+        If DirectCast(System.Windows.Application.Current, Global.FnetApplication.Application).LoadAsync Then
             OpenFileAsync(filePath)
             Return
         End If
@@ -434,14 +434,13 @@ Partial Public Class FlarenetMainWindow
         InitializeDynamicModeButton()
 
 
-        ' Only XML and Binary open the PFD, and only Compressed restores the last status. Any
-        ' other format does neither.
+        ' XML and Binary, compressed or not, open the PFD, and only Compressed restores the last status.
         Select Case CaseFileUtility.GetFileFormat(FlarenetApplication.Instance.CurrentCase.CaseFileName)
-            Case FileFormatOption.XML 'New version XML format
+            Case FileFormatOption.XML, FileFormatOption.XMLZ 'New version XML format
                 ShowPFD()
             Case FileFormatOption.Compressed 'Old version binary format
                 GoBackToLastStatus()
-            Case FileFormatOption.Binary 'New version binary format
+            Case FileFormatOption.Binary, FileFormatOption.BinaryZ 'New version binary format
                 ShowPFD()
         End Select
 
@@ -530,7 +529,7 @@ Partial Public Class FlarenetMainWindow
         ' to six entries. For example, two progress strings give the marker, the two strings and
         ' three empty entries. Five or more strings get no padding.
         Dim statusInfo = New List(Of String)(6)
-        statusInfo.Add(en_BackgroundProgressBar.Progressitem2.ToString())
+        statusInfo.Add(Solver.en_BackgroundProgressBar.Progressitem2.ToString())
         For Each item In userState
             statusInfo.Add(item)
         Next

@@ -44,14 +44,14 @@ Partial Public Class FlarenetMainWindow
             Me.CalculationModeCheckState(FlarenetApplication.Instance.GetSolver().CalculationMode)
             Me.InitializeDynamicModeButton()
 
-            ' Native files restore the last saved layout. Automation and exchange files open the
-            ' PFD. Any other format opens no view here.
+            ' Native files restore the last saved layout. Automation and exchange files, compressed
+            ' or not, open the PFD.
             Select Case CaseFileUtility.GetFileFormat(FlarenetApplication.Instance.CurrentCase.CaseFileName)
-                Case FileFormatOption.FlarenetAutomation
+                Case FileFormatOption.FlarenetAutomation, FileFormatOption.XMLZ
                     ShowPFD()
                 Case FileFormatOption.FlarenetNativeFile
                     GoBackToLastStatus()
-                Case FileFormatOption.FlarenetExchange
+                Case FileFormatOption.FlarenetExchange, FileFormatOption.BinaryZ
                     ShowPFD()
             End Select
             RefreshScenariosTool()
@@ -510,7 +510,7 @@ Partial Public Class FlarenetMainWindow
         Select Case System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_ConfirmDiscardChange, FnetResources.Resources.Wizard_NorneRex, System.Windows.Forms.MessageBoxButtons.YesNoCancel, System.Windows.Forms.MessageBoxIcon.Question, System.Windows.Forms.MessageBoxDefaultButton.Button3)
             Case System.Windows.Forms.DialogResult.Yes
                 If SaveFile(Nothing, False, False) Then
-                    Return False
+                    Return True
                 Else
                     Return Nothing
                 End If

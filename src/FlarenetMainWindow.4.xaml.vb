@@ -318,7 +318,7 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Start()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
         If pvSolver.SensibleToStart(message, Nothing) Then
             Select Case pvSolver.CalculationMode
                 Case Common.en_CalculationMode.RATING
@@ -355,7 +355,7 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Start()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
 
         If pvSolver.SensibleToStart(message, scenarios) Then
             aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunRate)
@@ -410,7 +410,7 @@ Partial Public Class FlarenetMainWindow
         pvSolver.SynchronizationContext = SynchronizationContext.Current
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(Messages.MessageCategory.Status, Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
 
         If pvSolver.SensibleToStart(message, Nothing) Then
             aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDynamics)

@@ -165,9 +165,9 @@ Partial Public Class FlarenetMainWindow
         End If
 
         Dim oDlg As New System.Windows.Forms.SaveFileDialog()
-        oDlg.Title = Resources.Flarent_All_Files
+        oDlg.Title = FnetResources.Resources.Flarent_All_Files
         oDlg.InitialDirectory = sDefaultFilePath
-        oDlg.Filter = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} (*.xml)|*.xml", Resources.Flarent_XML_Files)
+        oDlg.Filter = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} (*.xml)|*.xml", FnetResources.Resources.Flarent_XML_Files)
         oDlg.RestoreDirectory = True
 
         ' A given default path overrides the initial directory with its own folder and pre-fills
@@ -195,7 +195,7 @@ Partial Public Class FlarenetMainWindow
                 Or Err.GetType.Equals(GetType(Exceptions.DataInvalidException)) Then
                     System.Windows.Forms.MessageBox.Show(Err.Message)
                 Else
-                    System.Windows.Forms.MessageBox.Show(Resources.Error_OldXmlExport)
+                    System.Windows.Forms.MessageBox.Show(FnetResources.Resources.Error_OldXmlExport)
                 End If
             Finally
                 FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(MeasuredUnit)
@@ -243,7 +243,7 @@ Partial Public Class FlarenetMainWindow
             AddHandler ImportSource.AddUOToPFD, AddressOf AddUOToPFD
             AddHandler ImportSource.DeleteUOFromPFD, AddressOf DeleteUOFromPFD
 
-            AddHandler ImportSource.UnrecognizedPureComponent, AddressOf ComponentManager.HypoEditor
+            AddHandler ImportSource.UnrecognizedPureComponent, AddressOf WpfDialogs.ComponentManager.HypoEditor
 
             AddHandler ImportSource.UpdateUOFromImportEvent, AddressOf NodeUpdatedFromEditor
 
@@ -256,7 +256,7 @@ Partial Public Class FlarenetMainWindow
                     EnableAllMenus(True)
                     SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences.ViewPhaseProperties <> 0)
                     RemoveInvalidInfo(False)
-                    UpdateTitle(Resources.Default_File_Name)
+                    UpdateTitle(FnetResources.Resources.Default_File_Name)
 
                     InitializeCalculationMode()
                     InitializeUnits()

@@ -289,6 +289,10 @@ Partial Public Class FlarenetMainWindow
         e.CanExecute = btnSave.IsEnabled
     End Sub
 
+    Private Sub btnSave_Click(sender As Object, e As ExecutedRoutedEventArgs)
+        SaveFile()
+    End Sub
+
     Private Sub PopulateRecentDocuments()
         Dim settings As MySettings = MySettings.Default
         ' first delete the old config recent file item
@@ -486,7 +490,7 @@ Partial Public Class FlarenetMainWindow
         ' is fully set up. Handlers therefore never fire against a half-built case.
         UnregisterEvents()
         FlarenetApplication.Instance().CloseFile()
-        UpdateTitle(Resources.Default_File_Name)
+        UpdateTitle(FnetResources.Resources.Default_File_Name)
         FlarenetApplication.Instance().CreateNewCase(False)
         ' Must follow CreateNewCase, since the calculation mode, units and check state are read
         ' from the new case's solver and preferences.

@@ -12,14 +12,16 @@ Public Class InputAndResultsNavigatorViewModel
 
     ''' <summary>
     ''' The creation order fixes the top-level indexes: 0 is inputs, 1 is results summary, 2 is
-    ''' databases. UpdateSubNode, DeleteAllPipeNodes and SetPipeNodeStatus reach the results
-    ''' node as Children(1), so reordering these calls breaks them.
+    ''' databases, 3 is dynamics. UpdateSubNode, DeleteAllPipeNodes and SetPipeNodeStatus reach the results
+    ''' node as Children(1), and the data-logger handlers the dynamics node as Children(3), so reordering
+    ''' these calls breaks them.
     ''' </summary>
     Public Sub New(eventAggregator As IEventAggregator)
         Me.m_eventAggregator = eventAggregator
         CreateInputsViewsNode()
         CreateSummaryViewsNode()
         CreateDatabaseViewsNode(eventAggregator)
+        CreateDynamicViewsNode()
         SubscribeEvents(eventAggregator)
         SubscribeEvents()
     End Sub
@@ -126,6 +128,15 @@ Public Class InputAndResultsNavigatorViewModel
         m_eventAggregator.GetEvent(Of SavePhasePropertiesChangedEvent).Subscribe(AddressOf SavePhasePropertiesChanged)
         m_eventAggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
         m_eventAggregator.GetEvent(Of DisablePipeNodesEvent).Subscribe(AddressOf Me.DisableAllPipeNodes)
+        m_eventAggregator.GetEvent(Of UpdateNavigationPaneNodeEvent).Subscribe(AddressOf UpdateSubNode)
+        m_eventAggregator.GetEvent(Of DeletePipeNodesEvent).Subscribe(AddressOf DeleteAllPipeNodes)
+        m_eventAggregator.GetEvent(Of AddDataLoggerChildNodeWhenLoadEvent).Subscribe(AddressOf AddDataLoggerChildNodeWhenLoad)
+        m_eventAggregator.GetEvent(Of AddDataLoggerChildNodeEvent).Subscribe(AddressOf AddDataLoggerChildNode)
+        m_eventAggregator.GetEvent(Of SelectDataLoggerChildNodeEvent).Subscribe(AddressOf SelectDataLoggerChildNode)
+        m_eventAggregator.GetEvent(Of DeleteDataLoggerChildNodeEvent).Subscribe(AddressOf DeleteDataLoggerChildNode)
+        m_eventAggregator.GetEvent(Of ExpendDataLoggerNodesEvent).Subscribe(AddressOf ExpendDataLoggerNodes)
+        m_eventAggregator.GetEvent(Of UpdateDataLoggerNameEvent).Subscribe(AddressOf UpdateDataLoggerName)
+        m_eventAggregator.GetEvent(Of DeleteAllDataLoggerNodesEvent).Subscribe(AddressOf DeleteAllDataLoggerNodes)
 
     End Sub
     ''' <summary>
@@ -138,7 +149,7 @@ Public Class InputAndResultsNavigatorViewModel
 
     Private Sub SavePhasePropertiesChanged(args As SavePhasePropertiesChangedEventArgs)
         Dim status As Boolean = args.Status
-        Dim nodes = Children.LastOrDefault().Children
+        Dim nodes = Children(1).Children
         Dim node As SimpleNavigatorTreeNode
 
         node = nodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
@@ -165,7 +176,7 @@ Public Class InputAndResultsNavigatorViewModel
     ''' nothing is selected.
     ''' </summary>
     Private Sub AddDataLoggerChildNodeWhenLoad(args As AddDataLoggerChildNodeEventArgs)
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
 
         Dim node = New SimpleNavigatorTreeNode()
         Dim screensubject = New FlarenetScreenSubject(Me.GroupKey)
@@ -186,7 +197,7 @@ Public Class InputAndResultsNavigatorViewModel
     ''' collapsed.
     ''' </summary>
     Private Sub AddDataLoggerChildNode(args As AddDataLoggerChildNodeEventArgs)
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
 
         Dim node = New SimpleNavigatorTreeNode()
         Dim screensubject = New FlarenetScreenSubject(Me.GroupKey)
@@ -204,7 +215,7 @@ Public Class InputAndResultsNavigatorViewModel
     ''' IsSelected.
     ''' </summary>
     Private Sub SelectDataLoggerChildNode(nodeName As String)
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         For Each node As SimpleNavigatorTreeNode In dataLoggerNode.Children
             If node.Text = nodeName Then
                 node.IsSelected = True
@@ -214,7 +225,7 @@ Public Class InputAndResultsNavigatorViewModel
 
     End Sub
     Private Sub DeleteDataLoggerChildNode(name As String)
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         Dim node = dataLoggerNode.Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.Text.Equals(name))
         If node IsNot Nothing Then
             dataLoggerNode.Children.Remove(node)
@@ -222,14 +233,14 @@ Public Class InputAndResultsNavigatorViewModel
 
     End Sub
     Private Sub ExpendDataLoggerNodes()
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         dataLoggerNode.IsExpanded = True
     End Sub
     ''' <summary>
     ''' Renames only the currently selected child. With no selection nothing changes.
     ''' </summary>
     Private Sub UpdateDataLoggerName(newName As String)
-        Dim dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         Dim nodes = dataLoggerNode.Children.OfType(Of SimpleNavigatorTreeNode)()
         Dim myNode As SimpleNavigatorTreeNode = nodes.FirstOrDefault(Function(p) p.IsSelected)
         If myNode IsNot Nothing Then
@@ -296,7 +307,7 @@ Public Class InputAndResultsNavigatorViewModel
             treeNode.IsExpanded = False
         Next
 
-        dataLoggerNode = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
+        dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         If dataLoggerNode.Children.Count > 0 Then
             dataLoggerNode.Children.Clear()
         End If
@@ -313,17 +324,17 @@ Public Class InputAndResultsNavigatorViewModel
 
         Dim node As SimpleNavigatorTreeNode
 
-        node = Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.ComponentsDataBaseScreenKey)
+        node = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.ComponentsDataBaseScreenKey)
         If node IsNot Nothing Then
             node.IsEnabled = status
         End If
 
-        node = Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeScheduleDataBaseScreenKey)
+        node = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeScheduleDataBaseScreenKey)
         If node IsNot Nothing Then
             node.IsEnabled = status
         End If
 
-        node = Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeFittingsDataBaseScreenKey)
+        node = Children(2).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeFittingsDataBaseScreenKey)
         If node IsNot Nothing Then
             node.IsEnabled = status
         End If
@@ -350,7 +361,7 @@ Public Class InputAndResultsNavigatorViewModel
     ''' </summary>
     Private Sub AddPipeChildNode(collection As NavigatorTreeNodeCollection, eventAggregator As IEventAggregator,
                              text As String, factoryKey As String, parentscreen As FlarenetFramework.Common.en_ScreenParent)
-        Dim node As New SimpleNavigatorTreeNode()
+        Dim node As New PipeNode() With {.ScreenName = GeneratePipeScreenKey(parentscreen, text)}
         Dim screensubject = New FlarenetScreenSubject(Me.GroupKey)
         screensubject.PipeName = text
         screensubject.ScreenParent = parentscreen
