@@ -8,17 +8,14 @@ Namespace FlarenetFramework
         PS_COMPONENT
     End Enum
 
-    ''' <summary>The status bar's first value while a case loads; a run's values are Solver.en_BackgroundProgressBar.</summary>
-    Public Enum en_BackgroundProgressBar
-        Progressitem2
-    End Enum
-
     ''' <summary>Steady-state runs: model check, rating, design, debottleneck, results per scenario.</summary>
     Partial Public Class Solver
+        ' The status bar's first value: a run's state, or Progressitem2 while a case loads.
         Public Enum en_BackgroundProgressBar
             Undef
             IMA_OK
             IMA_Warning
+            Progressitem2
         End Enum
 
         Private ReadOnly _results As New Dictionary(Of Scenario, ScenarioResults)
