@@ -48,6 +48,9 @@ Namespace FlarenetFramework
         Protected Sub New()
             MyBase.New(0, 1)
         End Sub
+
+        ''' <summary>The time profile of a dynamic source (empty: not dynamic).</summary>
+        Public ReadOnly Property DynamicProfile As New List(Of ProfilePoint)
     End Class
 
     Public Class ReliefValve
