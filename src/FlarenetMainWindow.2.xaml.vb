@@ -82,8 +82,8 @@ Partial Public Class FlarenetMainWindow
             ' well.
             Dim tool = DirectCast(pfdScreen.FindName("ComboBoxToolCalculationMode"), ComboEditorTool)
             If tool IsNot Nothing Then
-                If Not Equals(tool.SelectedItem, FlarenetApplication.Instance.GetSolver().CalculationMode) Then
-                    tool.SelectedItem = FlarenetApplication.Instance.GetSolver().CalculationMode
+                If Not Equals(tool.Value, FlarenetApplication.Instance.GetSolver().CalculationMode) Then
+                    tool.Value = FlarenetApplication.Instance.GetSolver().CalculationMode
                 End If
             End If
         End If
@@ -103,9 +103,6 @@ Partial Public Class FlarenetMainWindow
 #Region "Refresh Scenarios Combobox"
 
     Private Sub RefreshScenariosTool()
-        ' Clearing first makes the list rebuild even when GetScenarios returns the same
-        ' collection.
-        ComboBoxToolScenarios.ItemsSource = Nothing
         ComboBoxToolScenarios.ItemsSource = FlarenetApplication.Instance.GetScenarios()
 
         If FlarenetApplication.Instance.CurrentCase.CurrentScenario Is Nothing Then
@@ -124,7 +121,6 @@ Partial Public Class FlarenetMainWindow
         If PFDSS IsNot Nothing Then
             Dim tool = DirectCast(PFDSS.FindName("ComboBoxToolScenarios"), ComboEditorTool)
             ' Each open PFD or profile screen has its own scenario combo, rebound the same way.
-            tool.ItemsSource = Nothing
             tool.ItemsSource = FlarenetApplication.Instance.GetScenarios()
 
             If tool IsNot Nothing Then
@@ -139,7 +135,6 @@ Partial Public Class FlarenetMainWindow
 
         If ProfileScreen IsNot Nothing Then
             Dim tool = DirectCast(ProfileScreen.FindName("ComboBoxToolScenarios"), ComboEditorTool)
-            tool.ItemsSource = Nothing
             tool.ItemsSource = FlarenetApplication.Instance.GetScenarios()
             If tool IsNot Nothing Then
                 If Not Equals(tool.SelectedItem, FlarenetApplication.Instance.CurrentCase.CurrentScenario) Then
@@ -307,7 +302,7 @@ Partial Public Class FlarenetMainWindow
 
         Dim dlg = New System.Windows.Forms.SaveFileDialog() With {.Title = FnetResources.Resources.Flarent_All_Files
                                                                   }
-        dlg.Filter = String.Format(CultureInfo.InvariantCulture, "{0} (*.fnwx)|*.fnwx|{1} (*.fnwxml)|*.fnwxml", FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_XML_Files)
+        dlg.Filter = String.Format(CultureInfo.InvariantCulture, "{0} (*.fnwx)|*.fnwx|{1} (*.fnwxml)|*.fnwxml|{0} (*.fnwxz)|*.fnwxz", FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_XML_Files)
 
         ' Puts the process's current directory back after the dialog closes.
         dlg.RestoreDirectory = True

@@ -60,6 +60,7 @@ Partial Public Class FlarenetMainWindow
             DoneStatus()
             UpdateRecentFile(FlarenetApplication.Instance.CurrentCase.CaseFileName)
             PopulateRecentDocuments()
+            FlarenetPaneNames.ShowPipeSubNodes(EventAggregator)
             ' Pipe nodes are disabled with the dynamic solver, or when the current scenario does
             ' not collect detailed results.
             If FlarenetApplication.Instance.GetSolver().SolverEngine = en_SolverOption.Dynamic OrElse Not FlarenetApplication.Instance.CurrentCase.CurrentScenario.CollectDetailedResults Then
@@ -251,6 +252,7 @@ Partial Public Class FlarenetMainWindow
     Private Sub ShowFormScreen(ByVal screenKey As String)
         Dim formEventArgs = New ShowScreenEventArgs
         formEventArgs.ScreenFactoryKey = screenKey
+        formEventArgs.ScreenSubject = New FlarenetScreenSubject(FlarenetNavigationGroupKeys.InputAndResultsGroup)
         Me.EventAggregator.GetEvent(Of ShowScreenEvent).Publish(formEventArgs)
     End Sub
 

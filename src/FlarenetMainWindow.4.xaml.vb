@@ -248,8 +248,8 @@ Partial Public Class FlarenetMainWindow
             If Not String.IsNullOrEmpty(initPath) And Directory.Exists(initPath) Then
                 ofd.InitialDirectory = initPath
             End If
-            ' The first filter entry combines all three extensions and is the default selection.
-            ofd.Filter = String.Format(CultureInfo.InvariantCulture, "{0} (*.fnw,*.fnwx,*.fnwxml)|*.fnw;*.fnwx;*.fnwxml|{1} (*.fnw)|*.fnw|{2} (*.fnwx)|*.fnwx|{3} (*.fnwxml)|*.fnwxml",
+            ' The first filter entry combines all the extensions and is the default selection.
+            ofd.Filter = String.Format(CultureInfo.InvariantCulture, "{0} (*.fnw,*.fnwx,*.fnwxz,*.fnwxml)|*.fnw;*.fnwx;*.fnwxz;*.fnwxml|{1} (*.fnw)|*.fnw|{2} (*.fnwx)|*.fnwx|{3} (*.fnwxml)|*.fnwxml",
                 FnetResources.Resources.Flarent_All_Files, FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_Binary_Files, FnetResources.Resources.Flarent_XML_Files)
             ' This puts the process's current directory back after the dialog closes, so relative
             ' paths elsewhere are unaffected.
@@ -408,6 +408,7 @@ Partial Public Class FlarenetMainWindow
 
         Dim pvSolver As Solver = FlarenetApplication.Instance.GetSolver
         pvSolver.SynchronizationContext = SynchronizationContext.Current
+        m_SolveTimer.Restart()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
         FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
@@ -446,6 +447,8 @@ Partial Public Class FlarenetMainWindow
         Dim caseLoaded As Boolean = FlarenetApplication.Instance.IsCaseExists
         Dim prefwindow = New WpfDialogs.PreferenceEditor(pref, caseLoaded, Me)
         ShowNewDialog(prefwindow)
+        ' With no case open the edits are the application's, which new cases start from.
+        If Not caseLoaded Then FlarenetApplication.Instance.UpdateFormatFile()
 
         If caseLoaded Then
             ComboBoxToolUnits.Value = FlarenetApplication.Instance.CurrentCase.Preferences.Units

@@ -40,6 +40,7 @@ Partial Public Class FlarenetMainWindow
         Me.ribbongroupClipboard.IsEnabled = status
         Me.btnOptions.IsEnabled = status
         Me.btnRun.IsEnabled = status
+        Me.menuRun.IsEnabled = status
         ' Stop is the only command left usable during a run, so it always takes the opposite value
         ' to status.
         Me.btnStop.IsEnabled = Not status

@@ -154,6 +154,7 @@ Partial Public Class PFDScreen
         ' jumps to index 0 (8), and Decrease Size does nothing.
         FontSizeSelector.ItemsSource = New Single() {8, 9, 10, 11, 12, 14, 16, 18, 20, 22, 24, 26, 28, 36, 48, 72}
         FontSizeSelector.Value = FlarenetApplication.Instance.GetPreferences.PfdFontSize
+        ResetFontGroup()
 
         SwitchViewportBtn.ItemsSource = FlarenetApplication.Instance.GetPreferences.ViewPortsList
 

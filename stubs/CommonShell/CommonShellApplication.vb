@@ -58,6 +58,7 @@ Namespace AspenTech.Visualisation.CommonShell
             Dim window = DirectCast(Container.Resolve(ShellMainWindowType), CommonShellWindow)
             window.Application = Me
             Container.RegisterInstance(Of IShellMainWindow)(window)
+            Container.RegisterInstance(ShellMainWindowType, window)
             _mainWindows.Add(window)
             AddHandler window.Closed, Sub() _mainWindows.Remove(window)
             window.Show()

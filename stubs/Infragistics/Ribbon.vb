@@ -206,7 +206,7 @@ Namespace Infragistics.Windows.Ribbon
         End Sub
     End Class
 
-    ''' Stands in the quick access toolbar for the ribbon tool whose Id is TargetId; a click clicks that tool.
+    ''' Stands in the quick access toolbar for the ribbon tool whose Id is TargetId; a click clicks that tool when it is enabled.
     Public Class QatPlaceholderTool
         Inherits Button
 
@@ -230,7 +230,7 @@ Namespace Infragistics.Windows.Ribbon
         Protected Overrides Sub OnClick()
             MyBase.OnClick()
             Dim tool = TryCast(Target, ButtonBase)
-            If tool IsNot Nothing Then PerformClick(tool)
+            If tool IsNot Nothing AndAlso tool.IsEnabled Then PerformClick(tool)
         End Sub
     End Class
 

@@ -13,6 +13,11 @@ Namespace Infragistics.Windows.Ribbon
         Private _caption As String
         Private _image As ImageSource
 
+        ''' A click leaves the keyboard focus where it was, so commands reach the focused screen.
+        Public Sub New()
+            Focusable = False
+        End Sub
+
         Public Property Id As String
         Public Property KeyTip As String
 
