@@ -3,6 +3,6 @@ Public Class ImportAspenDynamics
     Inherits ImportSourcesBase
 
     Public Sub New()
-        MyBase.New("Import Dynamic Simulation Streams", "Dynamic simulations (*.dynf)|*.dynf", Function(f) ImportSourceReader.ReadSimulator("AspenDynamics.Application", f, "stream", 1))
+        MyBase.New("Import Dynamic Simulation Streams", "Dynamic simulations (*.dynf)|*.dynf", Function(f) ImportSourceReader.ReadSimulator("DynamicSimulator.Application", f, "stream", 1))
     End Sub
 End Class

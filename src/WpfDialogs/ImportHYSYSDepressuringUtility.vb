@@ -3,6 +3,6 @@ Public Class ImportHYSYSDepressuringUtility
     Inherits ImportSourcesBase
 
     Public Sub New()
-        MyBase.New("Import Depressuring Results", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("Hysys.Application", f, "depressuring", 0))
+        MyBase.New("Import Depressuring Results", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("SteadySimulator.Application", f, "depressuring", 0))
     End Sub
 End Class

@@ -3,6 +3,6 @@ Public Class ImportHysys
     Inherits ImportSourcesBase
 
     Public Sub New()
-        MyBase.New("Import Simulator Streams", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("Hysys.Application", f, "stream", 1))
+        MyBase.New("Import Simulator Streams", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("SteadySimulator.Application", f, "stream", 1))
     End Sub
 End Class

@@ -3,6 +3,6 @@ Public Class ImportSimulatorReliefValve
     Inherits ImportSourcesBase
 
     Public Sub New()
-        MyBase.New("Import Simulator Relief Valves", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("Hysys.Application", f, "reliefvalve", 1))
+        MyBase.New("Import Simulator Relief Valves", "Simulation cases (*.hsc)|*.hsc", Function(f) ImportSourceReader.ReadSimulator("SteadySimulator.Application", f, "reliefvalve", 1))
     End Sub
 End Class
