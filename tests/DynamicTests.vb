@@ -9,11 +9,7 @@ Public Class DynamicTests
     Public Sub New()
         c.AddComponent(DataServices.ComponentDataService.Find("Methane"))
         Dim rv As New ReliefValve, pipe As New Pipe With {.Length = 100}, tip As New FlareTip
-        For Each op As UnitOperationBase In {rv, pipe, tip}
-            c.AddUnitOperation(op)
-        Next
-        c.Connect(rv, pipe)
-        c.Connect(pipe, tip)
+        AddChain(c, rv, pipe, tip)
         Dim d = c.CurrentScenario.GetSourceData(rv.UID)
         d.Composition("Methane") = 1
         d.AllowableBackPressure = 1000000

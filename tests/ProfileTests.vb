@@ -12,21 +12,11 @@ Public Class ProfileTests
         c = FlarenetApplication.Instance.CurrentCase
         c.AddComponent(DataServices.ComponentDataService.Find("Methane"))
         Dim rv1 As New ReliefValve With {.Name = "RV1"}, tee As New Tee With {.Name = "T"}, tip As New FlareTip With {.Name = "Tip"}
-        Dim links = {({rv1, New Pipe With {.Name = "P1", .Length = 50}, tee}), ({rv2, New Pipe With {.Name = "P2", .Length = 80}, tee}),
-                     ({tee, New Pipe With {.Name = "P3", .Length = 100}, tip})}
-        For Each link In links
-            For Each op As UnitOperationBase In link
-                If Not c.UnitOperations.Contains(op) Then c.AddUnitOperation(op)
-            Next
-            c.Connect(link(0), link(1))
-            c.Connect(link(1), link(2))
-        Next
-        For Each rv In {rv1, rv2}
-            Dim d = c.CurrentScenario.GetSourceData(rv.UID)
-            d.Composition("Methane") = 1
-            d.AllowableBackPressure = 1000000
-            d.MassFlow = If(rv Is rv1, 2, 3)
-        Next
+        AddChain(c, rv1, New Pipe With {.Name = "P1", .Length = 50}, tee)
+        AddChain(c, rv2, New Pipe With {.Name = "P2", .Length = 80}, tee)
+        AddChain(c, tee, New Pipe With {.Name = "P3", .Length = 100}, tip)
+        Feed(c, rv1, 2)
+        Feed(c, rv2, 3)
     End Sub
 
     <Fact>

@@ -9,15 +9,8 @@ Public Class ResultColumnsTests
         c.AddComponent(DataServices.ComponentDataService.Find("Methane"))
         Dim rv As New ReliefValve With {.Name = "RV"}, p1 As New Pipe With {.Name = "P1", .Length = 50}, tee As New Tee,
             p2 As New Pipe With {.Name = "P2", .Length = 80}, tip As New FlareTip
-        Dim chain As UnitOperationBase() = {rv, p1, tee, p2, tip}
-        For i = 0 To chain.Length - 1
-            c.AddUnitOperation(chain(i))
-            If i > 0 Then c.Connect(chain(i - 1), chain(i))
-        Next
-        Dim d = c.CurrentScenario.GetSourceData(rv.UID)
-        d.Composition("Methane") = 1
-        d.MassFlow = 3
-        d.AllowableBackPressure = 1000000
+        AddChain(c, rv, p1, tee, p2, tip)
+        Feed(c, rv, 3)
         c.CurrentSolver.RunRating()
         Dim r = c.CurrentSolver.GetResults(c.CurrentScenario)
         c.Preferences.Units = en_Units.British

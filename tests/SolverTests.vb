@@ -10,24 +10,15 @@ Public Class SolverTests
     Public Sub New()
         c.AddComponent(DataServices.ComponentDataService.Find("Methane"))
         Dim tee As New Tee, tip As New FlareTip
-        For Each link In {({rv1, p1, tee}), ({rv2, p2, tee}), ({tee, p3, tip})}
-            For Each op As UnitOperationBase In link
-                c.AddUnitOperation(op)
-            Next
-            c.Connect(link(0), link(1))
-            c.Connect(link(1), link(2))
-        Next
-        For Each rv In {rv1, rv2}
-            Dim d = c.CurrentScenario.GetSourceData(rv.UID)
-            d.Composition("Methane") = 1
-            d.AllowableBackPressure = 1000000
-        Next
+        AddChain(c, rv1, p1, tee)
+        AddChain(c, rv2, p2, tee)
+        AddChain(c, tee, p3, tip)
         SetFlows(2, 3)
     End Sub
 
     Private Sub SetFlows(f1 As Double, f2 As Double)
-        c.CurrentScenario.GetSourceData(rv1.UID).MassFlow = f1
-        c.CurrentScenario.GetSourceData(rv2.UID).MassFlow = f2
+        Feed(c, rv1, f1)
+        Feed(c, rv2, f2)
     End Sub
 
     Private Function Rate() As ScenarioResults
