@@ -22,4 +22,11 @@ Public Class Application
             Return ExitCode.FatalException
         End Try
     End Function
+
+    ''' <summary>An error that leaves a handler on the window's thread is logged and shown, and the program goes on.</summary>
+    Private Sub Application_DispatcherUnhandledException(sender As Object, e As Windows.Threading.DispatcherUnhandledExceptionEventArgs) Handles Me.DispatcherUnhandledException
+        AFSALogger.LogExceptionStackTrace("Unhandled exception", e.Exception)
+        MessageBox.Show(e.Exception.Message, FnetResources.Resources.Wizard_NorneRex, MessageBoxButton.OK, MessageBoxImage.Error)
+        e.Handled = True
+    End Sub
 End Class

@@ -409,9 +409,9 @@ Partial Public Class FlarenetMainWindow
         EnableAllMenus(False)
         FlarenetApplication.Instance.OpenFile(filePath)
 
-        ' A failed open leaves no case. Menus stay off except the special ones, and the title goes
-        ' back to the product name alone.
-        If FlarenetApplication.Instance.CurrentCase Is Nothing Then
+        ' A failed open, or a case whose password is not given, leaves no case. Menus stay off except the special ones,
+        ' and the title goes back to the product name alone.
+        If Not CaseOpened(filePath) Then
             EnableAllMenus(False)
             EnableSomeSpecialMenus()
 
@@ -491,6 +491,7 @@ Partial Public Class FlarenetMainWindow
         UnregisterEvents()
         FlarenetApplication.Instance.CloseFile()
 
+        m_LoadingFile = filePath
         Dim worker = New BackgroundWorker() With {.WorkerReportsProgress = True}
         AddHandler worker.DoWork, AddressOf OnLoading
         AddHandler worker.ProgressChanged, AddressOf LoadingProgressChanged

@@ -18,6 +18,23 @@ Partial Public Class FlarenetMainWindow
     Inherits AspenTech.Visualisation.CommonShell.CommonShellWindow
 
 #Region "File Open Completed"
+    ''' <summary>The file that the background load opens.</summary>
+    Private m_LoadingFile As String
+
+    ''' <summary>
+    ''' After an open: True when the file gave a case and its password, if it has one, was given. A file that gave no
+    ''' case is reported; a cancelled password leaves no case open.
+    ''' </summary>
+    Private Function CaseOpened(filePath As String) As Boolean
+        If FlarenetApplication.Instance.CurrentCase Is Nothing Then
+            System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_Unable_Load & """" & filePath & """", My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+        ElseIf PasswordEditor.Unlock(Me) Then
+            Return True
+        End If
+        FlarenetApplication.Instance.CloseFile()
+        Return False
+    End Function
+
     ''' <summary>
     ''' Runs when the background file load ends. Nothing here runs when the worker reports an error.
     ''' </summary>
@@ -27,7 +44,7 @@ Partial Public Class FlarenetMainWindow
             Dim theFlareCase As FlarenetCase = CType(e.Result, FlarenetCase)
             ' A load that produced no case leaves the window in its no-case state. Menus are
             ' disabled apart from the special ones, and the title is cleared.
-            If theFlareCase Is Nothing Then
+            If Not CaseOpened(m_LoadingFile) Then
                 EnableAllMenus(False)
                 EnableSomeSpecialMenus()
                 PrepareEditStatus()

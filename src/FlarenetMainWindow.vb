@@ -491,7 +491,7 @@ Partial Public Class FlarenetMainWindow
         UnregisterEvents()
         FlarenetApplication.Instance().CloseFile()
         UpdateTitle(FnetResources.Resources.Default_File_Name)
-        FlarenetApplication.Instance().CreateNewCase(False)
+        FlarenetApplication.Instance().CreateNewCase(True)
         ' Must follow CreateNewCase, since the calculation mode, units and check state are read
         ' from the new case's solver and preferences.
         InitializeCalculationMode()

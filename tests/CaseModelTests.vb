@@ -104,6 +104,7 @@ Public Class CaseModelTests
         Assert.Equal(1.01325, UnitConverter.ToDisplay(en_UnitType.Pressure, 101325), 6)
         Assert.Equal("bar", UnitConverter.UnitText(en_UnitType.Pressure))
         Assert.Equal(250000.0, UnitConverter.FromDisplay(en_UnitType.Pressure, 2.5), 6)
+        Assert.DoesNotContain(GetEnumItems(GetType(en_Units)), Function(i) i.Value.Equals(en_Units.FNET_UNITS_UNDEFINED))
     End Sub
 
 End Class

@@ -113,12 +113,12 @@ Namespace FlarenetFramework
             End Function
         End Class
 
-        ''' <summary>One item per distinct value, described by the first member's Description attribute or name.</summary>
+        ''' <summary>One item per distinct value, described by the first member's Description attribute or name; a negative (undefined) value is no choice.</summary>
         Public Shared Function GetEnumItems(t As Type) As List(Of EnumItem)
             Dim items As New List(Of EnumItem)
             For Each f In t.GetFields(BindingFlags.Public Or BindingFlags.Static)
                 Dim v = f.GetValue(Nothing)
-                If items.Any(Function(i) i.Value.Equals(v)) Then Continue For
+                If Convert.ToInt64(v) < 0 OrElse items.Any(Function(i) i.Value.Equals(v)) Then Continue For
                 Dim d = f.GetCustomAttribute(Of DescriptionAttribute)()
                 items.Add(New EnumItem With {.Description = If(d Is Nothing, f.Name, d.Description), .Value = v})
             Next

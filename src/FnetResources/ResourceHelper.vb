@@ -8,11 +8,11 @@ Public NotInheritable Class ResourceHelper
 
     Public Shared ReadOnly Property ExampleCasesFolder As String
         Get
-            ' Filled with the shipped example cases (Examples\*.fnw* beside the program) that it lacks.
+            ' Filled with the shipped example files (cases and import sources, Examples\* beside the program) that it lacks.
             Dim folder = Directory.CreateDirectory(Path.Combine(AspenWorkingFolder, "Examples")).FullName
             Dim shipped = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Examples")
             If Directory.Exists(shipped) Then
-                For Each f In Directory.GetFiles(shipped, "*.fnw*").Where(Function(x) Not File.Exists(Path.Combine(folder, Path.GetFileName(x))))
+                For Each f In Directory.GetFiles(shipped).Where(Function(x) Not File.Exists(Path.Combine(folder, Path.GetFileName(x))))
                     File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
                 Next
             End If
