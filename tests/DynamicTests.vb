@@ -63,9 +63,11 @@ Public Class DynamicTests
     End Sub
 
     <Fact>
-    Public Sub ALoggerKeepsOnlyItsLastSizePoints()
+    Public Sub ALoggerKeepsOnlyItsLastSizePointsAtAnIntervalTakenOnlyAsHhMmSs()
         logger.LoggerSize = 3
         logger.SampleInterval = "00:00:01"
+        Assert.Throws(Of FormatException)(Sub() logger.SampleInterval = "5")
+        Assert.Throws(Of FormatException)(Sub() logger.SampleInterval = "1:30")
         Dim h = Run(10)
         Assert.Equal({8.0, 9, 10}, logger.TimeArray)
         Assert.Equal(3, h.Count)

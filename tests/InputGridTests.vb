@@ -63,4 +63,21 @@ Public Class InputGridTests
         Assert.Equal(expected, a.Length, 9)
         Assert.Equal(expected, b.Length, 9)
     End Sub
+
+    <Fact>
+    Public Sub ComponentPropertiesAreShownAndTypedInDisplayUnitsWithNumbersReadAsShownOnAnyCulture()
+        NewCase()
+        Dim comp = DataServices.ComponentDataService.Find("Methane"), row As New ModelRow(comp), culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            row("CriticalTemperature") = "-80.5"
+            row("NormalBoilingPoint") = "-161.5"
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(192.65, comp.CriticalTemperature, 9)
+        Assert.Equal(111.65, comp.NormalBoilingPoint, 9)
+        Assert.Equal(comp.CriticalPressure / 1000, CDbl(row("CriticalPressure")), 9)
+        Assert.Equal(comp.ReferenceViscosity * 1000, CDbl(row("ReferenceViscosity")), 12)
+    End Sub
 End Class

@@ -5,8 +5,9 @@ Imports WpfDialogs
 Public Class PipeClassWindowViewModelTests
 
     <Fact>
-    Public Sub OkWritesOnlyTheChangedRowToThePipeClassAndClosesTheWindow()
-        Dim sizes = PipeSizeList.LoadDefault(), before = PipeSizeList.LoadDefault()
+    Public Sub OkWritesOnlyTheChangedRowToThePipeClassMarksTheCaseModifiedAndClosesTheWindow()
+        FlarenetApplication.Instance.CreateNewCase(False)
+        Dim c = FlarenetApplication.Instance.CurrentCase, sizes = c.PipeSizes, before = PipeSizeList.LoadDefault()
         Dim vm As New PipeClassWindowViewModel(sizes)
         Dim closed = 0
         AddHandler vm.CloseWindowRequest, Sub() closed += 1
@@ -16,6 +17,7 @@ Public Class PipeClassWindowViewModelTests
         row.Available = False
         vm.OkCommand.Execute(Nothing)
         Assert.Equal(1, closed)
+        Assert.True(c.IsDirty AndAlso c.CurrentScenario.Dirty)
         Assert.Equal(before.Count, sizes.Count)
         For Each s In sizes
             Dim b = before.FindSize(s.NominalSize, s.Material)

@@ -1,19 +1,21 @@
+Imports FlarenetFramework.Common
+
 Namespace FlarenetFramework
 
     ''' <summary>A pure or hypothetical component (SI: K, Pa, kg/kmol; ideal-gas Cp = A + BT + CT² + DT³ in J/mol/K).</summary>
     Public Class Component
         Public Property Name As String
         Public Property MolecularWeight As Double
-        Public Property CriticalTemperature As Double
-        Public Property CriticalPressure As Double
+        <Unit(en_UnitType.Temperature)> Public Property CriticalTemperature As Double
+        <Unit(en_UnitType.Pressure)> Public Property CriticalPressure As Double
         Public Property AcentricFactor As Double
-        Public Property NormalBoilingPoint As Double
+        <Unit(en_UnitType.Temperature)> Public Property NormalBoilingPoint As Double
         Public Property CpA As Double
         Public Property CpB As Double
         Public Property CpC As Double
         Public Property CpD As Double
         ''' <summary>Gas viscosity at 298.15 K, Pa·s.</summary>
-        Public Property ReferenceViscosity As Double
+        <Unit(en_UnitType.Viscosity)> Public Property ReferenceViscosity As Double
         Public Property Hypothetical As Boolean
 
         Public Function IdealGasCp(t As Double) As Double

@@ -6,8 +6,19 @@ Namespace FlarenetFramework
     ''' <summary>Samples its variables during a dynamic run, keeping the last LoggerSize points.</summary>
     Partial Public Class DataLoggerObject
         Public Property LoggerSize As Integer = 100
-        ''' <summary>"hh:mm:ss".</summary>
-        Public Property SampleInterval As String = "00:00:01"
+        Private _sampleInterval As String = "00:00:01"
+
+        ''' <summary>"hh:mm:ss"; other text throws a FormatException.</summary>
+        Public Property SampleInterval As String
+            Get
+                Return _sampleInterval
+            End Get
+            Set(value As String)
+                If Not Text.RegularExpressions.Regex.IsMatch(If(value, ""), "^\d{2,}:[0-5]\d:[0-5]\d$") Then Throw New FormatException("The sample interval is hh:mm:ss.")
+                _sampleInterval = value
+            End Set
+        End Property
+
         ''' <summary>"S" strip chart, "H" data view.</summary>
         Public Property SelectedScreen As String = "S"
         Public ReadOnly Property VariableHistoryList As New ObservableCollection(Of VariableHistory)

@@ -4,11 +4,6 @@ Partial Public Class DynamicSource
 
     Public Sub New()
         Content = Nothing
-        Dim sample As New ProfilePoint
-        For Each k In ModelFields.Keys(sample)
-            _profile.Columns.Add(New DataGridTextColumn With {.Header = ModelFields.Caption(sample, k) & If(k = "Time", " [s]", ""),
-                .Binding = New Binding(ModelFields.PathOf(k)) With {.ValidatesOnExceptions = True, .StringFormat = "G8"}})
-        Next
         Dim bar = DataLogger.Row(New Label With {.Content = "Time profile of the selected source"},
                                  DataLogger.NewButton("Add Point", AddressOf AddPoint), DataLogger.NewButton("Delete Point", AddressOf DeletePoint))
         Dim root As New DockPanel
@@ -19,6 +14,17 @@ Partial Public Class DynamicSource
         root.Children.Add(Table)
         Content = root
         AddHandler Table.SelectionChanged, Sub(s, e) If e.OriginalSource Is Table Then ShowProfile()
+    End Sub
+
+    ''' <summary>Reloads the sources, and the profile's columns with the current units in their headers.</summary>
+    Public Overrides Sub RefreshData()
+        MyBase.RefreshData()
+        _profile.Columns.Clear()
+        Dim sample As New ProfilePoint
+        For Each k In ModelFields.Keys(sample)
+            _profile.Columns.Add(New DataGridTextColumn With {.Header = ModelFields.Caption(sample, k) & If(k = "Time", " [s]", ""),
+                .Binding = New Binding(ModelFields.PathOf(k)) With {.ValidatesOnExceptions = True, .StringFormat = "G8"}})
+        Next
     End Sub
 
     Private Function Selected() As SourceBase

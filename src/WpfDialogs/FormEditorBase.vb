@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The modal editor of one or several unit operations of one type, with a source's data in the current scenario. One line
 ''' per field; edits are kept until OK, which writes them to every operation and raises NodeUpdated; Cancel drops them.
-''' OK is enabled once something changed (or at once with EnableOkWhenInit) and while no entry is bad.
+''' OK is enabled once something changed or is being typed (or at once with EnableOkWhenInit) and while no entry is bad.
 ''' </summary>
 Public Class FormEditorBase
     Inherits Window
@@ -35,6 +35,7 @@ Public Class FormEditorBase
             AddCell(fields, 2, New TextBlock With {.Text = ModelFields.UnitText(o, k)})
         Next
         fields.DataContext = Buffer
+        fields.AddHandler(TextBox.TextChangedEvent, New TextChangedEventHandler(Sub(s, e) If DirectCast(e.OriginalSource, UIElement).IsKeyboardFocused Then _ok.IsEnabled = True))
         AddHandler _ok.Click, AddressOf OnOk
         Dim buttons As New StackPanel With {.Orientation = Orientation.Horizontal, .HorizontalAlignment = HorizontalAlignment.Right}
         buttons.Children.Add(_ok)
@@ -123,9 +124,34 @@ Public Class ControlValveEditor : Inherits FormEditorBase
     End Sub
 End Class
 
+''' <summary>
+''' The pipe editor, with the first pipe's fittings below its fields: each a fitting of the database and its count. OK (open
+''' at once, as the fittings are not staged) gives an edited list to every pipe edited.
+''' </summary>
 Public Class PipeEditor : Inherits FormEditorBase
     Public Sub New(operations As List(Of UnitOperationBase))
         MyBase.New(operations)
+        Dim first = DirectCast(operations(0), Pipe)
+        Dim copy = Function(f As PipeFitting) New PipeFitting With {.Name = f.Name, .Count = f.Count}
+        Dim text = Function(l As IEnumerable(Of PipeFitting)) String.Join(";", l.Select(Function(f) f.Name & "*" & f.Count))
+        Dim fittings = first.Fittings.Select(copy).ToList()
+        Dim grid As New DataGrid With {.AutoGenerateColumns = False, .ItemsSource = fittings, .Height = 140, .Margin = New Thickness(8, 0, 8, 0)}
+        grid.Columns.Add(New DataGridComboBoxColumn With {.Header = "Fitting", .ItemsSource = DataServices.PipeDataService.Fittings.Select(Function(f) f.Name).ToList(),
+            .SelectedItemBinding = New Binding("Name")})
+        grid.Columns.Add(New DataGridTextColumn With {.Header = "Count", .Binding = New Binding("Count")})
+        DockPanel.SetDock(grid, Dock.Bottom)
+        DirectCast(Content, DockPanel).Children.Insert(1, grid)
+        EnableOkWhenInit = True
+        AddHandler NodeUpdated, Sub(s, ops)
+                                    grid.CommitEdit(DataGridEditingUnit.Row, True)
+                                    Dim list = fittings.Where(Function(f) Not String.IsNullOrEmpty(f.Name)).ToList()
+                                    If text(list) = text(first.Fittings) Then Return
+                                    For Each p In ops.OfType(Of Pipe)()
+                                        p.Fittings.Clear()
+                                        p.Fittings.AddRange(list.Select(copy))
+                                    Next
+                                    FlarenetApplication.Instance.CurrentCase?.ScenManager.SetDirtyStatus(True)
+                                End Sub
     End Sub
 End Class
 

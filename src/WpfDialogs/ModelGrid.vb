@@ -37,7 +37,7 @@ Public MustInherit Class ModelGrid
     End Property
 
     ''' <summary>Reloads rows and columns (units may have changed) from the current case.</summary>
-    Public Sub RefreshData()
+    Public Overridable Sub RefreshData()
         Dim c = FlarenetApplication.Instance.CurrentCase
         Dim list = If(c Is Nothing, New List(Of ModelRow), LoadRows(c).ToList())
         Table.CancelEdit(DataGridEditingUnit.Row) ' an open edit is already in the model, or is dropped

@@ -75,13 +75,13 @@ Public Class ModelFields
         Return If(q = en_UnitType.None, v, UnitConverter.ToDisplay(q, CDbl(v)))
     End Function
 
-    ''' <summary>Display input (text, enum value or number) as the field's type, still in display units; throws when it does not parse.</summary>
+    ''' <summary>Display input (text, enum value or number) as the field's type, still in display units; numbers are read in the invariant culture, as the bindings show them. Throws when it does not parse.</summary>
     Public Shared Function Parse(obj As Object, key As String, value As Object) As Object
         Dim t = ValueType(obj, key)
         If t Is GetType(String) Then Return If(value, "").ToString()
         If value Is Nothing OrElse value.ToString().Trim() = "" Then Throw New FormatException("A value is required.")
         If t.IsEnum Then Return If(TypeOf value Is String, [Enum].Parse(t, CStr(value), True), [Enum].ToObject(t, value))
-        Dim v = Convert.ChangeType(value, t, Globalization.CultureInfo.CurrentCulture)
+        Dim v = Convert.ChangeType(value, t, Globalization.CultureInfo.InvariantCulture)
         If key.StartsWith(Fraction) AndAlso (CDbl(v) < 0 OrElse CDbl(v) > 1) Then Throw New FormatException("A mole fraction lies between 0 and 1.")
         Return v
     End Function

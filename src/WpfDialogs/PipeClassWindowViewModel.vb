@@ -4,7 +4,8 @@ Imports FnetUtilities
 
 ''' <summary>
 ''' The pipe class: one row per nominal size and material of the schedule database, with its schedule and whether
-''' design may pick it. OK writes the changed rows to the case's pipe class; both commands ask to close the window.
+''' design may pick it. OK writes the changed rows to the case's pipe class, marking the case modified and its scenarios
+''' out of date; both commands ask to close the window.
 ''' </summary>
 Public Class PipeClassWindowViewModel
     Public Event CloseWindowRequest()
@@ -32,6 +33,7 @@ Public Class PipeClassWindowViewModel
         For Each r In Rows.Where(Function(x) x.Changed)
             _sizes.SetSize(r.NominalSize, r.Material, r.Schedule, r.Available)
         Next
+        If Rows.Any(Function(x) x.Changed) Then FlarenetApplication.Instance.CurrentCase?.ScenManager.SetDirtyStatus(True)
         RaiseEvent CloseWindowRequest()
     End Sub
 End Class
