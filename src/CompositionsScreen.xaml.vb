@@ -41,8 +41,7 @@ Public Class CompositionsScreen
     End Sub
 
     ''' <summary>
-    ''' The subject must be a FlarenetScreenSubject. Row double-clicks change this same instance
-    ''' later.
+    ''' The subject must be a FlarenetScreenSubject. Row double-clicks read its group key.
     ''' </summary>
     Public Overloads Overrides Sub InitializeScreen(ByVal container As IUnityContainer, ByVal screenSubject As ScreenSubject, ByVal screenState As ScreenState)
 
@@ -101,6 +100,7 @@ Public Class CompositionsScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent)().Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent)().Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Unsubscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent)().Unsubscribe(AddressOf OnSolveMethodEnd)
     End Sub
 
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
@@ -112,6 +112,7 @@ Public Class CompositionsScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent)().Subscribe(AddressOf OnCalcOptionsEditedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent)().Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Subscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent)().Subscribe(AddressOf OnSolveMethodEnd)
 
     End Sub
 
@@ -157,18 +158,20 @@ Public Class CompositionsScreen
         End If
     End Sub
 
+    Public Sub OnSolveMethodEnd(ByVal args As EventArgs)
+        RefreshData()
+    End Sub
+
     Public Sub OnRowDoubleClickEvent(ByVal sender As Object, ByVal args As DataGridRowDoubleClickEventArgs)
 
         ' A detail screen opens only when detailed results were collected and the solver is not
         ' Basic. Otherwise the double-click does nothing.
         If FlarenetApplication.Instance.CurrentCase.CurrentScenario.CollectDetailedResults AndAlso FlarenetApplication.Instance.GetSolver().SolverEngine <> FlarenetFramework.Common.en_SolverOption.Basic Then
-            ' The screen's own subject is changed and passed on, so the pipe name and parent set
-            ' here stay on this screen's subject as well.
-            m_screentSubject.PipeName = args.PipeName
-            m_screentSubject.ScreenParent = en_ScreenParent.Detail
+            ' Each pipe gets a subject of its own, so it opens its own detail screen and this
+            ' screen's subject stays as it is.
             Dim eventargs As New AspenTech.Visualisation.CommonShell.ShowScreenEventArgs()
             eventargs.ScreenFactoryKey = args.FactoryKey
-            eventargs.ScreenSubject = CType(m_screentSubject, AspenTech.Visualisation.CommonShell.ScreenSubject)
+            eventargs.ScreenSubject = New FlarenetInfrastructure.FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = en_ScreenParent.Detail}
             EventAggregator.GetEvent(Of AspenTech.Visualisation.CommonShell.ShowScreenEvent)().Publish(eventargs)
         End If
 

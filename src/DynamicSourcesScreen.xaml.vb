@@ -168,7 +168,7 @@ Partial Public Class DynamicSourcesScreen
     End Sub
 
     ''' <summary>
-    ''' This clears the table even when the screen is not presented, unlike every refresh
+    ''' This reloads the table even when the screen is not presented, unlike every refresh
     ''' handler here.
     ''' </summary>
     Private Sub ResetClick()

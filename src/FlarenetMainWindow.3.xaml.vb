@@ -134,15 +134,14 @@ Partial Public Class FlarenetMainWindow
 
     ''' <summary>
     ''' Each call adds another copy of every handler, so UnregisterEvents must run before
-    ''' registering again. ScenariosChanged is attached to the scenario that is current at this
-    ''' moment only.
+    ''' registering again. ScenariosChanged hears whichever scenario is current.
     ''' </summary>
     Private Sub RegisterEvents()
         If FlarenetApplication.Instance.CurrentCase IsNot Nothing Then
             AddHandler FlarenetApplication.Instance.CurrentCase.CurrentScenarioChanged, AddressOf HandleCurrentScenarioChangedEvent
             AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.ResultsFormatChanged, AddressOf ResultsFormatChanged
             AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PropertyChanged
-            AddHandler FlarenetApplication.Instance.CurrentCase.CurrentScenario.ScenarioChangedEvent, AddressOf ScenariosChanged
+            AddHandler FlarenetApplication.Instance.CurrentCase.ScenarioChangedEvent, AddressOf ScenariosChanged
             AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.PreferenceDatabaseUpdated, AddressOf HandlePreferenceDatabaseUpdated
         End If
 
@@ -160,7 +159,7 @@ Partial Public Class FlarenetMainWindow
             RemoveHandler FlarenetApplication.Instance.CurrentCase.CurrentScenarioChanged, AddressOf HandleCurrentScenarioChangedEvent
             RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.ResultsFormatChanged, AddressOf ResultsFormatChanged
             RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PropertyChanged
-            RemoveHandler FlarenetApplication.Instance.CurrentCase.CurrentScenario.ScenarioChangedEvent, AddressOf ScenariosChanged
+            RemoveHandler FlarenetApplication.Instance.CurrentCase.ScenarioChangedEvent, AddressOf ScenariosChanged
             RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.PreferenceDatabaseUpdated, AddressOf HandlePreferenceDatabaseUpdated
         End If
 
@@ -173,6 +172,7 @@ Partial Public Class FlarenetMainWindow
             EnableAllMenus(True)
             SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences().ViewPhaseProperties)
             RemoveInvalidInfo(False)
+            FlarenetPaneNames.ShowPipeSubNodes(EventAggregator)
             ' Handlers are detached before ResetScenarios, so the scenario reset below runs with
             ' no handlers attached.
             UnregisterEvents()
@@ -335,6 +335,7 @@ Partial Public Class FlarenetMainWindow
         updatedEventArgs.Nodes.Add(node)
         updatedEventArgs.Operation = NodeEditOperation.Created
         Me.EventAggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Publish(updatedEventArgs)
+        UpdatePipeNodes(node, en_NodeOperator.Add)
     End Sub
 
     ''' <summary>
@@ -346,6 +347,16 @@ Partial Public Class FlarenetMainWindow
         updatedEventArgs.Nodes.Add(node)
         updatedEventArgs.Operation = NodeEditOperation.Deleted
         Me.EventAggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Publish(updatedEventArgs)
+        UpdatePipeNodes(node, en_NodeOperator.Delete)
+    End Sub
+
+    ''' <summary>
+    ''' A pipe's result nodes in the navigator follow its addition, deletion or renaming.
+    ''' </summary>
+    Private Sub UpdatePipeNodes(node As UnitOperationBase, operation As en_NodeOperator, Optional oldName As String = Nothing)
+        If TypeOf node Is Pipe Then
+            Me.EventAggregator.GetEvent(Of UpdateNavigationPaneNodeEvent).Publish(New UpdateNavigationPaneNodeEventArgs With {.PipeName = node.Name, .OldName = oldName, .NodeOperation = operation})
+        End If
     End Sub
 
     Private Sub ScheduleDataBaseUpdated()
@@ -387,9 +398,10 @@ Partial Public Class FlarenetMainWindow
 #Region "Component Change"
     ''' <summary>
     ''' Both the separate component window and a docked components screen are refreshed, whichever
-    ''' of them exist.
+    ''' of them exist; the sources screens follow the changed composition columns.
     ''' </summary>
     Private Sub RefreshComponentWindow()
+        NodeUpdatedFromEditor(Me, New List(Of UnitOperationBase)(FlarenetApplication.Instance.CurrentCase.GetUnitOperations(Of SourceBase)()))
         If Not m_ComponentWindow Is Nothing Then
             m_ComponentWindow.RefreshData()
         End If

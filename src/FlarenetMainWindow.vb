@@ -229,6 +229,7 @@ Partial Public Class FlarenetMainWindow
 
         AddHandler FlarenetApplication.Instance().NodeAdded, AddressOf Me.NodeAdded
         AddHandler FlarenetApplication.Instance().NodeDeleted, AddressOf Me.NodeDeleted
+        AddHandler FlarenetApplication.Instance().NodeRenamed, Sub(node, oldName) UpdatePipeNodes(node, Common.en_NodeOperator.Rename, oldName)
         AddHandler FlarenetApplication.Instance().NodeUpdated, AddressOf Me.NodeUpdatedFromEditor
         AddHandler FlarenetApplication.Instance().InitialAndShowPFD, AddressOf ShowPFD
         AddHandler ImportWizard.ShowPFDAfterImport, AddressOf ShowPFDAfterImport

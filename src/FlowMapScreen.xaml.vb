@@ -97,6 +97,7 @@ Partial Public Class FlowMapScreen
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub() OnCalcOptionsEditedEvent())
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Unsubscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
 
     End Sub
 
@@ -106,6 +107,7 @@ Partial Public Class FlowMapScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub() OnCalcOptionsEditedEvent())
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub() OnUpdateDynamicDataEvent())
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Subscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
 
     ''' <summary>

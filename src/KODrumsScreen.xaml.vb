@@ -74,6 +74,7 @@ Partial Public Class KODrumsScreen
         aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a) OnPreferenceUpdatedEvent())
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub(a) OnCalcOptionsEditedEvent())
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
 
     Private Sub RegisterEvents(aggregator As IEventAggregator)
@@ -84,6 +85,7 @@ Partial Public Class KODrumsScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub(a) OnCalcOptionsEditedEvent())
 
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
 
     Private Sub OnUpdateMessages(args As UpdateMessagesEventArgs)
@@ -115,6 +117,10 @@ Partial Public Class KODrumsScreen
         If Me.GetIsPresented Then
             Me.Form.RefreshData()
         End If
+    End Sub
+
+    Public Sub OnCurrentScenarioChangedEvent(args As CurrentScenarioChangedEventArgs)
+        RefreshData()
     End Sub
 
     Public Sub OnUpdateDynamicDataEvent()

@@ -135,6 +135,7 @@ Partial Public Class PhysicalPropertiesScreen
         aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Unsubscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent).Unsubscribe(AddressOf OnSolveMethodEnd)
 
     End Sub
 
@@ -146,6 +147,7 @@ Partial Public Class PhysicalPropertiesScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Subscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent).Subscribe(AddressOf OnSolveMethodEnd)
     End Sub
 
     ''' <summary>
@@ -200,18 +202,20 @@ Partial Public Class PhysicalPropertiesScreen
         End If
     End Sub
 
+    Private Sub OnSolveMethodEnd(ByVal args As EventArgs)
+        RefreshData()
+    End Sub
+
     Public Sub OnRowDoubleClick(ByVal sender As Object, ByVal args As DataGridRowDoubleClickEventArgs)
         ' Detail screens open only when the current scenario collects detailed results and the
         ' solver engine is not HorizonFlare; otherwise the double-click does nothing.
         If FlarenetFramework.FlarenetApplication.Instance.CurrentCase.CurrentScenario.CollectDetailedResults Then
             If Not FlarenetFramework.FlarenetApplication.Instance.GetSolver.SolverEngine = FlarenetFramework.Common.en_SolverOption.HorizonFlare Then 'hide pipe properties temoprary
-                ' The subject this screen was initialised with is changed in place and handed to
-                ' the new screen, so both share the pipe name and parent set here.
-                m_screentSubject.PipeName = args.PipeName
-                m_screentSubject.ScreenParent = FlarenetFramework.Common.en_ScreenParent.FromGrid
+                ' Each pipe gets a subject of its own, so it opens its own detail screen and this
+                ' screen's subject stays as it is.
                 Dim e As New AspenTech.Visualisation.CommonShell.ShowScreenEventArgs()
                 e.ScreenFactoryKey = args.FactoryKey
-                e.ScreenSubject = CType(m_screentSubject, ScreenSubject)
+                e.ScreenSubject = New FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = FlarenetFramework.Common.en_ScreenParent.FromGrid}
                 ' Relies on Unity having injected EventAggregator; with none set this throws
                 ' NullReferenceException.
                 Me.EventAggregator.GetEvent(Of ShowScreenEvent).Publish(e)

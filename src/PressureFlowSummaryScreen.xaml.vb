@@ -132,13 +132,11 @@ Partial Public Class PressureFlowSummaryScreen
     Public Sub OnRowDoubleClick(ByVal sender As Object, ByVal args As DataGridRowDoubleClickEventArgs)
         ' Without detailed results, or with the solver offline, a double-click does nothing.
         If FlarenetApplication.Instance.CurrentCase.CurrentScenario.CollectDetailedResults AndAlso Not FlarenetApplication.Instance.GetSolver().SolverEngine = Common.en_SolverOption.SO_OFFLINE Then
-            m_screentSubject.PipeName = args.PipeName
-            m_screentSubject.ScreenParent = Common.en_ScreenParent.SCP_DETAIL
             Dim e As New AspenTech.Visualisation.CommonShell.ShowScreenEventArgs
             e.ScreenFactoryKey = args.FactoryKey
-            ' The detail screen receives this screen's own subject object, with PipeName and
-            ' ScreenParent overwritten just above.
-            e.ScreenSubject = CType(m_screentSubject, AspenTech.Visualisation.CommonShell.ScreenSubject)
+            ' Each pipe gets a subject of its own, so it opens its own detail screen and this
+            ' screen's subject stays as it is.
+            e.ScreenSubject = New FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = Common.en_ScreenParent.SCP_DETAIL}
             EventAggregator.GetEvent(Of AspenTech.Visualisation.CommonShell.ShowScreenEvent)().Publish(e)
         End If
 

@@ -146,6 +146,7 @@ Public Class ProfileScreen
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a0) OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Unsubscribe(AddressOf OnNodeUpdatedEvent)
         RemoveHandler ChangeStatusBar.GoInitialStatus, AddressOf OnGoInitialStatus
+        RemoveHandler ChangeStatusBar.GoDoneStatus, AddressOf OnGoInitialStatus
     End Sub
 
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
@@ -156,9 +157,10 @@ Public Class ProfileScreen
         aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a0) OnPreferenceUpdatedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a0) OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Subscribe(AddressOf OnNodeUpdatedEvent)
-        ' GoInitialStatus is attached and detached together with the aggregator subscriptions.
-        ' Without an injected aggregator, this handler is never attached.
+        ' GoInitialStatus and GoDoneStatus (a run's start and end) are attached and detached together
+        ' with the aggregator subscriptions. Without an injected aggregator, they are never attached.
         AddHandler ChangeStatusBar.GoInitialStatus, AddressOf OnGoInitialStatus
+        AddHandler ChangeStatusBar.GoDoneStatus, AddressOf OnGoInitialStatus
     End Sub
 
     Public Sub OnCurrentScenarioChangedEvent(ByVal args As CurrentScenarioChangedEventArgs)

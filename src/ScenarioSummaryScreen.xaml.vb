@@ -113,6 +113,7 @@ Partial Public Class ScenarioSummaryScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent)().Unsubscribe(Sub() OnCalcOptionsEditedEvent())
         aggregator.GetEvent(Of UpdateDynamicDataEvent)().Unsubscribe(Sub() OnUpdateDynamicDataEvent())
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Unsubscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent)().Unsubscribe(AddressOf OnSolveMethodEnd)
 
     End Sub
 
@@ -124,6 +125,7 @@ Partial Public Class ScenarioSummaryScreen
         aggregator.GetEvent(Of CalcOptionsEditedEvent)().Subscribe(Sub() OnCalcOptionsEditedEvent())
         aggregator.GetEvent(Of UpdateDynamicDataEvent)().Subscribe(Sub() OnUpdateDynamicDataEvent())
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Subscribe(AddressOf OnNodeUpdatedEvent)
+        aggregator.GetEvent(Of OnSolveMethodEndEvent)().Subscribe(AddressOf OnSolveMethodEnd)
 
     End Sub
 
@@ -146,6 +148,10 @@ Partial Public Class ScenarioSummaryScreen
     End Sub
 
     Public Sub OnPreferenceUpdatedEvent()
+        RefreshData()
+    End Sub
+
+    Public Sub OnSolveMethodEnd(args As EventArgs)
         RefreshData()
     End Sub
 

@@ -84,6 +84,7 @@ Public Class SourceSummaryScreen
     aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
     aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
     aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
+    aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
 
   End Sub
 
@@ -93,6 +94,7 @@ Public Class SourceSummaryScreen
     aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
     aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
     aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
+    aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
   End Sub
   ' ReSharper restore UnusedParameter.Local
 
@@ -123,6 +125,10 @@ Public Class SourceSummaryScreen
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Form.RefreshData()
     End If
+  End Sub
+
+  Public Sub OnCurrentScenarioChangedEvent(args As CurrentScenarioChangedEventArgs)
+    RefreshData()
   End Sub
 
   Public Sub OnUpdateDynamicDataEvent()

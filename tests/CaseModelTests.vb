@@ -29,13 +29,15 @@ Public Class CaseModelTests
     End Sub
 
     <Fact>
-    Public Sub AddingAndDeletingAUnitOperationRaisesEventsAndMarksTheCaseDirty()
+    Public Sub AddingRenamingAndDeletingAUnitOperationRaisesEventsAndMarksTheCaseDirty()
         Dim c = NewCase()
-        Dim added As UnitOperationBase = Nothing, deleted As UnitOperationBase = Nothing
+        Dim added As UnitOperationBase = Nothing, deleted As UnitOperationBase = Nothing, oldName As String = Nothing
         Dim onAdded = Sub(s As Object, n As UnitOperationBase) added = n
         Dim onDeleted = Sub(s As Object, n As UnitOperationBase) deleted = n
+        Dim onRenamed = Sub(n As UnitOperationBase, old As String) oldName = old
         AddHandler FlarenetApplication.Instance.NodeAdded, onAdded
         AddHandler FlarenetApplication.Instance.NodeDeleted, onDeleted
+        AddHandler FlarenetApplication.Instance.NodeRenamed, onRenamed
         Try
             Dim rv = AddValve(c, "", 1)
             Dim pipe As New Pipe()
@@ -43,6 +45,8 @@ Public Class CaseModelTests
             Assert.Same(pipe, added)
             Assert.Equal("Pipe 1", pipe.Name)
             Assert.True(c.IsDirty)
+            pipe.Name = "Header"
+            Assert.Equal("Pipe 1", oldName)
             Assert.True(c.Connect(rv, pipe))
             c.IsDirty = False
             c.DeleteUnitOperation(pipe)
@@ -52,6 +56,7 @@ Public Class CaseModelTests
         Finally
             RemoveHandler FlarenetApplication.Instance.NodeAdded, onAdded
             RemoveHandler FlarenetApplication.Instance.NodeDeleted, onDeleted
+            RemoveHandler FlarenetApplication.Instance.NodeRenamed, onRenamed
         End Try
     End Sub
 
@@ -66,6 +71,12 @@ Public Class CaseModelTests
         Assert.False(scen.IgnoreZeroFlowSources())
         Assert.True(scen.RestoreZeroFlowSources())
         Assert.False(scen.GetSourceData(idle.UID).Ignored)
+        Dim heard = 0
+        AddHandler c.ScenarioChangedEvent, Sub() heard += 1
+        c.CurrentScenario = c.AddScenario()
+        scen.RaiseScenarioChangedEvent()
+        c.CurrentScenario.RaiseScenarioChangedEvent()
+        Assert.Equal(1, heard)
     End Sub
 
     <Fact>

@@ -51,8 +51,11 @@ Public Class SolverTests
         p2.NominalSize = "0.5"
         p3.Sizable = False
         c.CurrentSolver.CalculationMode = en_CalculationMode.Design
+        Dim updated As New List(Of UnitOperationBase)
+        AddHandler c.NodeUpdated, Sub(s, nodes) updated.AddRange(nodes)
         c.CurrentSolver.RunDesign()
         Assert.NotEqual("0.5", p1.NominalSize)
+        Assert.Contains(p1, updated)
         Assert.Equal("0.5", p2.NominalSize)
         Dim r = c.CurrentSolver.GetResults(c.CurrentScenario)
         Assert.All(r.Pipes, Sub(p) Assert.False(p.BreaksLimits, p.Name))
@@ -67,6 +70,17 @@ Public Class SolverTests
         Assert.NotEqual("1", p1.NominalSize)
         Assert.Equal("10", p2.NominalSize)
         Assert.Equal("12", p3.NominalSize)
+    End Sub
+
+    <Fact>
+    Public Sub SourceToolsAnnounceTheSourcesTheyChange()
+        Dim updated As New List(Of UnitOperationBase)
+        AddHandler c.NodeUpdated, Sub(s, nodes) updated.AddRange(nodes)
+        c.UpdateRatedFlowForAllSourcesAllScenarios(False, True)
+        Assert.Equal({rv1, rv2}, updated)
+        updated.Clear()
+        c.UpdateSrcOutTempForAllSourcesAllScenarios()
+        Assert.Equal({rv1, rv2}, updated)
     End Sub
 
     <Fact>

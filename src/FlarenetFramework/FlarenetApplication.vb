@@ -9,6 +9,7 @@ Namespace FlarenetFramework
         Public Event NodeAdded(sender As Object, node As UnitOperationBase)
         Public Event NodeDeleted(sender As Object, node As UnitOperationBase)
         Public Event NodeUpdated(sender As Object, nodes As List(Of UnitOperationBase))
+        Public Event NodeRenamed(node As UnitOperationBase, oldName As String)
         ''' <summary>Asks the window to show the flowsheet of a new case.</summary>
         Public Event InitialAndShowPFD()
 
@@ -131,6 +132,10 @@ Namespace FlarenetFramework
 
         Private Sub CaseNodeUpdated(sender As Object, nodes As List(Of UnitOperationBase)) Handles _case.NodeUpdated
             RaiseEvent NodeUpdated(sender, nodes)
+        End Sub
+
+        Private Sub CaseNodeRenamed(node As UnitOperationBase, oldName As String) Handles _case.NodeRenamed
+            RaiseEvent NodeRenamed(node, oldName)
         End Sub
     End Class
 

@@ -12,8 +12,11 @@ Namespace FlarenetFramework
         Public Event NodeAdded(sender As Object, node As UnitOperationBase)
         Public Event NodeDeleted(sender As Object, node As UnitOperationBase)
         Public Event NodeUpdated(sender As Object, nodes As List(Of UnitOperationBase))
+        Public Event NodeRenamed(node As UnitOperationBase, oldName As String)
+        ''' <summary>The current scenario's ScenarioChangedEvent, whichever scenario is current.</summary>
+        Public Event ScenarioChangedEvent()
 
-        Private _currentScenario As Scenario
+        Private WithEvents _currentScenario As Scenario
 
         Public Sub New()
             ScenManager = New ScenarioList(Me)
@@ -63,6 +66,10 @@ Namespace FlarenetFramework
                 RaiseEvent CurrentScenarioChanged()
             End Set
         End Property
+
+        Private Sub CurrentScenarioDataChanged() Handles _currentScenario.ScenarioChangedEvent
+            RaiseEvent ScenarioChangedEvent()
+        End Sub
 
         Public Function GetScenarios() As ScenarioList
             Return ScenManager
@@ -127,6 +134,7 @@ Namespace FlarenetFramework
             End If
             UnitOperations.Add(op)
             AddHandler op.PropertyChanged, AddressOf UnitOperationChanged
+            AddHandler op.Renamed, AddressOf UnitOperationRenamed
             ScenManager.SetDirtyStatus(True)
             RaiseEvent NodeAdded(If(sender, Me), op)
         End Sub
@@ -143,6 +151,7 @@ Namespace FlarenetFramework
             op.Inlets.Clear()
             op.Outlets.Clear()
             RemoveHandler op.PropertyChanged, AddressOf UnitOperationChanged
+            RemoveHandler op.Renamed, AddressOf UnitOperationRenamed
             For Each scen In ScenManager
                 scen.RemoveSourceData(op.UID)
             Next
@@ -152,6 +161,10 @@ Namespace FlarenetFramework
 
         Private Sub UnitOperationChanged(sender As Object, e As PropertyChangedEventArgs)
             ScenManager.SetDirtyStatus(True)
+        End Sub
+
+        Private Sub UnitOperationRenamed(node As UnitOperationBase, oldName As String)
+            RaiseEvent NodeRenamed(node, oldName)
         End Sub
 
         ''' <summary>
@@ -174,6 +187,11 @@ Namespace FlarenetFramework
 
         Private Sub NetworkChanged(ParamArray nodes As UnitOperationBase())
             ScenManager.SetDirtyStatus(True)
+            NodesChanged(nodes)
+        End Sub
+
+        ''' <summary>Raises NodeUpdated for operations whose data a tool changed.</summary>
+        Friend Sub NodesChanged(nodes As IEnumerable(Of UnitOperationBase))
             RaiseEvent NodeUpdated(Me, nodes.ToList())
         End Sub
 #End Region
@@ -226,6 +244,7 @@ Namespace FlarenetFramework
                     If setFlowToRated Then d.MassFlow = d.RatedFlow
                 Next
             Next
+            NodesChanged(GetUnitOperations(Of ReliefValve)())
         End Sub
 
         ''' <summary>Every source's outlet temperature: isenthalpic expansion to its allowable back pressure.</summary>
@@ -240,6 +259,7 @@ Namespace FlarenetFramework
                     End If
                 Next
             Next
+            NodesChanged(GetUnitOperations(Of SourceBase)())
         End Sub
 
         ''' <summary>Applies the update dialog's answers for an older case; clears RecalculateNetwork when there is nothing to solve.</summary>

@@ -311,6 +311,7 @@ Namespace FlarenetFramework
                     kv.Key.Schedule = kv.Value.Schedule
                     kv.Key.InternalDiameter = kv.Value.InternalDiameter
                 Next
+                _case.NodesChanged(Sizes.Keys)
             End Sub
         End Class
     End Class

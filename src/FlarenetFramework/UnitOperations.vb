@@ -27,9 +27,13 @@ Namespace FlarenetFramework
                 Return GetV(Of String)()
             End Get
             Set(value As String)
+                Dim oldName = Name
                 SetV(value)
+                If oldName <> value Then RaiseEvent Renamed(Me, oldName)
             End Set
         End Property
+
+        Public Event Renamed(node As UnitOperationBase, oldName As String)
 
         ''' <summary>"ReliefValve" gives "Relief Valve".</summary>
         Public Function GetTypeDisplayName() As String

@@ -64,7 +64,7 @@ Public MustInherit Class ModelGrid
     End Sub
 
     Public Sub ResetDataTable()
-        Table.ItemsSource = Nothing
+        RefreshData()
     End Sub
 
     Private Shared Function MakeColumn(sample As Object, k As String, key As String) As DataGridColumn
