@@ -830,7 +830,7 @@ Partial Public Class PFDScreen
     End Function
     Private Sub OnPFDDragZoom()
         If Form IsNot Nothing Then
-            Form.DragZoomClick()
+            Form.DragZoomClick(Me.MainWindow.btnDragZoom.IsChecked)
             If (Me.PanMode.IsChecked) Then Me.PanMode.IsChecked = False
         End If
     End Sub
@@ -961,7 +961,7 @@ Partial Public Class PFDScreen
                 Case "ZoomOutView"
                     frm.Zooming(True)
                 Case "DragZoomView"
-                    frm.DragZoomClick()
+                    frm.DragZoomClick(Me.ZoomSelectionButton.IsChecked)
                 Case "ZoomAllView"
                     frm.ZoomAllClick()
                 Case "RotateClockwise"
@@ -1249,6 +1249,7 @@ Partial Public Class PFDScreen
                     manageViews.Owner = _Form.ParentWindow
                     manageViews.WindowStartupLocation = WindowStartupLocation.CenterOwner
                     manageViews.ShowDialog()
+                    SwitchViewportBtn.Items.Refresh()
 
 
             End Select

@@ -108,4 +108,54 @@ Public Class PFDTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LabelsShowTheCurrentScenariosResultsWithTheirUnits()
+        Dim c = NewNetwork()
+        c.AddComponent(DataServices.ComponentDataService.Find("Methane"))
+        For Each rv In c.GetUnitOperations(Of ReliefValve)()
+            Feed(c, rv, 2)
+        Next
+        c.CurrentSolver.RunRating()
+        ' The default label type writes the name and then the label's result items.
+        Using f As New PFD.PFDMainForm
+            f.RefreshTextForUnitOperationByLabel(New ObjectModel.ObservableCollection(Of String) From {"Mach", "Upstream Pressure"})
+            Dim l = f.m_PFDManager.AddFlow1.Links.First()
+            Dim r = c.CurrentSolver.GetResults(c.CurrentScenario).Pipes.Single(Function(x) x.Pipe Is l.Tag)
+            Dim up = UnitConverter.ToDisplay(Common.en_UnitType.Pressure, r.UpstreamPressure)
+            Assert.Equal({r.Name, r.Mach.ToString("G5"), up.ToString("G5")}, l.Text.Split(CChar(vbLf)))
+            Assert.Equal(UnitConverter.UnitText(Common.en_UnitType.Pressure), f.GetUnitStringByLabelName("Upstream Pressure"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FreeEndsOfAPipeFromAGridLieOnTheDiagramClearOfTheNodes()
+        Dim c = NewNetwork()
+        Using f As New PFD.PFDMainForm
+            Dim loose As New Pipe, tip As New FlareTip, tipPipe As New Pipe
+            For Each op In New UnitOperationBase() {loose, tip, tipPipe}
+                c.AddUnitOperation(op)
+            Next
+            Assert.True(c.Connect(tipPipe, tip))
+            f.DrawUnitOperation(loose, True)
+            f.DrawUnitOperation(tip, True)
+            Dim ends = f.m_PFDManager.AddFlow1.Nodes.Where(Function(n) n.Tag IsNot Nothing AndAlso TypeOf n.Tag IsNot UnitOperationBase).ToList()
+            Assert.Equal(3, ends.Count)
+            For Each e In ends
+                Assert.True(e.Location.X >= 0 AndAlso e.Location.Y >= 0, e.Location.ToString())
+                Assert.DoesNotContain(OpNodes(f), Function(n) n.Rect.IntersectsWith(e.Rect))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DragZoomUncheckedGoesBackToSelection()
+        NewNetwork()
+        Using f As New PFD.PFDMainForm
+            f.DragZoomClick(True)
+            Assert.Equal(MouseAction.Zoom, f.m_PFDManager.AddFlow1.MouseAction)
+            f.DragZoomClick(False)
+            Assert.Equal(MouseAction.Select, f.m_PFDManager.AddFlow1.MouseAction)
+        End Using
+    End Sub
+
 End Class

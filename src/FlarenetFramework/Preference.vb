@@ -144,6 +144,7 @@ Namespace FlarenetFramework
             ZoomFactor = zoom
             ScrollPosition = New Point(scrollX, scrollY)
             DisplayCustomLabel = customLabel
+            DisplayLabel = en_DisplayLabelType.NameAndResults
         End Sub
 
         Public Property Name As String

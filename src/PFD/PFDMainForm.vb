@@ -171,7 +171,7 @@ Public Class PFDMainForm
         Dim ops = If(inlet, p.Inlets, p.Outlets)
         If ops.Count > 0 Then Return AddNode(ops(0))
         Dim e As New PipeEnd(p, inlet)
-        Dim def = If(other Is Nothing, New PointF(40, 40), New PointF(If(inlet, other.Rect.X - 80, other.Rect.Right + 80), other.Rect.Y + other.Rect.Height / 2 - 4))
+        Dim def = If(other Is Nothing, New PointF(Flow.GetDiagramSize().Width + 80, 40), New PointF(If(inlet, Math.Max(0, other.Rect.X - 80), other.Rect.Right + 80), other.Rect.Y + other.Rect.Height / 2 - 4))
         Dim at = PosOf(KeyOf(e), def)
         Dim d As New Node(at.X, at.Y, 8, 8) With {.Tag = e, .FillColor = Color.Black}
         Flow.Nodes.Add(d)
@@ -253,7 +253,7 @@ Public Class PFDMainForm
         Return String.Join(vbLf, lines)
     End Function
 
-    ''' <summary>The value of the property a label names, of the operation or of its data in the current scenario, in display units.</summary>
+    ''' <summary>The value of the property a label names, of the operation, of its data or of its run results in the current scenario, in display units.</summary>
     Private Function LabelValue(op As UnitOperationBase, label As String) As String
         Dim name = label.Replace(" ", "")
         Dim data As Object = If(TypeOf op Is SourceBase AndAlso Cs()?.CurrentScenario IsNot Nothing, _case.CurrentScenario.GetSourceData(op.UID), Nothing)
@@ -264,14 +264,16 @@ Public Class PFDMainForm
             If TypeOf v Is Double Then Return UnitConverter.ToDisplay(UnitConverter.UnitTypeOf(o.GetType(), name), CDbl(v)).ToString("G5")
             Return Convert.ToString(v)
         Next
-        Return Nothing
+        Dim ref As New VariableReference With {.ObjectUID = op.UID, .PropertyName = name}
+        Dim r = ref.Value(If(Cs()?.CurrentScenario Is Nothing, Nothing, _case.CurrentSolver.GetResults(_case.CurrentScenario)))
+        Return If(Double.IsNaN(r), Nothing, UnitConverter.ToDisplay(ref.UnitType, r).ToString("G5"))
     End Function
 
     Public Function GetUnitStringByLabelName(labelName As String) As String
         Dim name = labelName.Replace(" ", "")
         Return UnitConverter.UnitText(GetType(UnitOperationBase).Assembly.GetTypes().
             Where(Function(t) t.IsSubclassOf(GetType(UnitOperationBase)) OrElse t Is GetType(SourceData)).
-            Select(Function(t) UnitConverter.UnitTypeOf(t, name)).FirstOrDefault(Function(q) q <> Common.en_UnitType.None))
+            Select(Function(t) UnitConverter.UnitTypeOf(t, name)).Concat({New VariableReference With {.PropertyName = name}.UnitType}).FirstOrDefault(Function(q) q <> Common.en_UnitType.None))
     End Function
 
     Public Function GetTextLabelWithUnit(labelName As String) As String
@@ -540,9 +542,9 @@ Public Class PFDMainForm
         If wasPan <> (action = MouseAction.Pan) Then RaiseEvent PanModeChanged(Not wasPan)
     End Sub
 
-    ''' <summary>Rubber-band zoom for the next drag.</summary>
-    Public Sub DragZoomClick()
-        SetMode(MouseAction.Zoom)
+    ''' <summary>Checked: rubber-band zoom for the next drag; unchecked: back to selection.</summary>
+    Public Sub DragZoomClick(dragZoom As Boolean?)
+        SetMode(If(dragZoom.GetValueOrDefault(), MouseAction.Zoom, MouseAction.Select))
     End Sub
 
     Public Sub PanModeClick(panMode As Boolean?)

@@ -106,10 +106,11 @@ Namespace Lassalle.Flow
         Friend MustOverride Function HitTest(pt As PointF, tolerance As Single) As Boolean
         Friend MustOverride Sub Draw(g As Graphics, showSelection As Boolean)
 
+        ' Centred in a rectangle wider than the measured one: text drawn at a zoom is wider than measured and would wrap out of sight.
         Protected Sub DrawText(g As Graphics, r As RectangleF, vertical As StringAlignment)
             If _text = "" Then Return
             Using b As New SolidBrush(_textColor), f As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = vertical}
-                g.DrawString(_text, Font, b, r, f)
+                g.DrawString(_text, Font, b, RectangleF.Inflate(r, r.Width, 0), f)
             End Using
         End Sub
     End Class
@@ -214,7 +215,7 @@ Namespace Lassalle.Flow
         ' A node with an image carries its text below the image; one without, inside its rectangle.
         Private Function TextRect() As RectangleF
             If _image Is Nothing Then Return _rect
-            Dim sz = Measurer.MeasureString(Text, Font, CInt(Math.Max(1, _rect.Width * 3)))
+            Dim sz = Measurer.MeasureString(Text, Font)
             Return New RectangleF(_rect.X + (_rect.Width - sz.Width) / 2, _rect.Bottom + 2, sz.Width, sz.Height)
         End Function
 
