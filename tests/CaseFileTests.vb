@@ -46,6 +46,9 @@ Public Class CaseFileTests
         c.PFDLayout = "PSV-1 10 20" & vbLf & "Tip 300 20"
         c.DataLoggers.Add(New DataLoggerObject With {.Name = "Logger 1"})
         c.CurrentSolver.CalculationMode = en_CalculationMode.Design
+        Dim ig = c.CurrentSolver.Dynamic.Integrator
+        ig.StepSize.Value = 0.5 : ig.DisplayInterval.Value = 5 : ig.EndTime.Value = 600 : ig.CurrentTime.Value = 42
+        c.CurrentSolver.Dynamic.RealTimeFactor = 0
         c.Preferences.Units = en_Units.British
         Return c
     End Function
@@ -72,6 +75,8 @@ Public Class CaseFileTests
             Assert.Equal(c.WorkspaceXaml, loaded.WorkspaceXaml)
             Assert.Equal(c.PFDLayout, loaded.PFDLayout)
             Assert.Equal("Logger 1", loaded.DataLoggers.Single().Name)
+            Dim dyn = loaded.CurrentSolver.Dynamic
+            Assert.Equal({0.5, 5, 600, 0, 0}, {dyn.Integrator.StepSize.Value, dyn.Integrator.DisplayInterval.Value, dyn.Integrator.EndTime.Value, dyn.RealTimeFactor, dyn.Integrator.CurrentTime.Value})
             loaded.Preferences.FileCompression = en_FileCompression.False
             App.SaveToFile(again)
             Assert.Equal(File.ReadAllText(reference), File.ReadAllText(again))

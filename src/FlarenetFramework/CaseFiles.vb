@@ -216,11 +216,12 @@ Namespace FlarenetFramework
 
 #Region "Case and element tree"
         Private Shared Function ToXml(c As FlarenetCase) As XElement
-            Dim sources = c.GetUnitOperations(Of SourceBase)()
+            Dim sources = c.GetUnitOperations(Of SourceBase)(), ig = c.CurrentSolver.Dynamic.Integrator
             Return New XElement(RootName,
                 CaseFields.Select(Function(n) GetType(FlarenetCase).GetProperty(n)).Where(Function(p) p?.GetValue(c) IsNot Nothing).
                     Select(Function(p) New XAttribute(p.Name, ToText(p.GetValue(c)))),
-                New XElement("Solver", New XAttribute("CalculationMode", c.CurrentSolver.CalculationMode), New XAttribute("SolverEngine", c.CurrentSolver.SolverEngine)),
+                New XElement("Solver", New XAttribute("CalculationMode", c.CurrentSolver.CalculationMode), New XAttribute("SolverEngine", c.CurrentSolver.SolverEngine),
+                    New XAttribute("StepSize", ig.StepSize.Value), New XAttribute("DisplayInterval", ig.DisplayInterval.Value), New XAttribute("EndTime", ig.EndTime.Value), New XAttribute("RealTimeFactor", c.CurrentSolver.Dynamic.RealTimeFactor)),
                 ObjXml("Preferences", c.Preferences),
                 ListXml("Components", c.Components), ListXml("PipeSizes", c.PipeSizes), ListXml("DataLoggers", c.DataLoggers),
                 New XElement("UnitOperations", c.UnitOperations.Select(Function(u) ObjXml(u.GetType().Name, u,
@@ -240,6 +241,11 @@ Namespace FlarenetFramework
             Dim solver = root.Element("Solver")
             c.CurrentSolver.CalculationMode = CType([Enum].Parse(GetType(en_CalculationMode), solver.@CalculationMode), en_CalculationMode)
             c.CurrentSolver.SolverEngine = CType([Enum].Parse(GetType(en_SolverOption), solver.@SolverEngine), en_SolverOption)
+            Dim dyn = c.CurrentSolver.Dynamic, ig = dyn.Integrator
+            ig.StepSize.Value = If(CType(solver.Attribute("StepSize"), Double?), ig.StepSize.Value)
+            ig.DisplayInterval.Value = If(CType(solver.Attribute("DisplayInterval"), Double?), ig.DisplayInterval.Value)
+            ig.EndTime.Value = If(CType(solver.Attribute("EndTime"), Double?), ig.EndTime.Value)
+            dyn.RealTimeFactor = If(CType(solver.Attribute("RealTimeFactor"), Double?), dyn.RealTimeFactor)
             ReadInto(c.Preferences, root.Element("Preferences"))
             FillList(c.Components, root.Element("Components"))
             FillList(c.PipeSizes, root.Element("PipeSizes"))
