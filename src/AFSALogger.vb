@@ -10,13 +10,13 @@ Imports Microsoft.Practices.Composite.Logging
 Public Class AFSALogger
 	Implements ILoggerFacade
 
-	Private Const _lowPrecisionLogFormat As String = "hh:mm:ss"
-	Private Const _highPrecisionLogFormat As String = "hh:mm:ss:ffffff"
+	Private Const _lowPrecisionLogFormat As String = "HH:mm:ss"
+	Private Const _highPrecisionLogFormat As String = "HH:mm:ss:ffffff"
 	''' <summary>
 	''' The file name is the folder name followed by the creation time down to milliseconds, so each
 	''' logger instance starts its own file.
 	''' </summary>
-	Private Const _logFileNameFormat As String = "{0} {1:yyyyMMdd.hhmmss.fff}.log"
+	Private Const _logFileNameFormat As String = "{0} {1:yyyyMMdd.HHmmss.fff}.log"
 
 	Private _filePath As String
 	Private _categories As New HashSet(Of Category)

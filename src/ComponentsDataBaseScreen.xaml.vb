@@ -61,7 +61,7 @@ Partial Public Class ComponentsDataBaseScreen
         End Set
     End Property
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If Me.GetIsPresented() Then
             Form.RefreshData()
         End If

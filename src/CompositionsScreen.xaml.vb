@@ -135,18 +135,18 @@ Public Class CompositionsScreen
             Form.RefreshData()
         End If
     End Sub
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If ScreenContentControlExtension.GetIsPresented(Me) Then
             Form.RefreshData()
         End If
     End Sub
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If ScreenContentControlExtension.GetIsPresented(Me) Then
             Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' The refresh is queued at ApplicationIdle on this control's dispatcher. It runs on the UI
         ' thread whatever thread publishes the event, and it waits until pending UI work is done.
         Dispatcher.BeginInvoke(CType(AddressOf RefreshData, Action), System.Windows.Threading.DispatcherPriority.ApplicationIdle)

@@ -29,10 +29,6 @@ Partial Public Class DynamicSourcesScreen
         _Form = New WpfDialogs.DynamicSource
         Me.Content = _Form
         ShellHelpers.BindScaleTransformToZoom(Me)
-        ' Grid events are wired here rather than in RegisterEvents, so they are in place
-        ' before Unity injects the aggregator.
-        AddHandler _Form.GridDoubleClick, AddressOf OnGridDoubleClick
-        AddHandler _Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
         Me.Header = FnetResources.Resources.Caption_Sources
     End Sub
 
@@ -72,20 +68,23 @@ Partial Public Class DynamicSourcesScreen
 
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Unsubscribe(Sub(a) OnSourceUOIgnoredChanged())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a) OnUpdateDynamicDataEvent())
-        aggregator.GetEvent(Of DeleteDynamicDataEvent).Unsubscribe(Sub(a) ResetClick())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Unsubscribe(AddressOf OnSourceUOIgnoredChanged)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
+        aggregator.GetEvent(Of DeleteDynamicDataEvent).Unsubscribe(AddressOf ResetClick)
         RemoveHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
         RemoveHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     End Sub
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Subscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Subscribe(Sub(a) OnSourceUOIgnoredChanged())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a) OnUpdateDynamicDataEvent())
-        aggregator.GetEvent(Of DeleteDynamicDataEvent).Subscribe(Sub(a) ResetClick())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Subscribe(AddressOf OnSourceUOIgnoredChanged)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
+        aggregator.GetEvent(Of DeleteDynamicDataEvent).Subscribe(AddressOf ResetClick)
+        ' Grid events come and go with the aggregator, as UnregisterEvents removes them.
+        AddHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
+        AddHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     End Sub
 
     Private _shellWindow As IShellMainWindow
@@ -114,7 +113,7 @@ Partial Public Class DynamicSourcesScreen
         End If
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If (Me.GetIsPresented()) Then
             Form.RefreshData()
         End If
@@ -147,13 +146,13 @@ Partial Public Class DynamicSourcesScreen
         End If
     End Sub
 
-    Private Sub OnSourceUOIgnoredChanged()
+    Private Sub OnSourceUOIgnoredChanged(args As SourceUOIgnoredChangedEventArgs)
         If (Me.GetIsPresented()) Then
             Form.RefreshData()
         End If
     End Sub
 
-    Private Sub OnUpdateDynamicDataEvent()
+    Private Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' The refresh runs on this screen's UI thread whatever thread published the event. It
         ' waits for idle priority, so pending input and layout finish first. Each published
         ' event queues its own refresh.
@@ -171,7 +170,7 @@ Partial Public Class DynamicSourcesScreen
     ''' This reloads the table even when the screen is not presented, unlike every refresh
     ''' handler here.
     ''' </summary>
-    Private Sub ResetClick()
+    Private Sub ResetClick(args As EventArgs)
         Form.ResetDataTable()
     End Sub
 End Class

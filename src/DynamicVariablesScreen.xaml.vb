@@ -75,8 +75,8 @@ Partial Public Class DynamicVariablesScreen
     Private Sub UnregisterEvents(ByVal aggregator As IEventAggregator)
 
         aggregator.GetEvent(Of UpdateMessagesEvent).Unsubscribe(AddressOf OnUpdateMessages)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub(a) OnCalcOptionsEditedEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
 
     End Sub
     ''' <summary>
@@ -85,8 +85,8 @@ Partial Public Class DynamicVariablesScreen
     ''' </summary>
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of UpdateMessagesEvent).Subscribe(AddressOf OnUpdateMessages)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub(a) OnCalcOptionsEditedEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
     End Sub
 
     Private Sub OnUpdateMessages(ByVal args As UpdateMessagesEventArgs)
@@ -101,13 +101,13 @@ Partial Public Class DynamicVariablesScreen
         End If
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If (Me.GetIsPresented()) Then
             Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If (Me.GetIsPresented()) Then
             Form.RefreshData()
         End If

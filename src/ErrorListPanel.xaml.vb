@@ -84,24 +84,27 @@ Public Class ErrorListPanel
       Dim iMessage As Integer = 0
 
       Dim errorMessageList As List(Of ErrorMessage) = New List(Of ErrorMessage)
-      ' Compatibility messages are always counted as warnings, whatever their type.
-      For Each msg As ErrorMessage In Instance.CurrentCase.ErrorMessageManager.CompatibilityErrorMessages
-         errorMessageList.Add(msg)
-         iWarning += 1
-      Next
+      ' With no case open there is nothing to count, and the counts show 0.
+      If Instance IsNot Nothing AndAlso Instance.CurrentCase IsNot Nothing AndAlso Instance.CurrentCase.ErrorMessageManager IsNot Nothing Then
+         ' Compatibility messages are always counted as warnings, whatever their type.
+         For Each msg As ErrorMessage In Instance.CurrentCase.ErrorMessageManager.CompatibilityErrorMessages
+            errorMessageList.Add(msg)
+            iWarning += 1
+         Next
 
-      For Each msg As ErrorMessage In Instance.CurrentCase.ErrorMessageManager.ErrorMessages
-         ' Messages of any other type are still listed but not counted.
-         Select Case msg.ErrorType
-            Case en_ErrorType.MsgError
-               iError += 1
-            Case en_ErrorType.MsgNote
-               iMessage += 1
-            Case en_ErrorType.MsgWarning
-               iWarning += 1
-         End Select
-         errorMessageList.Add(msg)
-      Next
+         For Each msg As ErrorMessage In Instance.CurrentCase.ErrorMessageManager.ErrorMessages
+            ' Messages of any other type are still listed but not counted.
+            Select Case msg.ErrorType
+               Case en_ErrorType.MsgError
+                  iError += 1
+               Case en_ErrorType.MsgNote
+                  iMessage += 1
+               Case en_ErrorType.MsgWarning
+                  iWarning += 1
+            End Select
+            errorMessageList.Add(msg)
+         Next
+      End If
 
       ' The counts and list are built here, and only the control update is queued on the
       ' panel's Dispatcher.

@@ -316,11 +316,11 @@ Partial Public Class FlarenetMainWindow
                 Case FileFormatOption.Compressed
                     dlg.FilterIndex = 1
                 Case FileFormatOption.Binary
-                    dlg.FilterIndex = 2
+                    dlg.FilterIndex = 1
                 Case FileFormatOption.XMLZ
-                    dlg.FilterIndex = 3
+                    dlg.FilterIndex = 2
                 Case FileFormatOption.BinaryZ
-                    dlg.FilterIndex = 4
+                    dlg.FilterIndex = 3
             End Select
 
             dlg.InitialDirectory = System.IO.Path.GetDirectoryName(defaultFilePath)

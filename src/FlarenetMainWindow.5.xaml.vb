@@ -47,7 +47,6 @@ Partial Public Class FlarenetMainWindow
         Me.btnModelCheck.IsEnabled = status
         Me.ComboBoxToolCalculationMode.IsEnabled = status And btnToggleDynamic.IsChecked.Value = False
         Me.ComboBoxToolScenarios.IsEnabled = status
-        Me.ComboBoxToolCalculationMode.IsEnabled = status
         Me.menuImportSources.IsEnabled = status
         Me.btnImportSetup.IsEnabled = status
         Me.btnExportSetup.IsEnabled = status
@@ -464,16 +463,39 @@ Partial Public Class FlarenetMainWindow
         Try
             ' Version compare is enabled only if the COM class with this CLSID can be created and
             ' exposes a Start method. Any failure, including an unregistered class, leaves it
-            ' disabled.
+            ' disabled. The instance is made only to ask, and is released at once.
             Dim ogranizedType As Type = Type.GetTypeFromCLSID(New Guid("78503812-4570-42E6-98EF-CF72CF793EBB"))
             If (ogranizedType IsNot Nothing) Then
                 Dim o As Object = Activator.CreateInstance(ogranizedType)
-                Return Not (ogranizedType.GetMethod("Start") Is Nothing)
+                Try
+                    Return HasComMethod(o, "Start")
+                Finally
+                    Runtime.InteropServices.Marshal.ReleaseComObject(o)
+                End Try
             End If
         Catch ex As Exception
             'ignore
         End Try
         Return False
     End Function
+
+    ''' <summary>
+    ''' Whether a COM object has a member of this name. Reflection on a COM class's type finds none, so the object's
+    ''' IDispatch is asked.
+    ''' </summary>
+    Private Shared Function HasComMethod(comObject As Object, name As String) As Boolean
+        Dim dispIds(0) As Integer
+        Return DirectCast(comObject, IDispatch).GetIDsOfNames(Guid.Empty, {name}, 1, 0, dispIds) = 0
+    End Function
+
+    <Runtime.InteropServices.ComImport, Runtime.InteropServices.Guid("00020400-0000-0000-C000-000000000046"),
+        Runtime.InteropServices.InterfaceType(Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)>
+    Private Interface IDispatch
+        Sub GetTypeInfoCount(ByRef count As Integer)
+        Sub GetTypeInfo(index As Integer, lcid As Integer, ByRef typeInfo As IntPtr)
+        <Runtime.InteropServices.PreserveSig>
+        Function GetIDsOfNames(ByRef iid As Guid, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPArray, ArraySubType:=Runtime.InteropServices.UnmanagedType.LPWStr)> names As String(),
+                               count As Integer, lcid As Integer, <Runtime.InteropServices.Out> dispIds As Integer()) As Integer
+    End Interface
 
 End Class

@@ -322,12 +322,11 @@ Partial Public Class FlarenetMainWindow
 
                 If lType IsNot Nothing Then
                     Dim myObject As Object = Activator.CreateInstance(lType)
-                    Dim MyMethodInfo As MethodInfo = lType.GetMethod("StartGivenPath")
                     Dim name As String = FlarenetApplication.Instance.GetCaseName
 
 
-                    If MyMethodInfo IsNot Nothing Then
-                        MyMethodInfo.Invoke(myObject, New Object() {"AFSA", name})
+                    If HasComMethod(myObject, "StartGivenPath") Then
+                        lType.InvokeMember("StartGivenPath", BindingFlags.InvokeMethod, Nothing, myObject, New Object() {"AFSA", name})
                     End If
 
                 End If

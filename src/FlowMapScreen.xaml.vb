@@ -95,7 +95,8 @@ Partial Public Class FlowMapScreen
     Private Sub UnregisterEvents(ByVal aggregator As Microsoft.Practices.Composite.Events.IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub() OnCalcOptionsEditedEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Unsubscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
 
@@ -104,8 +105,8 @@ Partial Public Class FlowMapScreen
     Private Sub RegisterEvents(ByVal aggregator As Microsoft.Practices.Composite.Events.IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Subscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub() OnCalcOptionsEditedEvent())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub() OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Subscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
@@ -132,13 +133,13 @@ Partial Public Class FlowMapScreen
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         ' Update the graph on the screen
         If AspenTech.Visualisation.CommonShell.ScreenContentControlExtension.GetIsPresented(Me) Then
             Me._viewmodel.RefreshData()
         End If
     End Sub
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
     End Sub
 #End Region
 

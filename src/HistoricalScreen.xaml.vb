@@ -94,7 +94,7 @@ Public Class HistoricalScreen
 
    End Sub
 
-   Public Sub OnUpdateDynamicDataEvent()
+   Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
       ' The refresh is queued at the priority taken from the preferences.
       Dispatcher.BeginInvoke(New Action(AddressOf RefreshData), FlarenetApplication.Instance.GetPreferences.Priority)
    End Sub
@@ -111,7 +111,7 @@ Public Class HistoricalScreen
    ''' <summary>
    ''' Unlike the refresh, this runs directly rather than through the Dispatcher.
    ''' </summary>
-   Private Sub DeleteDynamicData()
+   Private Sub DeleteDynamicData(args As EventArgs)
       If ScreenContentControlExtension.GetIsPresented(Me) Then
          Me.Form.DeleteData()
       End If

@@ -71,20 +71,20 @@ Partial Public Class KODrumsScreen
 
     Private Sub UnregisterEvents(aggregator As IEventAggregator)
         aggregator.GetEvent(Of UpdateMessagesEvent).Unsubscribe(AddressOf OnUpdateMessages)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub(a) OnCalcOptionsEditedEvent())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
 
     Private Sub RegisterEvents(aggregator As IEventAggregator)
         aggregator.GetEvent(Of UpdateMessagesEvent).Subscribe(AddressOf OnUpdateMessages)
 
-        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a) OnPreferenceUpdatedEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
 
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub(a) OnCalcOptionsEditedEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
 
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
     End Sub
 
@@ -107,13 +107,13 @@ Partial Public Class KODrumsScreen
     ''' Unlike the message and dynamic-data handlers, this one calls the form directly on the
     ''' publishing thread.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If Me.GetIsPresented Then
             Me.Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If Me.GetIsPresented Then
             Me.Form.RefreshData()
         End If
@@ -123,7 +123,7 @@ Partial Public Class KODrumsScreen
         RefreshData()
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' ApplicationIdle waits until higher-priority dispatcher work is done. Each update queues
         ' its own refresh.
         Me.Dispatcher.BeginInvoke(New Action(AddressOf Me.RefreshData), DispatcherPriority.ApplicationIdle)

@@ -72,19 +72,19 @@ Partial Public Class MessagesScreen
 
     Private Sub UnregisterEvents(aggregator As IEventAggregator)
         aggregator.GetEvent(Of UpdateMessagesEvent).Unsubscribe(AddressOf OnUpdateMessages)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(Sub(a) OnCalcOptionsEditedEvent())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
     End Sub
 
     Private Sub RegisterEvents(aggregator As IEventAggregator)
         aggregator.GetEvent(Of UpdateMessagesEvent).Subscribe(AddressOf OnUpdateMessages)
 
-        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a) OnPreferenceUpdatedEvent())
+        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
 
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(Sub(a) OnCalcOptionsEditedEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
 
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a) OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
     End Sub
 
 
@@ -109,19 +109,19 @@ Partial Public Class MessagesScreen
     ''' <summary>
     ''' Refreshes synchronously on the publishing thread, with no dispatcher hop.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If Me.GetIsPresented Then
             Me.Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If Me.GetIsPresented Then
             Me.Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' Queued at ApplicationIdle so input and rendering go first. Every event queues a separate
         ' refresh.
         Me.Dispatcher.BeginInvoke(New Action(AddressOf Me.RefreshData), DispatcherPriority.ApplicationIdle)

@@ -26,14 +26,13 @@ Partial Public Class NodesScreen : Inherits ScreenContentControl
 
   ''' <summary>
   ''' Hosts a WpfDialogs.Nodes form as the content and forwards its grid double-click and grid
-  ''' edits. The grid double-click handler added here is removed again by UnregisterEvents.
+  ''' edits. The grid double-click handler is added by RegisterEvents and removed by UnregisterEvents.
   ''' </summary>
   Public Sub New()
     InitializeComponent()
     _Form = New WpfDialogs.Nodes
     Content = _Form
     ShellHelpers.BindScaleTransformToZoom(Me)
-    AddHandler _Form.GridDoubleClick, AddressOf OnGridDoubleClick
     AddHandler _Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     Header = FnetResources.Resources.Caption_Nodes
   End Sub
@@ -135,6 +134,7 @@ Partial Public Class NodesScreen : Inherits ScreenContentControl
     aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Subscribe(AddressOf OnNodeUpdatedFromEditorEvent)
     aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
     aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChanged)
+    AddHandler _Form.GridDoubleClick, AddressOf OnGridDoubleClick
   End Sub
 
 
@@ -151,7 +151,7 @@ Partial Public Class NodesScreen : Inherits ScreenContentControl
     End If
   End Sub
 
-  Public Sub OnPreferenceUpdatedEvent()
+  Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
     ' Only a presented screen reloads, so hidden screens do no work on each preference edit.
     If GetIsPresented() Then
       Form.RefreshData()

@@ -66,9 +66,9 @@ Partial Public Class PFDScreen
                 AddHandler MainWindow.PFDDragZoom, AddressOf OnPFDDragZoom
                 AddHandler MainWindow.PFDZoomIn, AddressOf OnPFDZoomIn
                 AddHandler MainWindow.PFDZoomOut, AddressOf OnPFDZoomOut
-                ' PreviewKeyUp on the whole window fires for key-ups anywhere in it, including
-                ' text boxes. For example, Home in another field also runs zoom-all. Handled is
-                ' not set, so the key still reaches the focused control.
+                ' PreviewKeyUp on the whole window fires for key-ups anywhere in it; MainWindow_KeyUP
+                ' skips those typed in a text box. Handled is not set, so the key still reaches the
+                ' focused control.
                 AddHandler MainWindow.PreviewKeyUp, AddressOf MainWindow_KeyUP
             End If
 
@@ -253,16 +253,15 @@ Partial Public Class PFDScreen
             Me.contentName3.Content = _Form.GetTextLabelWithUnit(list(2))
         End If
 
+        ' The print-preview strings are rebuilt from the list, and an empty list leaves them empty.
+        ' Example: names A, B and C give "A/B/C", and their units are joined as "uA:uB:uC".
+        LabeTextForPrintPreview = String.Empty
+        UnitStrForPrintPreview = String.Empty
         If list.Count = 0 Then
             Me.legendBorder.Visibility = Visibility.Collapsed
         Else
             Me.legendBorder.Visibility = Visibility.Visible
 
-            ' The print-preview strings are rebuilt only for a non-empty list. An empty list
-            ' leaves the last non-empty result in place. Example: names A, B and C give "A/B/C",
-            ' and their units are joined as "uA:uB:uC".
-            LabeTextForPrintPreview = String.Empty
-            UnitStrForPrintPreview = String.Empty
             Me.legendBorder.Visibility = Visibility.Visible
             For Each labelName As String In list
 
@@ -345,6 +344,13 @@ Partial Public Class PFDScreen
         If Me._eventAggregator IsNot Nothing Then
             UnregisterEvents(Me._eventAggregator)
         End If
+        If MainWindow IsNot Nothing Then
+            RemoveHandler MainWindow.PFDZoomAll, AddressOf OnPFDZoomAll
+            RemoveHandler MainWindow.PFDDragZoom, AddressOf OnPFDDragZoom
+            RemoveHandler MainWindow.PFDZoomIn, AddressOf OnPFDZoomIn
+            RemoveHandler MainWindow.PFDZoomOut, AddressOf OnPFDZoomOut
+            RemoveHandler MainWindow.PreviewKeyUp, AddressOf MainWindow_KeyUP
+        End If
     End Sub
 
     Private Sub ModelPaletteChecked(sender As Object, e As RoutedEventArgs)
@@ -414,6 +420,7 @@ Partial Public Class PFDScreen
         aggregator.GetEvent(Of PFDPaletteButtonMouseDownEvent).Unsubscribe(AddressOf Me.OnPFDPaletteButtonMouseDownEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf Me.OnCurrentScenarioChangeEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf Me.OnUpdateDynamicDataEvent)
+        aggregator.GetEvent(Of DisablePFDButtonEvent).Unsubscribe(AddressOf Me.DisablePFDButton)
     End Sub
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of PFDRefreshUnitOperationTextEvent).Subscribe(AddressOf Me.OnPFDRefreshUnitOperationText)
@@ -427,7 +434,7 @@ Partial Public Class PFDScreen
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf Me.OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of DisablePFDButtonEvent).Subscribe(AddressOf Me.DisablePFDButton)
     End Sub
-    Private Sub DisablePFDButton()
+    Private Sub DisablePFDButton(args As EventArgs)
         Me.btnRun.IsEnabled = False
         Me.btnStop.IsEnabled = True
     End Sub
@@ -499,7 +506,7 @@ Partial Public Class PFDScreen
 
         End If
     End Sub
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
 
         ' Prism runs this on the publisher's thread, so the refresh is queued to this control's
         ' dispatcher. ApplicationIdle defers it until pending input and rendering are done, and
@@ -711,10 +718,11 @@ Partial Public Class PFDScreen
                 ' The step is diagram pixels per scroll unit. Example: a diagram 2000 wide at zoom
                 ' 1 in an 800-wide control with HorizontalScroll.Maximum 1400 gives (2000 - 800) /
                 ' (1400 - 800) = 2. A left node at X 1000 then maps to scroll 500, and the 10-unit
-                ' margin makes it 490.
-                Dim scrollBarStepX As Double = differenceX / horizontalMaximumMinusWidth
+                ' margin makes it 490. With no scroll range the step stays 1, one pixel a unit.
+                Dim scrollBarStepX As Double = 1
+                If horizontalMaximumMinusWidth <> 0 Then scrollBarStepX = differenceX / horizontalMaximumMinusWidth
 
-                Dim scrollBarStepY As Double = 0
+                Dim scrollBarStepY As Double = 1
                 If verticalMaximumMinusHeight <> 0 Then
                     scrollBarStepY = differenceY / verticalMaximumMinusHeight
 
@@ -748,7 +756,7 @@ Partial Public Class PFDScreen
                 'this is the move value that make the node at the center
                 nodeOffsetX = CInt(currentAddFlow.Width / 2 - ((mostLeftNode.Location.X + mostLeftNode.Rect.Width - topestNode.Location.X) * zoomFactor / 2 + topestNode.Location.X * zoomFactor - nodeOffsetX))
 
-                nodeOffsetY = CInt(currentAddFlow.Height / 2 - ((mostLowerNode.Location.Y + mostLowerNode.Rect.Width - rightestNode.Location.Y) * zoomFactor / 2 + (rightestNode.Location.Y) * zoomFactor - nodeOffsetY))
+                nodeOffsetY = CInt(currentAddFlow.Height / 2 - ((mostLowerNode.Location.Y + mostLowerNode.Rect.Height - rightestNode.Location.Y) * zoomFactor / 2 + (rightestNode.Location.Y) * zoomFactor - nodeOffsetY))
                 ' Offsets are in pixels, so dividing by the step turns them into scroll units.
                 ' Continuing the example: scroll 490 is 980 px. If the selection spans X 1000 to
                 ' 1200, its centre sits 120 px from the left edge, so it must move 400 - 120 = 280
@@ -1364,6 +1372,7 @@ Partial Public Class PFDScreen
 #Region "TempFunctions"
 
     Private Sub MainWindow_KeyUP(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs)
+        If TypeOf e.OriginalSource Is System.Windows.Controls.Primitives.TextBoxBase Then Return
         ' Arrow keys pan by 10% of the control size. In a 900 x 500 control that is 90 px
         ' horizontally and 50 px vertically.
         Dim deltaX As Integer = CInt(Form.m_PFDManager.AddFlow1.Width * 0.1)

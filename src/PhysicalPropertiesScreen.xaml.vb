@@ -133,6 +133,7 @@ Partial Public Class PhysicalPropertiesScreen
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
         aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Unsubscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent).Unsubscribe(AddressOf OnSolveMethodEnd)
@@ -144,7 +145,6 @@ Partial Public Class PhysicalPropertiesScreen
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnCurrentScenarioChangedEvent)
         aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
         aggregator.GetEvent(Of CalcOptionsEditedEvent).Subscribe(AddressOf OnCalcOptionsEditedEvent)
-        aggregator.GetEvent(Of CalcOptionsEditedEvent).Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent).Subscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent).Subscribe(AddressOf OnSolveMethodEnd)
@@ -171,14 +171,14 @@ Partial Public Class PhysicalPropertiesScreen
         End If
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
 
         If Me.GetIsPresented() Then
             Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
 
         If Me.GetIsPresented() Then
             Form.RefreshData()
@@ -190,7 +190,7 @@ Partial Public Class PhysicalPropertiesScreen
     ''' priority and runs after pending input and rendering. Each event queues its own refresh, and
     ''' the presented check happens when the queued call runs, not when it is posted.
     ''' </summary>
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
 
         'Ensure it gets called from UI thread to avoid 'calling thread cannot access due to different threads' error
         Me.Dispatcher.BeginInvoke(New Action(AddressOf RefreshData), System.Windows.Threading.DispatcherPriority.ApplicationIdle)

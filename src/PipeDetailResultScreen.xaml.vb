@@ -170,14 +170,14 @@ Partial Public Class PipeDetailResultScreen
         End If
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If ScreenContentControlExtension.GetIsPresented(Me) Then
             FormTabular.RefreshData()
             FormPlot.RefreshData()
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
 
         If ScreenContentControlExtension.GetIsPresented(Me) Then
             FormTabular.RefreshData()
@@ -195,7 +195,7 @@ Partial Public Class PipeDetailResultScreen
         btExcel.IsEnabled = result
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' The refresh is queued on this control's dispatcher at ApplicationIdle. It therefore runs
         ' on the UI thread whatever thread raised the event, and only after pending
         ' higher-priority work.
@@ -239,11 +239,10 @@ Partial Public Class PipeDetailResultScreen
 
 #Region "Plot "
     ''' <summary>
-    ''' Shared, so this counter is common to every open screen of this type. At 0 it means the
-    ''' auto-scaled axis ranges have not been captured yet for the current property; cbtManual_Click
-    ''' captures them once and raises it to 1.
+    ''' Each screen keeps its own counter. At 0 it means the auto-scaled axis ranges have not been
+    ''' captured yet for the current property; cbtManual_Click captures them once and raises it to 1.
     ''' </summary>
-    Private Shared countFofXY As Integer = 0
+    Private countFofXY As Integer = 0
     Private Sub ddlProperty_SelectedItemChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of Object))
         ' Resetting the counter makes the next Manual click capture the ranges of the newly chosen
         ' series instead of the previous one.
@@ -581,11 +580,11 @@ Partial Public Class PipeDetailResultScreen
             myGraph.Axes.GetAxis(PlotAxisID.TimeAxis).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.LightGray)
             myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.LightGray)
         ElseIf cetType.SelectedItem.ToString = "Vertical" Then
-            myGraph.Axes.GetAxis(PlotAxisID.TimeAxis).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.Transparent)
-            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.LightGray)
-        ElseIf cetType.SelectedItem.ToString = "Horizontal" Then
             myGraph.Axes.GetAxis(PlotAxisID.TimeAxis).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.LightGray)
             myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.Transparent)
+        ElseIf cetType.SelectedItem.ToString = "Horizontal" Then
+            myGraph.Axes.GetAxis(PlotAxisID.TimeAxis).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.Transparent)
+            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.LightGray)
         ElseIf cetType.SelectedItem.ToString = "No grid" Then
             myGraph.Axes.GetAxis(PlotAxisID.TimeAxis).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.Transparent)
             myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).SetVisualElementColour(PlotAxisVisualElements.MajorGrid, Colors.Transparent)
@@ -752,9 +751,10 @@ Partial Public Class PipeDetailResultScreen
     Private Sub editorLineWidth_TextChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of String))
         Dim curSeriesSelected As DataSeries = listLine.SelectedItem
         If curSeriesSelected IsNot Nothing Then
-            ' The text is assigned to LineWidth directly. When no series is selected, as after the
-            ' reset in ddlProperty_SelectedItemChanged, the assignment is skipped.
-            curSeriesSelected.LineWidth = editorLineWidth.Text
+            ' The text is read as a number, 0 while it is empty or not one. When no series is
+            ' selected, as after the reset in ddlProperty_SelectedItemChanged, the assignment is
+            ' skipped.
+            curSeriesSelected.LineWidth = editorLineWidth.Text.ToDouble
         End If
         plotObj.Refresh()
     End Sub
@@ -783,9 +783,9 @@ Partial Public Class PipeDetailResultScreen
     Private Sub editorSymbolScale_TextChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of String))
         Dim curSeriesSelected As DataSeries = listLine.SelectedItem
         If curSeriesSelected IsNot Nothing Then
-            ' As with line width, the text goes straight to SymbolScale, and nothing is written
-            ' when no series is selected.
-            curSeriesSelected.SymbolScale = editorSymbolScale.Text
+            ' As with line width, the text is read as a number for SymbolScale, and nothing is
+            ' written when no series is selected.
+            curSeriesSelected.SymbolScale = editorSymbolScale.Text.ToDouble
         End If
         plotObj.Refresh()
     End Sub

@@ -123,7 +123,7 @@ Partial Public Class PipeFittingsDataBaseScreen
     ''' Preference edits are the only event that refreshes this editor; screens not currently
     ''' presented skip the refresh.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If Me.GetIsPresented() Then
             Form.RefreshData()
         End If

@@ -124,7 +124,7 @@ Partial Public Class PipeScheduleDataBaseScreen
     ''' Preference edits are the only event that refreshes this editor, and its form refresh takes
     ''' False here; screens not currently presented skip it.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If Me.GetIsPresented() Then
             Form.RefreshData(False)
         End If

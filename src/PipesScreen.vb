@@ -151,7 +151,7 @@ Partial Public Class PipesScreen
         End If
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
 
         If Me.GetIsPresented() Then
             Form.RefreshData()

@@ -121,11 +121,11 @@ Partial Public Class PressureFlowSummaryScreen
         If ScreenContentControlExtension.GetIsPresented(Me) Then Me.Form.RefreshData()
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If ScreenContentControlExtension.GetIsPresented(Me) Then Me.Form.RefreshData()
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If ScreenContentControlExtension.GetIsPresented(Me) Then Me.Form.RefreshData()
     End Sub
 
@@ -142,7 +142,7 @@ Partial Public Class PressureFlowSummaryScreen
 
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' Deferred to ApplicationIdle, so the refresh runs on this control's dispatcher after
         ' pending input and render work; each event queues its own refresh, and the presented
         ' check happens when it runs.

@@ -142,8 +142,8 @@ Public Class ProfileScreen
     Private Sub UnregisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent)().Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(Sub(a0) OnPreferenceUpdatedEvent)
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(Sub(a0) OnUpdateDynamicDataEvent)
+        aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Unsubscribe(AddressOf OnNodeUpdatedEvent)
         RemoveHandler ChangeStatusBar.GoInitialStatus, AddressOf OnGoInitialStatus
         RemoveHandler ChangeStatusBar.GoDoneStatus, AddressOf OnGoInitialStatus
@@ -154,8 +154,8 @@ Public Class ProfileScreen
         ' the screen alive.
         aggregator.GetEvent(Of CurrentScenarioChangedEvent)().Subscribe(AddressOf OnCurrentScenarioChangedEvent, False)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Subscribe(AddressOf OnNodeUpdatedFromEditorEvent, False)
-        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(Sub(a0) OnPreferenceUpdatedEvent)
-        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(Sub(a0) OnUpdateDynamicDataEvent)
+        aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Subscribe(AddressOf OnNodeUpdatedEvent)
         ' GoInitialStatus and GoDoneStatus (a run's start and end) are attached and detached together
         ' with the aggregator subscriptions. Without an injected aggregator, they are never attached.
@@ -207,7 +207,7 @@ Public Class ProfileScreen
     ''' The grid source and plot are rebuilt only after the data refresh, so they pick up the
     ''' refreshed values.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If (ScreenContentControlExtension.GetIsPresented(Me)) Then
             RefreshProfileData()
             _FormDataGrid.SetGridDataSource(_viewmodel)
@@ -215,7 +215,7 @@ Public Class ProfileScreen
         End If
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' Queued on the dispatcher at ApplicationIdle, so the refresh runs on the UI thread
         ' only after pending input and rendering work. Whether the screen is presented is
         ' checked when the queued call runs, not when the event was raised.

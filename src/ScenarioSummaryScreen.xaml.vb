@@ -107,11 +107,11 @@ Partial Public Class ScenarioSummaryScreen
 
     Private Sub UnregisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent)().Unsubscribe(Sub() OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Unsubscribe(Sub() OnSourceUOIgnoredChanged())
+        aggregator.GetEvent(Of PreferencesEditedEvent)().Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Unsubscribe(AddressOf OnSourceUOIgnoredChanged)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent)().Unsubscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of CalcOptionsEditedEvent)().Unsubscribe(Sub() OnCalcOptionsEditedEvent())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent)().Unsubscribe(Sub() OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent)().Unsubscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent)().Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Unsubscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent)().Unsubscribe(AddressOf OnSolveMethodEnd)
 
@@ -119,11 +119,11 @@ Partial Public Class ScenarioSummaryScreen
 
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Subscribe(AddressOf OnNodeUpdatedFromEditorEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent)().Subscribe(Sub() OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Subscribe(Sub() OnSourceUOIgnoredChanged())
+        aggregator.GetEvent(Of PreferencesEditedEvent)().Subscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Subscribe(AddressOf OnSourceUOIgnoredChanged)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent)().Subscribe(AddressOf OnCurrentScenarioChangedEvent)
-        aggregator.GetEvent(Of CalcOptionsEditedEvent)().Subscribe(Sub() OnCalcOptionsEditedEvent())
-        aggregator.GetEvent(Of UpdateDynamicDataEvent)().Subscribe(Sub() OnUpdateDynamicDataEvent())
+        aggregator.GetEvent(Of CalcOptionsEditedEvent)().Subscribe(AddressOf OnCalcOptionsEditedEvent)
+        aggregator.GetEvent(Of UpdateDynamicDataEvent)().Subscribe(AddressOf OnUpdateDynamicDataEvent)
         aggregator.GetEvent(Of NodeUpdatedFromGridOrManagerEvent)().Subscribe(AddressOf OnNodeUpdatedEvent)
         aggregator.GetEvent(Of OnSolveMethodEndEvent)().Subscribe(AddressOf OnSolveMethodEnd)
 
@@ -147,7 +147,7 @@ Partial Public Class ScenarioSummaryScreen
         RefreshData()
     End Sub
 
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         RefreshData()
     End Sub
 
@@ -165,7 +165,7 @@ Partial Public Class ScenarioSummaryScreen
     End Sub
 
 
-    Public Sub OnSourceUOIgnoredChanged()
+    Public Sub OnSourceUOIgnoredChanged(args As SourceUOIgnoredChangedEventArgs)
         If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
@@ -177,13 +177,13 @@ Partial Public Class ScenarioSummaryScreen
         End If
     End Sub
 
-    Public Sub OnCalcOptionsEditedEvent()
+    Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
         If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
     End Sub
 
-    Public Sub OnUpdateDynamicDataEvent()
+    Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
         ' Queued on this screen's dispatcher at ApplicationIdle, so the refresh runs on the UI
         ' thread after pending input and rendering work. It also works when the event is raised
         ' from a background thread. Each event queues its own refresh.

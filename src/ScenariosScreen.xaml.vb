@@ -55,7 +55,6 @@ Partial Public Class ScenariosScreen
         Me.Header = FnetResources.Resources.Caption_Scenarios
 
         ' Add any initialization after the InitializeComponent() call.
-        AddHandler Me.Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
 
     End Sub
 
@@ -120,28 +119,29 @@ Partial Public Class ScenariosScreen
 #Region "Private or protected Methods"
 
     ''' <summary>
-    ''' Also detaches the grid handler attached in the constructor.
+    ''' Also detaches the grid handler that RegisterEvents attaches.
     ''' </summary>
     Private Sub UnregisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Unsubscribe(AddressOf OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of PreferencesEditedEvent)().Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
-        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(Sub(args As CurrentScenarioChangedEventArgs) OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Unsubscribe(Sub() OnSourceUOIgnoredChanged())
+        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf OnScenarioChangedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Unsubscribe(AddressOf OnSourceUOIgnoredChanged)
         RemoveHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     End Sub
 
     Private Sub RegisterEvents(ByVal aggregator As IEventAggregator)
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent)().Subscribe(AddressOf OnNodeUpdatedFromEditorEvent)
-        aggregator.GetEvent(Of PreferencesEditedEvent)().Subscribe(Sub() OnPreferenceUpdatedEvent())
-        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(Sub() OnScenarioChangedEvent())
-        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Subscribe(Sub() OnSourceUOIgnoredChanged())
+        aggregator.GetEvent(Of PreferencesEditedEvent)().Subscribe(AddressOf OnPreferenceUpdatedEvent)
+        aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf OnScenarioChangedEvent)
+        aggregator.GetEvent(Of SourceUOIgnoredChangedEvent)().Subscribe(AddressOf OnSourceUOIgnoredChanged)
+        AddHandler Me.Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     End Sub
 
     ''' <summary>
     ''' Hidden or closed screens skip the refresh; only a screen found in the active shell window
     ''' reloads its form.
     ''' </summary>
-    Public Sub OnPreferenceUpdatedEvent()
+    Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
         If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
@@ -156,7 +156,7 @@ Partial Public Class ScenariosScreen
         End If
     End Sub
 
-    Private Sub OnScenarioChangedEvent()
+    Private Sub OnScenarioChangedEvent(args As CurrentScenarioChangedEventArgs)
         If GetIsPresented() Then
             Me.Form.RefreshData()
         End If
@@ -170,7 +170,7 @@ Partial Public Class ScenariosScreen
         End If
     End Sub
 
-    Public Sub OnSourceUOIgnoredChanged()
+    Public Sub OnSourceUOIgnoredChanged(args As SourceUOIgnoredChangedEventArgs)
         If GetIsPresented() Then
             Me.Form.RefreshData()
         End If

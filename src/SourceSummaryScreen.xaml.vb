@@ -115,13 +115,13 @@ Public Class SourceSummaryScreen
   ''' <summary>
   ''' Unlike the queued handlers, this refreshes at once on the publishing thread.
   ''' </summary>
-  Public Sub OnPreferenceUpdatedEvent()
+  Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Form.RefreshData()
     End If
   End Sub
 
-  Public Sub OnCalcOptionsEditedEvent()
+  Public Sub OnCalcOptionsEditedEvent(args As EventArgs)
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Form.RefreshData()
     End If
@@ -131,7 +131,7 @@ Public Class SourceSummaryScreen
     RefreshData()
   End Sub
 
-  Public Sub OnUpdateDynamicDataEvent()
+  Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
     ' ApplicationIdle lets input and rendering go first. Each event queues its own refresh, so a
     ' burst of updates refreshes once per event.
     Me.Dispatcher.BeginInvoke(New Action(AddressOf RefreshData), System.Windows.Threading.DispatcherPriority.ApplicationIdle)

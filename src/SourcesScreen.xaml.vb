@@ -32,12 +32,6 @@ Public Class SourcesScreen
     'This allows the ScreenContentControl to zoom together with the rest.
     ShellHelpers.BindScaleTransformToZoom(Me)
 
-    ' UnregisterEvents also removes these three handlers. They therefore stay attached only until
-    ' the aggregator is replaced or the screen closes.
-    AddHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
-    AddHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
-    AddHandler Form.UOIgnoredSelectionValueChanged, AddressOf OnSourceUOIgnoredSelectionChanged
-
     Header = FnetResources.Resources.Caption_Sources
   End Sub
 
@@ -107,6 +101,12 @@ Public Class SourcesScreen
     aggregator.GetEvent(Of DataBaseUpdatedEvent).Subscribe(AddressOf OnDataBaseUpdated)
     aggregator.GetEvent(Of PipeClassUpdatedEvent).Subscribe(AddressOf OnPipeClassUpdated)
     aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Subscribe(AddressOf OnSourceUOIgnoredChanged)
+
+    ' UnregisterEvents removes these three handlers again, so a replaced aggregator adds them back
+    ' here and a closed screen no longer gets grid events.
+    AddHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
+    AddHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
+    AddHandler Form.UOIgnoredSelectionValueChanged, AddressOf OnSourceUOIgnoredSelectionChanged
   End Sub
   ' ReSharper restore UnusedParameter.Local
 
@@ -136,7 +136,7 @@ Public Class SourcesScreen
     If Not args.Editor Is Me And Not args.Editor Is Form And ScreenContentControlExtension.GetIsPresented(Me) Then Form.RefreshData()
   End Sub
 
-  Public Sub OnPreferenceUpdatedEvent()
+  Public Sub OnPreferenceUpdatedEvent(args As PreferencesEditedEventArgs)
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Form.RefreshData()
     End If
@@ -176,7 +176,7 @@ Public Class SourcesScreen
     End If
   End Sub
 
-  Private Sub OnSourceUOIgnoredChanged()
+  Private Sub OnSourceUOIgnoredChanged(args As SourceUOIgnoredChangedEventArgs)
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Form.RefreshData()
     End If

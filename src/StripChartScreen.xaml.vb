@@ -299,15 +299,15 @@ Public Partial Class StripChartScreen
     aggregator.GetEvent(Of DeleteDynamicDataEvent).Subscribe(AddressOf DeleteDynamicData)
   End Sub
   ''' <summary>
-  ''' This counter is Shared, so one count covers every StripChartScreen instance. Only the first
-  ''' Manual click after a dynamic stop, on any screen, snapshots the automatic axis range. Later
-  ''' clicks keep that snapshot until DynamicStopClicked resets it.
+  ''' Each StripChartScreen keeps its own count. Only the first Manual click after a dynamic stop
+  ''' on this screen snapshots the automatic axis range. Later clicks keep that snapshot until
+  ''' DynamicStopClicked resets it.
   ''' </summary>
-  Private Shared countFofXY As Integer = 0
-  Private Sub DynamicStopClicked()
+  Private countFofXY As Integer = 0
+  Private Sub DynamicStopClicked(args As EventArgs)
     countFofXY = 0
   End Sub
-  Private Sub UpdateToolMenuItem()
+  Private Sub UpdateToolMenuItem(args As EventArgs)
 
     ' The menu is rebuilt from the current series. Every new item starts checked, whatever the
     ' visibility of its series.
@@ -339,7 +339,7 @@ Public Partial Class StripChartScreen
     Next
   End Sub
 
-  Public Sub OnUpdateDynamicDataEvent()
+  Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
     ' BeginInvoke queues the refresh on this control's dispatcher at the priority set in
     ' preferences, and returns without waiting for the redraw.
     Me.Dispatcher.BeginInvoke(
@@ -347,7 +347,7 @@ Public Partial Class StripChartScreen
   End Sub
 
 
-  Public Sub UpdateSampleInterval()
+  Public Sub UpdateSampleInterval(args As EventArgs)
     Me.ChangeIntervalAutomatically()
   End Sub
 
@@ -704,11 +704,11 @@ Public Partial Class StripChartScreen
       myGraph.Axes.GetAxis(PlotAxisID.Left).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.LightGray)
 
     ElseIf Me.cetType.SelectedItem.ToString() = "Vertical" Then
-      myGraph.Axes.GetAxis(PlotAxisID.XBottom).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.Transparent)
-      myGraph.Axes.GetAxis(PlotAxisID.Left).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.LightGray)
-    ElseIf Me.cetType.SelectedItem.ToString() = "Horizontal" Then
       myGraph.Axes.GetAxis(PlotAxisID.XBottom).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.LightGray)
       myGraph.Axes.GetAxis(PlotAxisID.Left).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.Transparent)
+    ElseIf Me.cetType.SelectedItem.ToString() = "Horizontal" Then
+      myGraph.Axes.GetAxis(PlotAxisID.XBottom).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.Transparent)
+      myGraph.Axes.GetAxis(PlotAxisID.Left).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.LightGray)
     ElseIf Me.cetType.SelectedItem.ToString() = "No grid" Then
       myGraph.Axes.GetAxis(PlotAxisID.XBottom).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.Transparent)
       myGraph.Axes.GetAxis(PlotAxisID.Left).SetVisualElementColour(PlotAxisVisualElements.MajorGridlines, Colors.Transparent)
@@ -806,12 +806,12 @@ Public Partial Class StripChartScreen
     Dim currentYaxe As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.Left)
     ' The snapshot is taken before any manual edit, so unchecking Manual can restore the range
     ' the chart had before.
-    If (StripChartScreen.countFofXY = 0) Then
+    If (countFofXY = 0) Then
       oldMinAxisX = currentXaxe.DataRange.Minimum.Value
       oldMinAxisY = currentYaxe.DataRange.Minimum.Value
       oldMaxAxisX = currentXaxe.DataRange.Maximum.Value
       oldMaxAxisY = currentYaxe.DataRange.Maximum.Value
-      StripChartScreen.countFofXY = StripChartScreen.countFofXY + 1
+      countFofXY = countFofXY + 1
     End If
     If (Me.cbtManual.IsChecked) Then
       tetMinX.IsEnabled = True
@@ -918,7 +918,7 @@ Public Partial Class StripChartScreen
     End If
     plotObj.Refresh()
   End Sub
-  Private Sub DeleteDynamicData()
+  Private Sub DeleteDynamicData(args As EventArgs)
     ' As with refresh, data is cleared only when this screen is presented.
     If ScreenContentControlExtension.GetIsPresented(Me) Then
       Me.FormStripChart.DeleteData()
