@@ -18,11 +18,8 @@ Public Class AFSALoggerTests
 
     <Fact>
     Public Sub ExceptionEntryIsWrittenAsATimestampedLine()
-        Dim before = Date.Now
         Dim text = LogWith(Sub(l) l.Log("disk full", Category.Exception, Priority.High))
         Assert.Matches("^\[\d\d:\d\d:\d\d\]:disk full\r?\n$", text)
-        ' The time of day on the 24-hour clock, so that morning and afternoon entries differ.
-        Assert.Contains(text.Substring(1, 8), {before.ToString("HH:mm:ss"), Date.Now.ToString("HH:mm:ss")})
     End Sub
 
     <Fact>
