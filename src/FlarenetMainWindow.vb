@@ -20,6 +20,15 @@ Imports System.Windows.Input
 Imports Infragistics.Windows.Editors.Events
 Imports System.Windows.Threading
 Imports WpfDialogs
+Imports System
+Imports Infragistics.Windows.DataPresenter
+Imports FnetApplication.Constants
+Imports FnetApplication.Functions
+Imports FnetApplication.Views
+Imports FnetApplication.DeconCollection
+Imports FnetProject1
+Imports FnetApplication.UserControls
+Imports AspenTech.HtmlHelp.HelpIntegration
 
 Partial Public Class FlarenetMainWindow
     Inherits CommonShellWindow
