@@ -94,17 +94,17 @@ Partial Public Class FlarenetMainWindow
             ' The user's choices are copied onto the case before ProcessUpdateDialogResults runs.
             ' The network is solved only if RecalculateNetwork is still set after that processing.
             If myCase.ShowUpdatePrompt Then
-                Dim fld As FlareUpdateDialog = New FlareUpdateDialog(FlarenetApplication.Instance.CurrentCase.AskUpdateAPIRatingCode,
+                Dim updateDialog As FlareUpdateDialog = New FlareUpdateDialog(FlarenetApplication.Instance.CurrentCase.AskUpdateAPIRatingCode,
                                                                 FlarenetApplication.Instance.CurrentCase.AskRecalculateSources,
                                                                 FlarenetApplication.Instance.CurrentCase.AskRecalculateNetwork,
                                                                 FlarenetApplication.Instance.CurrentCase.AskUpdateComponentDB)
-                fld.Owner = Me
-                fld.ShowDialog()
-                FlarenetApplication.Instance.CurrentCase.UpdateAPIRatingCode = fld.IsUpdateAPIRatingCode
-                FlarenetApplication.Instance.CurrentCase.UpdateAPILiquidMethod = fld.IsUpdateAPILiquidMethod
-                FlarenetApplication.Instance.CurrentCase.RecalculateSources = fld.IsRecalculateSources
-                FlarenetApplication.Instance.CurrentCase.UpdateComponentDB = fld.IsUpdateComponentDB
-                FlarenetApplication.Instance.CurrentCase.RecalculateNetwork = fld.IsRecalculateNetwork
+                updateDialog.Owner = Me
+                updateDialog.ShowDialog()
+                FlarenetApplication.Instance.CurrentCase.UpdateAPIRatingCode = updateDialog.IsUpdateAPIRatingCode
+                FlarenetApplication.Instance.CurrentCase.UpdateAPILiquidMethod = updateDialog.IsUpdateAPILiquidMethod
+                FlarenetApplication.Instance.CurrentCase.RecalculateSources = updateDialog.IsRecalculateSources
+                FlarenetApplication.Instance.CurrentCase.UpdateComponentDB = updateDialog.IsUpdateComponentDB
+                FlarenetApplication.Instance.CurrentCase.RecalculateNetwork = updateDialog.IsRecalculateNetwork
                 myCase.ProcessUpdateDialogResults()
                 If (myCase.RecalculateNetwork) Then
                     Solve(True)
@@ -157,7 +157,7 @@ Partial Public Class FlarenetMainWindow
         If FlarenetApplication.Instance.CurrentCase IsNot Nothing Then
             AddHandler FlarenetApplication.Instance.CurrentCase.CurrentScenarioChanged, AddressOf HandleCurrentScenarioChangedEvent
             AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.ResultsFormatChanged, AddressOf ResultsFormatChanged
-            AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PropertyChanged
+            AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PreferencesPropertyChanged
             AddHandler FlarenetApplication.Instance.CurrentCase.ScenarioChangedEvent, AddressOf ScenariosChanged
             AddHandler FlarenetApplication.Instance.CurrentCase.Preferences.PreferenceDatabaseUpdated, AddressOf HandlePreferenceDatabaseUpdated
         End If
@@ -175,7 +175,7 @@ Partial Public Class FlarenetMainWindow
         If FlarenetApplication.Instance.CurrentCase IsNot Nothing Then
             RemoveHandler FlarenetApplication.Instance.CurrentCase.CurrentScenarioChanged, AddressOf HandleCurrentScenarioChangedEvent
             RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.ResultsFormatChanged, AddressOf ResultsFormatChanged
-            RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PropertyChanged
+            RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.PropertyChanged, AddressOf PreferencesPropertyChanged
             RemoveHandler FlarenetApplication.Instance.CurrentCase.ScenarioChangedEvent, AddressOf ScenariosChanged
             RemoveHandler FlarenetApplication.Instance.CurrentCase.Preferences.PreferenceDatabaseUpdated, AddressOf HandlePreferenceDatabaseUpdated
         End If
@@ -212,10 +212,10 @@ Partial Public Class FlarenetMainWindow
     End Sub
 
     ''' <summary>
-    ''' When bFiltPFD is True, PFD screens stay open and every other screen closes. When it is
+    ''' When keepPFDScreens is True, PFD screens stay open and every other screen closes. When it is
     ''' False, all screens close.
     ''' </summary>
-    Private Sub RemoveInvalidInfo(Optional ByVal bFiltPFD As Boolean = False)
+    Private Sub RemoveInvalidInfo(Optional ByVal keepPFDScreens As Boolean = False)
         ' If the time label is showing, it gives way to the mode label.
         If lblTime.Visibility = System.Windows.Visibility.Visible Then
             lblTime.Visibility = System.Windows.Visibility.Hidden
@@ -230,7 +230,7 @@ Partial Public Class FlarenetMainWindow
         btnToggleDynamic.IsChecked = False
         ClearAllFormObjects()
 
-        If bFiltPFD Then
+        If keepPFDScreens Then
             CloseScreens(Function(s As ScreenContentControl) Not (TypeOf s Is PFDScreen))
         Else
             CloseAllScreens()
@@ -241,7 +241,7 @@ Partial Public Class FlarenetMainWindow
         End If
     End Sub
 
-    Private Sub PropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+    Private Sub PreferencesPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
 
         ' Only events from the current case's preferences are acted on. Events from any other
         ' preferences object are ignored.
@@ -260,7 +260,7 @@ Partial Public Class FlarenetMainWindow
     ''' </summary>
     Private Sub ResetScenarios()
         If FlarenetApplication.Instance.CurrentCase.GetScenarios().Count > 0 Then
-            FlarenetApplication.Instance.CurrentCase.CurrentScenario = CType(FlarenetApplication.Instance.CurrentCase.GetScenarios()(0), Scenario)
+            FlarenetApplication.Instance.CurrentCase.CurrentScenario = FlarenetApplication.Instance.CurrentCase.GetScenarios()(0)
             RefreshScenariosTool()
         End If
     End Sub
@@ -283,7 +283,7 @@ Partial Public Class FlarenetMainWindow
         Dim screen = FindScreen(Function(s As ScreenContentControl) TypeOf (s) Is PFDPalettePanel)
         If Not screen Is Nothing Then
             btnModelPalette.IsChecked = True
-            AddHandler screen.Closing, New EventHandler(Of CancelEventArgs)(AddressOf PaneCloseing)
+            AddHandler screen.Closing, New EventHandler(Of CancelEventArgs)(AddressOf PaneClosing)
         End If
     End Sub
 
@@ -451,7 +451,7 @@ Partial Public Class FlarenetMainWindow
     End Sub
 #End Region
 
-#Region "PFD Move"
+#Region "Imported Valves on PFD"
     Private Sub AddUOToPFD(ByVal type As Integer, ByVal valveName As String)
         Dim importEventArgs As FlarenetInfrastructure.PFDAddSourceFromImportEventArgs = New FlarenetInfrastructure.PFDAddSourceFromImportEventArgs()
         importEventArgs.Name = valveName
@@ -474,7 +474,7 @@ Partial Public Class FlarenetMainWindow
         Me.EventAggregator.GetEvent(Of PFDDeleteSouceFromImportEvent).Publish(pfdDeleteSourceFromImportEventArgs)
     End Sub
 #End Region
-#Region "UpdateMessage"
+#Region "Source and Node Updates"
     Public Sub SourceIgnoredChanged(ByVal sender As Object)
         Dim sourceUOIgnoredChanged As SourceUOIgnoredChangedEventArgs = New SourceUOIgnoredChangedEventArgs()
         Me.EventAggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Publish(sourceUOIgnoredChanged)
@@ -553,7 +553,7 @@ Partial Public Class FlarenetMainWindow
         Return Nothing
     End Function
 
-#Region " Update Message"
+#Region "Update Message"
     Private Sub UpdateMessage()
         ' Opening the error list is deferred to ApplicationIdle. It runs after the messages event
         ' below and after pending UI work.
@@ -570,7 +570,7 @@ Partial Public Class FlarenetMainWindow
                 FlarenetPaneNames.ShowErrorListPane(EventAggregator)
                 ' This relies on ShowErrorListPane having created the panel before it returns.
                 ' Otherwise FindScreen returns Nothing here.
-                AddHandler FindScreen(Function(s As ScreenContentControl) TypeOf (s) Is ErrorListPanel).Closing, New EventHandler(Of CancelEventArgs)(AddressOf PaneCloseing)
+                AddHandler FindScreen(Function(s As ScreenContentControl) TypeOf (s) Is ErrorListPanel).Closing, New EventHandler(Of CancelEventArgs)(AddressOf PaneClosing)
             End If
         End If
     End Sub

@@ -15,7 +15,7 @@ Partial Public Class FlarenetMainWindow
 
     Public Event PFDZoomIn As PFDZoomInEventHandler
 
-#Region "Command  "
+#Region "Command"
 
     ''' <summary>
     ''' This dispatches a command name to its action. Unknown names match no Case and do nothing.
@@ -36,9 +36,9 @@ Partial Public Class FlarenetMainWindow
             Case "Save"
                 SaveFile()
             Case "SaveAsMenu", "SaveAs"
-                ' Save As compresses only when the FileCompression preference equals 1. Any other
+                ' Save As compresses only when the FileCompression preference is True. Any other
                 ' value saves uncompressed. The omitted first argument takes its default.
-                SaveFile(, True, FlareNetApplication.Instance.GetPreferences.FileCompression = 1)
+                SaveFile(, True, FlareNetApplication.Instance.GetPreferences.FileCompression = en_FileCompression.True)
             Case "SaveAsCompressed"
                 ' This always saves compressed, whatever the preference.
                 SaveFile(, True, True)
@@ -109,7 +109,7 @@ Partial Public Class FlarenetMainWindow
                 If paletteWindow Is Nothing Then
                     FlarenetInfrastructure.FlarenetPaneNames.ShowPFDPalettePane(Me.EventAggregator)
                     paletteWindow = FindScreen(Function(s) TypeOf (s) Is PFDPalettePanel)
-                    AddHandler paletteWindow.Closing, AddressOf PaneCloseing
+                    AddHandler paletteWindow.Closing, AddressOf PaneClosing
                 Else
 
                     CloseScreen(paletteWindow)
@@ -123,7 +123,7 @@ Partial Public Class FlarenetMainWindow
                 If errorListWindow Is Nothing Then
                     FlarenetInfrastructure.FlarenetPaneNames.ShowErrorListPane(Me.EventAggregator)
                     errorListWindow = FindScreen(Function(s) TypeOf (s) Is ErrorListPanel)
-                    AddHandler errorListWindow.Closing, AddressOf PaneCloseing
+                    AddHandler errorListWindow.Closing, AddressOf PaneClosing
 
                 Else
                     CloseScreen(errorListWindow)
@@ -135,7 +135,7 @@ Partial Public Class FlarenetMainWindow
                 If traceWindow Is Nothing Then
                     FlarenetInfrastructure.FlarenetPaneNames.ShowTracePane(Me.EventAggregator)
                     traceWindow = FindScreen(Function(s) TypeOf (s) Is TracePanel)
-                    AddHandler traceWindow.Closing, AddressOf PaneCloseing
+                    AddHandler traceWindow.Closing, AddressOf PaneClosing
 
                 Else
                     CloseScreen(traceWindow)
@@ -165,7 +165,7 @@ Partial Public Class FlarenetMainWindow
                 If btnToggleDynamic.IsChecked = True Then
                     ' The labels are reset before DynamicStop, so the mode label shows again even
                     ' if stopping throws.
-                    ChangeStatusLabelClcikStop()
+                    ChangeStatusLabelClickStop()
                     DynamicStop()
                 Else
                     ' Steady-state runs are stopped through Abort.
@@ -252,7 +252,7 @@ Partial Public Class FlarenetMainWindow
                 FnetResources.HTMLHelp.HtmlHelpExecuted(200)
 
             Case "OpenHelp"
-                FnetResources.HTMLHelp.HtmlHelpExecuted(199)
+                FnetResources.HTMLHelp.HtmlHelpExecuted(FnetUtilities.HelpProvider.ContentsTopic)
 
             Case "Example"
                 OpenCase(FnetResources.ResourceHelper.ExampleCasesFolder)
@@ -276,11 +276,11 @@ Partial Public Class FlarenetMainWindow
                 OnDocumentationClick()
             Case "RatingMode"
                 ' The mode set here decides whether Solve asks for confirmation.
-                CaculationModeValueChanged(en_CalculationMode.RatingMode)
+                SetCalculationMode(en_CalculationMode.RatingMode)
             Case "DesignMode"
-                CaculationModeValueChanged(en_CalculationMode.DesignMode)
+                SetCalculationMode(en_CalculationMode.DesignMode)
             Case "DebottleneckMode"
-                CaculationModeValueChanged(en_CalculationMode.DebottleneckMode)
+                SetCalculationMode(en_CalculationMode.DebottleneckMode)
             Case "ZoomInView"
                 ' Zoom commands only raise events, and with no subscriber RaiseEvent does nothing.
                 RaiseEvent PFDZoomIn()
@@ -302,12 +302,12 @@ Partial Public Class FlarenetMainWindow
             lblTime.Visibility = Visibility.Visible
             lblMode.Visibility = Visibility.Collapsed
 
-            ' Bindings under grid1 take the dynamicSolver field as their source.
-            grid1.DataContext = dynamicSolver
+            ' Bindings under grid1 take the statusBarTime field as their source.
+            grid1.DataContext = statusBarTime
         End If
 
     End Sub
-    Public Sub ChangeStatusLabelClcikStop()
+    Public Sub ChangeStatusLabelClickStop()
         lblTime.Visibility = Visibility.Collapsed
         lblMode.Visibility = Visibility.Visible
 
@@ -336,11 +336,10 @@ Partial Public Class FlarenetMainWindow
     End Sub
     Private Sub IntegratorOptions()
         ' The dialog is given the integrator taken from the current solver's Dynamic part.
-        Dim ig As FlarenetFramework.Integrator = FlareNetApplication.Instance.GetSolver.Dynamic.Integrator
-        Dim IntegratorParaDiag As New WpfDialogs.Integrator(ig)
+        Dim integratorDialog As New WpfDialogs.Integrator(FlareNetApplication.Instance.GetSolver.Dynamic.Integrator)
         ' A new dialog is built on every call, so the handler is attached once per dialog.
-        AddHandler IntegratorParaDiag.ResetClick, AddressOf OnResetClicked
-        Me.ShowNewDialog(IntegratorParaDiag)
+        AddHandler integratorDialog.ResetClick, AddressOf OnResetClicked
+        Me.ShowNewDialog(integratorDialog)
         ' This is published after ShowNewDialog returns, whether or not any integrator value
         ' changed.
         Me.EventAggregator.GetEvent(Of OnIntegratorIntervalChanged).Publish(New EventArgs())
@@ -348,10 +347,8 @@ Partial Public Class FlarenetMainWindow
     Private Sub NewSolverOptions()
 
         ' The options editor is given the current solver's Dynamic solver.
-        Dim Sv As FlarenetFramework.DynamicSolver = FlareNetApplication.Instance.GetSolver.Dynamic
-        Dim SvParaDiag As New WpfDialogs.SolverOptionsEditor(Sv)
-        Me.ShowNewDialog(SvParaDiag)
+        Me.ShowNewDialog(New WpfDialogs.SolverOptionsEditor(FlareNetApplication.Instance.GetSolver.Dynamic))
     End Sub
 
-#End Region '新Commond
+#End Region
 End Class

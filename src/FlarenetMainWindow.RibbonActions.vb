@@ -113,13 +113,13 @@ Partial Public Class FlarenetMainWindow
 
             'delete history
             For Each history As VariableHistory In datalog.VariableHistoryList
-                history.Histrory.Clear()
+                history.History.Clear()
             Next
         Next
     End Sub
 #End Region
 
-#Region "Ribbon Run Rating Clicked"
+#Region "Ribbon Command Actions"
 
 
     Private Sub ScenarioManager()
@@ -151,7 +151,7 @@ Partial Public Class FlarenetMainWindow
     Private Sub Options()
 
         Dim _dialog As New CalculationOptionsEditor(FlarenetApplication.Instance.GetSolver)
-        AddHandler _dialog.UpdateCalculationModeEvent, AddressOf HandleCaculationModeValueChangedEvent
+        AddHandler _dialog.UpdateCalculationModeEvent, AddressOf HandleCalculationModeValueChangedEvent
         ShowNewDialog(_dialog)
 
     End Sub
@@ -167,7 +167,7 @@ Partial Public Class FlarenetMainWindow
 
     End Sub
 
-    Private Sub UpdateRatedFlowonLoad()
+    Private Sub UpdateRatedFlowOnLoad()
         ' Rating flows on load is bracketed so it does not mark the freshly opened case as
         ' modified.
         FlarenetApplication.Instance.CurrentCase.ScenManager.DisableDirty()
@@ -287,10 +287,9 @@ Partial Public Class FlarenetMainWindow
     Public Sub Solve(Optional forceSolve As Boolean = False)
         FlarenetApplication.Instance.GetScenarios()
         If Not forceSolve Then
-            Dim scenToRates = FlarenetApplication.Instance.GetScenarios()
             ' This counts scenarios that are both selected and dirty. With zero, the user is asked
             ' whether to recalculate anyway; forceSolve skips this check entirely.
-            Dim count = scenToRates.Where(Function(scen) scen.DoMe() And scen.Dirty).Count()
+            Dim count = FlarenetApplication.Instance.GetScenarios().Where(Function(scen) scen.DoMe() And scen.Dirty).Count()
             If count = 0 Then
                 If MessageBox.Show(FnetResources.ResourcesMessage.Message_CalculationAgain_Confirmation_Part1 & vbCrLf & FnetResources.ResourcesMessage.Message_CalculationAgain_Confirmation_Part2,
                                FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
@@ -318,23 +317,23 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Start()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(FlarenetFramework.Messages.MessageCategory.Status, "Solver", message)
         If pvSolver.SensibleToStart(message, Nothing) Then
             Select Case pvSolver.CalculationMode
                 Case Common.en_CalculationMode.RATING
-                    aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunRating)
-                Case Common.en_CalculationMode.DESIGN_SS
+                    solverThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunRating)
+                Case Common.en_CalculationMode.Design
                     ' Design and debottleneck mark every scenario dirty before starting; rating
                     ' keeps the existing dirty flags.
                     FlarenetApplication.Instance.CurrentCase.ScenManager.SetDirtyStatus(True)
-                    aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDesign)
+                    solverThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDesign)
                 Case Common.en_CalculationMode.DEBOTTLENECK
                     FlarenetApplication.Instance.CurrentCase.ScenManager.SetDirtyStatus(True)
-                    aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDeBottleneck)
+                    solverThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDeBottleneck)
             End Select
             ' The solver thread runs at the highest priority.
-            aThread.Priority = ThreadPriority.Highest
-            aThread.Start()
+            solverThread.Priority = ThreadPriority.Highest
+            solverThread.Start()
         Else
             MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of
@@ -355,14 +354,14 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Start()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(FlarenetFramework.Messages.MessageCategory.Status, "Solver", message)
 
         If pvSolver.SensibleToStart(message, scenarios) Then
-            aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunRate)
-            aThread.Priority = ThreadPriority.Highest
+            solverThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunRate)
+            solverThread.Priority = ThreadPriority.Highest
             ' The list travels as the thread's start parameter, so RunRate has to accept a single
             ' Object argument and cast it back to a list of scenarios.
-            aThread.Start(scenarios)
+            solverThread.Start(scenarios)
         Else
             MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of
@@ -377,7 +376,7 @@ Partial Public Class FlarenetMainWindow
         FlarenetApplication.Instance.GetSolver.Abort()
         ' The solver is asked to stop before its thread is aborted. Aborting raises
         ' ThreadAbortException inside the running solve method.
-        aThread.Abort()
+        solverThread.Abort()
 
     End Sub
 
@@ -411,12 +410,12 @@ Partial Public Class FlarenetMainWindow
         m_SolveTimer.Restart()
 
         Dim message = String.Format(FnetResources.Resources.CalculationStarted, Date.Now.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CType(FlarenetFramework.Messages.MessageCategory.Status, FlarenetFramework.Messages.MessageCategory), "Solver", message)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(FlarenetFramework.Messages.MessageCategory.Status, "Solver", message)
 
         If pvSolver.SensibleToStart(message, Nothing) Then
-            aThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDynamics)
-            aThread.Priority = ThreadPriority.Highest
-            aThread.Start()
+            solverThread = New Thread(AddressOf FlarenetApplication.Instance.CurrentCase.CurrentSolver.RunDynamics)
+            solverThread.Priority = ThreadPriority.Highest
+            solverThread.Start()
         Else
             MessageBox.Show(message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' No solver thread was started on this path, so the UI is restored here instead of

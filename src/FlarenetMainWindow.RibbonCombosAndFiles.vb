@@ -22,9 +22,9 @@ Partial Public Class FlarenetMainWindow
     ''' <summary>
     ''' Same path as the combo handler, but the mode is passed in instead of read from the combo.
     ''' </summary>
-    Private Sub CaculationModeValueChanged(calculationMode As en_CalculationMode)
+    Private Sub SetCalculationMode(calculationMode As en_CalculationMode)
         FlarenetApplication.Instance.GetSolver().CalculationMode = calculationMode
-        HandleCaculationModeValueChangedEvent()
+        HandleCalculationModeValueChangedEvent()
     End Sub
 
     Private Sub CalculationModeCheckState(calculationMode As en_CalculationMode)
@@ -49,12 +49,12 @@ Partial Public Class FlarenetMainWindow
     <SuppressMessage("Microsoft.Performance", "CA1811: AvoidUncalledPrivateCode")>
     Private Sub CaculationModeValueChanged(sender As Object, e As EventArgs)
         FlarenetApplication.Instance.GetSolver().CalculationMode = ComboBoxToolCalculationMode.Value
-        HandleCaculationModeValueChangedEvent()
+        HandleCalculationModeValueChangedEvent()
     End Sub
 
 #End Region
 
-#Region "ComoboBoxToolUnits_ValueChanged"
+#Region "ComboBoxToolUnits_ValueChanged"
 
     <SuppressMessage("Microsoft.Performance", "CA1811: AvoidUncalledPrivateCode")>
     Private Sub UnitsValueChanged(sender As Object, e As EventArgs)
@@ -65,9 +65,9 @@ Partial Public Class FlarenetMainWindow
     End Sub
 #End Region
 
-#Region "HandleCaculationModeValueChangedEvent"
+#Region "HandleCalculationModeValueChangedEvent"
 
-    Public Sub HandleCaculationModeValueChangedEvent()
+    Public Sub HandleCalculationModeValueChangedEvent()
         ' The solver holds the mode. The combo is written only when it differs, so being called
         ' from the combo's own change handler does not set the same value again.
         If Not Equals(ComboBoxToolCalculationMode.Value, FlarenetApplication.Instance.GetSolver().CalculationMode) Then
@@ -117,9 +117,9 @@ Partial Public Class FlarenetMainWindow
 
         ' Above setting ItemsSource and SelectedItem updated the value in Scenario tool of PFD Screen
         ' This routine updates the scenario tools on the other screens
-        Dim PFDSS = FindScreen(Function(s) TypeOf s Is PFDScreen)
-        If PFDSS IsNot Nothing Then
-            Dim tool = DirectCast(PFDSS.FindName("ComboBoxToolScenarios"), ComboEditorTool)
+        Dim pfdScreen = FindScreen(Function(s) TypeOf s Is PFDScreen)
+        If pfdScreen IsNot Nothing Then
+            Dim tool = DirectCast(pfdScreen.FindName("ComboBoxToolScenarios"), ComboEditorTool)
             ' Each open PFD or profile screen has its own scenario combo, rebound the same way.
             tool.ItemsSource = FlarenetApplication.Instance.GetScenarios()
 
@@ -154,9 +154,9 @@ Partial Public Class FlarenetMainWindow
         'PFDScreen handles this controls but Mainwindow handles close event to un-check it.
         'Moved back to MainWindow from PFD PalettePane as Pane is now opened as part of MainWindow Screen
         Dim screen = FindScreen(Function(s) TypeOf s Is PFDPalettePanel)
-        ' The toggles mirror which panes are open. PaneCloseing unchecks them when a pane closes.
+        ' The toggles mirror which panes are open. PaneClosing unchecks them when a pane closes.
         If screen IsNot Nothing Then
-            AddHandler screen.Closing, AddressOf PaneCloseing
+            AddHandler screen.Closing, AddressOf PaneClosing
             btnModelPalette.IsChecked = True
         Else
             btnModelPalette.IsChecked = False
@@ -164,7 +164,7 @@ Partial Public Class FlarenetMainWindow
 
         screen = FindScreen(Function(s) TypeOf s Is ErrorListPanel)
         If screen IsNot Nothing Then
-            AddHandler screen.Closing, AddressOf PaneCloseing
+            AddHandler screen.Closing, AddressOf PaneClosing
             errorListToolItem.IsChecked = True
         Else
             errorListToolItem.IsChecked = False
@@ -172,7 +172,7 @@ Partial Public Class FlarenetMainWindow
 
         screen = FindScreen(Function(s) TypeOf s Is TracePanel)
         If screen IsNot Nothing Then
-            AddHandler screen.Closing, AddressOf PaneCloseing
+            AddHandler screen.Closing, AddressOf PaneClosing
             traceListToolItem.IsChecked = True
         Else
             traceListToolItem.IsChecked = False
@@ -284,15 +284,15 @@ Partial Public Class FlarenetMainWindow
 #Region "Save file"
 
     Private Sub UpdateTitle(Optional filePath As String = Nothing)
-        Dim Title As String
+        Dim windowTitle As String
 
-        Title = "NorneRex V12 - bravilioONE"
+        windowTitle = "NorneRex V12 - bravilioONE"
         If Not String.IsNullOrEmpty(filePath) Then
             ' Only the file name is shown, ahead of the product title. A null or empty path leaves
             ' the product title alone.
-            Title = System.IO.Path.GetFileName(System.IO.Path.GetFullPath(filePath)) + " - " + Title
+            windowTitle = System.IO.Path.GetFileName(System.IO.Path.GetFullPath(filePath)) + " - " + windowTitle
         End If
-        Me.Title = Title
+        Me.Title = windowTitle
 
     End Sub
 
@@ -460,7 +460,7 @@ Partial Public Class FlarenetMainWindow
 
         ' Any setting other than False shows phase properties. False also closes the compositions
         ' and physical properties screens.
-        SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences().ViewPhaseProperties <> en_ViewPhaseProperties.False)
+        SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences().ViewPhaseProperties <> en_ViewPhaseProperties.No_View)
 
         RegisterEvents()
 
@@ -470,7 +470,7 @@ Partial Public Class FlarenetMainWindow
             AndAlso FlarenetApplication.Instance.CurrentCase.GetUnitOperations(Of ReliefValve).Count > 0 Then
             'Promote to finish update the Rated Flow in RV
             If MessageBox.Show(FnetResources.ResourcesMessage.Message_PromptRecalculateRatedFlow, "NorneRex V12", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
-                UpdateRatedFlowonLoad()
+                UpdateRatedFlowOnLoad()
             End If
         End If
 

@@ -155,18 +155,16 @@ Partial Public Class FlarenetMainWindow
     ''' <remarks></remarks>
     Private Sub HandleOldXMLExport(Optional ByVal defaultFilePath As String = Nothing)
 
-        Dim strpath As String = String.Empty
-
         ' The preferred work directory is used only if it exists. Otherwise the dialog starts in
         ' the standard working folder.
-        Dim sDefaultFilePath As String = FlarenetApplication.Instance.GetPreferences().WorkDir
-        If Not System.IO.Directory.Exists(sDefaultFilePath) Then
-            sDefaultFilePath = ResourceHelper.AspenWorkingFolder
+        Dim initialFolder As String = FlarenetApplication.Instance.GetPreferences().WorkDir
+        If Not System.IO.Directory.Exists(initialFolder) Then
+            initialFolder = ResourceHelper.AspenWorkingFolder
         End If
 
         Dim oDlg As New System.Windows.Forms.SaveFileDialog()
         oDlg.Title = FnetResources.Resources.Flarent_All_Files
-        oDlg.InitialDirectory = sDefaultFilePath
+        oDlg.InitialDirectory = initialFolder
         oDlg.Filter = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} (*.xml)|*.xml", FnetResources.Resources.Flarent_XML_Files)
         oDlg.RestoreDirectory = True
 
@@ -182,23 +180,22 @@ Partial Public Class FlarenetMainWindow
 
             ' The export is written in TcA_Scms units. The user's unit set is saved here and
             ' restored in Finally, so a failed export does not leave the case in the wrong units.
-            Dim MeasuredUnit As Common.en_Units = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit
+            Dim userUnits As Common.en_Units = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit
             FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(Common.en_Units.TcA_Scms)
 
             Try
-                strpath = oDlg.FileName
-                FlarenetApplication.Instance.CreateOldXML(strpath)
-            Catch Err As Exception
+                FlarenetApplication.Instance.CreateOldXML(oDlg.FileName)
+            Catch ex As Exception
                 ' The exact type is compared, so subclasses of these two exceptions get the
                 ' generic message. Only these two show their own message text.
-                If Err.GetType.Equals(GetType(UnauthorizedAccessException)) _
-                Or Err.GetType.Equals(GetType(Exceptions.DataInvalidException)) Then
-                    System.Windows.Forms.MessageBox.Show(Err.Message)
+                If ex.GetType.Equals(GetType(UnauthorizedAccessException)) _
+                Or ex.GetType.Equals(GetType(Exceptions.DataInvalidException)) Then
+                    System.Windows.Forms.MessageBox.Show(ex.Message)
                 Else
                     System.Windows.Forms.MessageBox.Show(FnetResources.Resources.Error_OldXmlExport)
                 End If
             Finally
-                FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(MeasuredUnit)
+                FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(userUnits)
             End Try
         End If
         oDlg = Nothing
@@ -254,7 +251,7 @@ Partial Public Class FlarenetMainWindow
             If isNewCase Then
                 If ImportSource.DialogResult Then
                     EnableAllMenus(True)
-                    SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences.ViewPhaseProperties <> 0)
+                    SavePhasePropertiesChanged(FlarenetApplication.Instance.GetPreferences.ViewPhaseProperties <> Common.en_ViewPhaseProperties.No_View)
                     RemoveInvalidInfo(False)
                     UpdateTitle(FnetResources.Resources.Default_File_Name)
 
@@ -321,28 +318,28 @@ Partial Public Class FlarenetMainWindow
         DefaultValue.GetDefaultValueDictionary()
         ' The version compare button depends only on a COM class being registered, so its state is
         ' decided once at construction.
-        InitializeVersionComparision()
+        InitializeVersionComparison()
 
         ' Required for WPF to raise the DragEnter and Drop handlers below.
         Me.AllowDrop = True
     End Sub
 
-    Private m_DragFilePullPath As String = String.Empty 'To store the file full path which is being dragged
+    Private m_DragFilePath As String = String.Empty 'To store the file full path which is being dragged
     Private Sub FlarenetMainWindow_DragEnter(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragEnter
         Dim arrPathDrop As String() = Nothing
         ' Cleared on every DragEnter, so a path from an earlier drag cannot be reused by a drop
         ' that carries no files.
-        m_DragFilePullPath = String.Empty
+        m_DragFilePath = String.Empty
 
         If e.Data.GetDataPresent(System.Windows.Forms.DataFormats.FileDrop, False) Then
             arrPathDrop = CType(e.Data.GetData(System.Windows.Forms.DataFormats.FileDrop, False), String())
 
             ' Only the first file of a multi-file drop is considered.
-            m_DragFilePullPath = arrPathDrop(0) 'Get only first File
+            m_DragFilePath = arrPathDrop(0) 'Get only first File
 
             ' Copy is offered only for a recognised case file format. Drops of anything else show
             ' the no-drop cursor.
-            If Not FileFormatOption.Invalid = CaseFileUtility.GetFileFormat(m_DragFilePullPath) Then
+            If Not FileFormatOption.Invalid = CaseFileUtility.GetFileFormat(m_DragFilePath) Then
                 e.Effects = DragDropEffects.Copy
             Else
                 e.Effects = DragDropEffects.None
@@ -360,16 +357,16 @@ Partial Public Class FlarenetMainWindow
         ' With no case open there are no changes to lose, so the path goes straight to OpenFile
         ' without the format check used below.
         If FlarenetApplication.Instance.CurrentCase Is Nothing Then
-            Me.OpenFile(m_DragFilePullPath)
+            Me.OpenFile(m_DragFilePath)
         Else
 
             ' A case without unsaved changes is replaced without asking.
             If Not FlarenetApplication.Instance.CurrentCase.IsDirty Then
-                Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
+                Select Case CaseFileUtility.GetFileFormat(m_DragFilePath)
                     Case FileFormatOption.Invalid
                         Exit Sub
                     Case Else
-                        Me.OpenFile(m_DragFilePullPath)
+                        Me.OpenFile(m_DragFilePath)
                 End Select
                 Exit Sub
             End If
@@ -389,19 +386,19 @@ Partial Public Class FlarenetMainWindow
                         Exit Sub
                     End If
 
-                    Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
+                    Select Case CaseFileUtility.GetFileFormat(m_DragFilePath)
                         Case FileFormatOption.Invalid
                             Exit Sub
                         Case Else
-                            Me.OpenFile(m_DragFilePullPath)
+                            Me.OpenFile(m_DragFilePath)
                     End Select
                     Exit Sub
                 Case Forms.DialogResult.No
-                    Select Case CaseFileUtility.GetFileFormat(m_DragFilePullPath)
+                    Select Case CaseFileUtility.GetFileFormat(m_DragFilePath)
                         Case FileFormatOption.Invalid
                             Exit Sub
                         Case Else
-                            Me.OpenFile(m_DragFilePullPath)
+                            Me.OpenFile(m_DragFilePath)
                     End Select
             End Select
         End If
@@ -432,7 +429,7 @@ Partial Public Class FlarenetMainWindow
 #End Region
 
     Private m_SolveTimer As New Stopwatch
-    Private dynamicSolver As New DynamicSolver
+    Private statusBarTime As New DynamicSolver
 
     Private Sub InitializeDynamicModeButton()
         btnToggleDynamic.IsChecked = FlarenetApplication.Instance.CurrentCase.IsDynamicMode
@@ -442,7 +439,7 @@ Partial Public Class FlarenetMainWindow
 
         ' Resets the displayed simulation time to zero seconds before listeners delete the dynamic
         ' results.
-        dynamicSolver.CurrentTime = "Current Time:" & 0 & " " & "seconds"
+        statusBarTime.CurrentTime = "Current Time:" & 0 & " " & "seconds"
         Me.EventAggregator.GetEvent(Of DeleteDynamicDataEvent).Publish(New EventArgs)
     End Sub
 
@@ -454,7 +451,7 @@ Partial Public Class FlarenetMainWindow
         End If
     End Sub
 
-    Private Sub InitializeVersionComparision()
+    Private Sub InitializeVersionComparison()
         btnVersionCompare.IsEnabled = CanExecuteVersionCompare()
     End Sub
 
@@ -464,9 +461,9 @@ Partial Public Class FlarenetMainWindow
             ' Version compare is enabled only if the COM class with this CLSID can be created and
             ' exposes a Start method. Any failure, including an unregistered class, leaves it
             ' disabled. The instance is made only to ask, and is released at once.
-            Dim ogranizedType As Type = Type.GetTypeFromCLSID(New Guid("78503812-4570-42E6-98EF-CF72CF793EBB"))
-            If (ogranizedType IsNot Nothing) Then
-                Dim o As Object = Activator.CreateInstance(ogranizedType)
+            Dim versionCompareType As Type = Type.GetTypeFromCLSID(New Guid("78503812-4570-42E6-98EF-CF72CF793EBB"))
+            If (versionCompareType IsNot Nothing) Then
+                Dim o As Object = Activator.CreateInstance(versionCompareType)
                 Try
                     Return HasComMethod(o, "Start")
                 Finally

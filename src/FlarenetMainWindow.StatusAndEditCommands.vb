@@ -28,13 +28,13 @@ Imports FlarenetFramework.UnitOps
 Partial Public Class FlarenetMainWindow
     Inherits CommonShellWindow
 
-#Region "Private attribute Flow"
+#Region "Dynamic Assistant Wizard"
 
     Private dynamicAssistantWizardWindow As DynamicAssistantWizard
 
 #End Region
 
-#Region "Private method Flow"
+#Region "Status Bar and Edit Commands"
 
 
     ''' <summary>
@@ -186,13 +186,12 @@ Partial Public Class FlarenetMainWindow
         ' solve time. m_SolveTimer must already be set before this runs.
         Me.m_SolveTimer.Stop()
         Dim lTime As TimeSpan = Me.m_SolveTimer.Elapsed
-        Dim lResult As DateTime = DateTime.MinValue
         ' Elapsed time is added to DateTime.MinValue only so it can be formatted as a clock
         ' time. For example, 1 h 2 min 3.5 s shows as "1:02:03", with fractions of a second
         ' dropped.
-        Dim lResultTime As DateTime = lResult.Add(lTime)
+        Dim lResultTime As DateTime = DateTime.MinValue.Add(lTime)
         Dim lCalculationTimeString As String = String.Format(FnetResources.Resources.CalculationTime, lResultTime.ToString("H:mm:ss"))
-        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(CShort(2), "Solver", lCalculationTimeString)
+        FlarenetApplication.Instance.CurrentCase.CurrentSolver.AddMessage(FlarenetFramework.Messages.MessageCategory.Information, "Solver", lCalculationTimeString)
 
         FlarenetApplication.Instance.CurrentCase.ErrorMessageManager.AddTraceMessage(lCalculationTimeString)
 
@@ -275,7 +274,7 @@ Partial Public Class FlarenetMainWindow
             ' Only the PFD screen uses its own clipboard handling for copy. Other screens send
             ' the standard WPF Copy command to the focused element, such as a grid or text
             ' box.
-            If lScreen.ScreenFactoryKey = "PFDScreen" Then
+            If lScreen.ScreenFactoryKey = FlarenetScreenFactoryKeys.PFDScreenKey Then
                 ' If there is a selected screen, we try to execute the copy feature.
                 Dim lClipboardCommands As IClipboardCommands = TryCast(lScreen, IClipboardCommands)
 

@@ -98,20 +98,20 @@ Partial Public Class FlarenetMainWindow
         RefreshToggleButtons()
     End Sub
 
-    Private Sub SetZoomRibbonGroupItemStatus(benable As Boolean, vis As Visibility)
+    Private Sub SetZoomRibbonGroupItemStatus(enabled As Boolean, vis As Visibility)
         ' Relies on the item order in PFDZoomGroup: slots 1 to 6 are read by position, and
         ' DirectCast throws if a slot holds a different tool type. Reordering the group's items
         ' breaks this method.
-        Dim btnFitToWindow_Tooltip As ButtonTool =
+        Dim zoomAllButton As ButtonTool =
             DirectCast(Me.PFDZoomGroup.Items.Item(5), ButtonTool)
-        If btnFitToWindow_Tooltip IsNot Nothing Then
-            btnFitToWindow_Tooltip.IsEnabled = benable
+        If zoomAllButton IsNot Nothing Then
+            zoomAllButton.IsEnabled = enabled
         End If
 
-        Dim btnPFDDragZoomTooltip As ToggleButtonTool =
+        Dim dragZoomButton As ToggleButtonTool =
             DirectCast(Me.PFDZoomGroup.Items.Item(6), ToggleButtonTool)
-        If btnPFDDragZoomTooltip IsNot Nothing Then
-            btnPFDDragZoomTooltip.IsEnabled = benable
+        If dragZoomButton IsNot Nothing Then
+            dragZoomButton.IsEnabled = enabled
         End If
 
         ' Slots 1/3 and 2/4 are paired alternates. When the zoom tools are active, 2 and 4 are
@@ -222,7 +222,7 @@ Partial Public Class FlarenetMainWindow
     End Sub
 
 
-    Public Sub PaneCloseing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Public Sub PaneClosing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
 
         ' Unchecks the matching ribbon toggle so its state follows the pane being closed.
         If TypeOf sender Is PFDPalettePanel Then
@@ -280,8 +280,8 @@ Partial Public Class FlarenetMainWindow
     Public Sub RefreshData()
         ' Keeps only the text before the first "."; for example "12.75" shows as "Current Time:12
         ' seconds".
-        Dim tmp() As String = FlarenetApplication.Instance.GetSolver.Dynamic.Integrator.CurrentTime.ToString().Split("."c)
-        dynamicSolver.CurrentTime = "Current Time:" & tmp(0) & " seconds"
+        Dim timeParts() As String = FlarenetApplication.Instance.GetSolver.Dynamic.Integrator.CurrentTime.ToString().Split("."c)
+        statusBarTime.CurrentTime = "Current Time:" & timeParts(0) & " seconds"
     End Sub
 
 #End Region
@@ -312,34 +312,34 @@ Partial Public Class FlarenetMainWindow
             End If
         End While
 
-        ' kf is the settings slot number (RecentFile1 to RecentFile20). Empty slots are skipped,
+        ' slot is the settings slot number (RecentFile1 to RecentFile20). Empty slots are skipped,
         ' so key tips can have gaps, e.g. "01", "03".
-        Dim kf As Integer = 1
+        Dim slot As Integer = 1
         Dim fileName As String
         Do
-            fileName = TryCast(settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", kf)), String)
+            fileName = TryCast(settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", slot)), String)
             If Not String.IsNullOrEmpty(fileName) Then
                 ' Underscores are doubled so WPF shows them literally instead of treating them as
                 ' access-key markers; "my_case" is displayed as "my_case".
                 Dim recentFile As New ButtonTool() With { _
                     .Caption = Path.GetFileName(fileName).Replace("_", "__"), _
                     .ToolTip = fileName, _
-                    .KeyTip = kf.ToString("00", CultureInfo.InvariantCulture)}
+                    .KeyTip = slot.ToString("00", CultureInfo.InvariantCulture)}
                 AddHandler recentFile.Click, AddressOf recentFileButton_Click
                 applicationMenu.RecentItems.Add(recentFile)
             End If
-            kf = kf + 1
-        Loop While kf <= 20
+            slot = slot + 1
+        Loop While slot <= 20
     End Sub
 
     Private Sub recentFileButton_Click(sender As Object, e As RoutedEventArgs)
         If ConfirmAbandonCurrentCase() IsNot Nothing Then
             ' load that file
-            Dim clickedStream As String = CStr(DirectCast(sender, ButtonTool).ToolTip)
-            If System.IO.File.Exists(clickedStream) Then
-                OpenFile(clickedStream)
+            Dim clickedFilePath As String = CStr(DirectCast(sender, ButtonTool).ToolTip)
+            If System.IO.File.Exists(clickedFilePath) Then
+                OpenFile(clickedFilePath)
             Else
-                System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_Unable_Load & """" & clickedStream & """", My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+                System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_Unable_Load & """" & clickedFilePath & """", My.Application.Info.ProductName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
             End If
         End If
     End Sub
@@ -350,11 +350,11 @@ Partial Public Class FlarenetMainWindow
         filePath = Path.GetFullPath(filePath)
         Dim settings As MySettings = MySettings.Default
         Dim recentFiles As New List(Of String)(20)
-        Dim ki As Integer = 1
+        Dim readSlot As Integer = 1
         Do
-            recentFiles.Add(TryCast(settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", ki)), String))
-            ki = ki + 1
-        Loop While ki <= 20
+            recentFiles.Add(TryCast(settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", readSlot)), String))
+            readSlot = readSlot + 1
+        Loop While readSlot <= 20
         ' The list always holds 20 slots. An existing entry moves to the front. A new entry is
         ' inserted at the front and one matching the last slot's value is removed, keeping the
         ' count at 20.
@@ -366,12 +366,12 @@ Partial Public Class FlarenetMainWindow
             recentFiles.Insert(0, filePath)
             recentFiles.Remove(recentFiles.LastOrDefault())
         End If
-        Dim kj As Integer = 1
+        Dim writeSlot As Integer = 1
         Do
             ' All 20 slots are rewritten, so empty slots are stored as well.
-            settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", kj)) = recentFiles(kj - 1)
-            kj = kj + 1
-        Loop While kj <= 20
+            settings(String.Format(CultureInfo.InvariantCulture, "RecentFile{0}", writeSlot)) = recentFiles(writeSlot - 1)
+            writeSlot = writeSlot + 1
+        Loop While writeSlot <= 20
         settings.Save()
     End Sub
 #End Region
@@ -447,7 +447,7 @@ Partial Public Class FlarenetMainWindow
 
 #End Region
 
-#Region "Button Grouping and RibbonGroup Button Handle"
+#Region "Zoom All Tooltip"
 
     Private Sub btnPFDZoomAllEnabledChanged()
         If Me.btnPFDZoomAll.IsEnabled Then
@@ -482,7 +482,7 @@ Partial Public Class FlarenetMainWindow
         End If
     End Sub
 
-#Region "View Tab Events"
+#Region "Case Password"
     Private Sub LauncherShow_Click(sender As Object, e As RoutedEventArgs)
         ExecuteCommand("SetPassword")
     End Sub
@@ -513,8 +513,7 @@ Partial Public Class FlarenetMainWindow
 
         RegisterEvents()
         ' Selects the first visible tab after the menus and tabs have been re-enabled.
-        DirectCast(Me.contentHost, RibbonWindowContentHost).Ribbon.SelectedTab = DirectCast(Me.contentHost, RibbonWindowContentHost).
-            Ribbon.TabsInView(0)
+        Me.contentHost.Ribbon.SelectedTab = Me.contentHost.Ribbon.TabsInView(0)
     End Sub
 
     Private Sub SaveCurrentStatus()

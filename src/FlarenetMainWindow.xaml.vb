@@ -60,7 +60,7 @@ Partial Public Class FlarenetMainWindow
     ''' the window's WPF elements directly, because they belong to the thread that created them. It
     ''' has to go through the Dispatcher instead.
     ''' </summary>
-    Private aThread As System.Threading.Thread
+    Private solverThread As System.Threading.Thread
 
 #End Region
 

@@ -191,7 +191,7 @@ Partial Public Class PFDScreen
         Dim currentScreen As ScreenContentControl = curWindow.FindScreen(Function(s) TypeOf s Is PFDPalettePanel)
 
         If currentScreen IsNot Nothing Then
-            AddHandler currentScreen.Closing, AddressOf PaneCloseing
+            AddHandler currentScreen.Closing, AddressOf PaneClosing
             AddHandler DirectCast(System.Windows.Application.Current.MainWindow, FlarenetMainWindow).btnModelPalette.Checked, AddressOf ModelPaletteChecked
             AddHandler DirectCast(System.Windows.Application.Current.MainWindow, FlarenetMainWindow).btnModelPalette.Unchecked, AddressOf ModelPaletteUnChecked
             DirectCast(System.Windows.Application.Current.MainWindow, FlarenetMainWindow).btnModelPalette.IsChecked = True
@@ -892,7 +892,7 @@ Partial Public Class PFDScreen
     End Sub
 
 
-    Public Sub PaneCloseing(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Public Sub PaneClosing(sender As Object, e As System.ComponentModel.CancelEventArgs)
         If TypeOf sender Is PFDPalettePanel Then
             DirectCast(System.Windows.Application.Current.MainWindow, FlarenetMainWindow).btnModelPalette.IsChecked = False
             Me.btnModelPalette.IsChecked = False
@@ -922,7 +922,7 @@ Partial Public Class PFDScreen
                         currentScreen = flarenetOuterWindow.FindScreen(Function(s) TypeOf s Is PFDPalettePanel)
                         ' The pane just shown is looked up again so that its closing can clear
                         ' both toggles.
-                        AddHandler currentScreen.Closing, AddressOf PaneCloseing
+                        AddHandler currentScreen.Closing, AddressOf PaneClosing
                     Else
                         Dim previewScreen As FlarenetMainWindow = CType(Application.Current.MainWindow, FlarenetMainWindow)
                         previewScreen.CloseScreen(currentScreen)
@@ -1069,7 +1069,7 @@ Partial Public Class PFDScreen
                 Case "StopPFD"
                     If FlarenetApplication.Instance.CurrentCase.IsDynamicMode Then
                         Me._mainWindow.DynamicStop()
-                        Me._mainWindow.ChangeStatusLabelClcikStop()
+                        Me._mainWindow.ChangeStatusLabelClickStop()
                     Else
 
                         Me._mainWindow.Abort()
@@ -1285,7 +1285,7 @@ Partial Public Class PFDScreen
     Public Sub CaculationModeValueChanged(ByVal sender As Object, ByVal e As EventArgs)
         FlarenetApplication.Instance.GetSolver.CalculationMode = CInt(Me.ComboBoxToolCalculationMode.Value)
         If (Me._mainWindow IsNot Nothing) Then
-            Me._mainWindow.HandleCaculationModeValueChangedEvent()
+            Me._mainWindow.HandleCalculationModeValueChangedEvent()
         End If
     End Sub
     Private Sub ScenariosToolValueChanged(ByVal sender As Object, ByVal e As EventArgs)

@@ -25,7 +25,7 @@ Public Class DynamicTests
         ig.EndTime.Value = endTime
         c.CurrentSolver.RunDynamics()
         Assert.Equal(Common.en_EngineStatus.Solved, c.CurrentSolver.SimulationStatus)
-        Return logger.VariableHistoryList(0).Histrory
+        Return logger.VariableHistoryList(0).History
     End Function
 
     <Fact>

@@ -39,8 +39,8 @@ Namespace FlarenetFramework
             TimeArray.Add(t)
             Trim(TimeArray)
             For Each h In VariableHistoryList
-                h.Histrory.Add(h.VariableReference.Value(r))
-                Trim(h.Histrory)
+                h.History.Add(h.VariableReference.Value(r))
+                Trim(h.History)
             Next
         End Sub
 
@@ -51,7 +51,7 @@ Namespace FlarenetFramework
         Public Sub ClearData()
             TimeArray.Clear()
             For Each h In VariableHistoryList
-                h.Histrory.Clear()
+                h.History.Clear()
             Next
         End Sub
     End Class
@@ -59,7 +59,7 @@ Namespace FlarenetFramework
     ''' <summary>One logged variable and its values (SI).</summary>
     Public Class VariableHistory
         Public Property VariableReference As VariableReference
-        Public ReadOnly Property Histrory As New List(Of Double)
+        Public ReadOnly Property History As New List(Of Double)
     End Class
 
     ''' <summary>A result value of a unit operation: a Double property of its pipe, node, source or KO drum result.</summary>

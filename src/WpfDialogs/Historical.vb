@@ -45,7 +45,7 @@ Public NotInheritable Class LoggedData
     ''' during a run lacks the first samples.
     ''' </summary>
     Public Shared Function ValueAt(data As DataLoggerObject, h As VariableHistory, i As Integer) As Double
-        Dim k = i - (data.TimeArray.Count - h.Histrory.Count)
-        Return If(k < 0 OrElse k >= h.Histrory.Count, Double.NaN, h.Histrory(k))
+        Dim k = i - (data.TimeArray.Count - h.History.Count)
+        Return If(k < 0 OrElse k >= h.History.Count, Double.NaN, h.History(k))
     End Function
 End Class
