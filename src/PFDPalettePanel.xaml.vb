@@ -79,7 +79,6 @@ Partial Public Class PFDPalettePanel : Inherits ScreenContentControl
 
     Set(value As IEventAggregator)
       If _eventAggregator IsNot value Then
-        Dim oldValue = _eventAggregator
         If _eventAggregator IsNot Nothing Then
           UnregisterEvents(_eventAggregator)
         End If

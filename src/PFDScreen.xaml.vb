@@ -26,7 +26,7 @@ Partial Public Class PFDScreen
             Return FlarenetScreenFactoryKeys.PFDScreenKey
         End Get
     End Property
-    Dim LabeTextForPrintPreview As String
+    Dim LabelTextForPrintPreview As String
     Dim UnitStrForPrintPreview As String
     Private _Form As PFD.PFDMainForm = Nothing
     Public Sub New()
@@ -234,7 +234,7 @@ Partial Public Class PFDScreen
     ''' Only the first three names fill the legend. A longer list matches no branch, so the three
     ''' cells keep their previous contents, while the print strings below still include every name.
     ''' </summary>
-    Private Sub RefreshLabeLegend(ByVal list As ObservableCollection(Of String))
+    Private Sub RefreshLabelLegend(ByVal list As ObservableCollection(Of String))
         If list.Count = 0 Then
             Me.contentName1.Content = ""
             Me.contentName2.Content = ""
@@ -255,7 +255,7 @@ Partial Public Class PFDScreen
 
         ' The print-preview strings are rebuilt from the list, and an empty list leaves them empty.
         ' Example: names A, B and C give "A/B/C", and their units are joined as "uA:uB:uC".
-        LabeTextForPrintPreview = String.Empty
+        LabelTextForPrintPreview = String.Empty
         UnitStrForPrintPreview = String.Empty
         If list.Count = 0 Then
             Me.legendBorder.Visibility = Visibility.Collapsed
@@ -265,10 +265,10 @@ Partial Public Class PFDScreen
             Me.legendBorder.Visibility = Visibility.Visible
             For Each labelName As String In list
 
-                If LabeTextForPrintPreview = String.Empty Then
-                    LabeTextForPrintPreview = labelName
+                If LabelTextForPrintPreview = String.Empty Then
+                    LabelTextForPrintPreview = labelName
                 Else
-                    LabeTextForPrintPreview = LabeTextForPrintPreview & "/" & labelName
+                    LabelTextForPrintPreview = LabelTextForPrintPreview & "/" & labelName
                 End If
                 If UnitStrForPrintPreview = String.Empty Then
                     UnitStrForPrintPreview = _Form.GetUnitStringByLabelName(labelName)
@@ -295,7 +295,7 @@ Partial Public Class PFDScreen
             Dim unitOperationOutput As ObservableCollection(Of String) = FlarenetApplication.Instance.GetPreferences.CustomerLabelList(Me.ComboboxFlowsheetLabel.SelectedIndex).LabelUnitList
             If unitOperationOutput IsNot Nothing Then
 
-                RefreshLabeLegend(unitOperationOutput)
+                RefreshLabelLegend(unitOperationOutput)
                 _Form.RefreshTextForUnitOperationByLabel(unitOperationOutput)
                 _Form.RefreshTextForUnitOperationWithoutLabel()
             End If
@@ -416,7 +416,7 @@ Partial Public Class PFDScreen
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Unsubscribe(AddressOf Me.OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of PFDResetValuesOnXYAxisEvent).Unsubscribe(AddressOf Me.OnPFDResetValuesOnXYAxisEvent)
         aggregator.GetEvent(Of PFDAddSourceFromImportEvent).Unsubscribe(AddressOf Me.OnPFDAddSourceFromImportEvent)
-        aggregator.GetEvent(Of PFDDeleteSouceFromImportEvent).Unsubscribe(AddressOf Me.OnPFDDeleteSouceFromImportEvent)
+        aggregator.GetEvent(Of PFDDeleteSouceFromImportEvent).Unsubscribe(AddressOf Me.OnPFDDeleteSourceFromImportEvent)
         aggregator.GetEvent(Of PFDPaletteButtonMouseDownEvent).Unsubscribe(AddressOf Me.OnPFDPaletteButtonMouseDownEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Unsubscribe(AddressOf Me.OnCurrentScenarioChangeEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf Me.OnUpdateDynamicDataEvent)
@@ -428,7 +428,7 @@ Partial Public Class PFDScreen
         aggregator.GetEvent(Of NodeUpdatedFromEditorEvent).Subscribe(AddressOf Me.OnNodeUpdatedFromEditorEvent)
         aggregator.GetEvent(Of PFDResetValuesOnXYAxisEvent).Subscribe(AddressOf Me.OnPFDResetValuesOnXYAxisEvent)
         aggregator.GetEvent(Of PFDAddSourceFromImportEvent).Subscribe(AddressOf Me.OnPFDAddSourceFromImportEvent)
-        aggregator.GetEvent(Of PFDDeleteSouceFromImportEvent).Subscribe(AddressOf Me.OnPFDDeleteSouceFromImportEvent)
+        aggregator.GetEvent(Of PFDDeleteSouceFromImportEvent).Subscribe(AddressOf Me.OnPFDDeleteSourceFromImportEvent)
         aggregator.GetEvent(Of PFDPaletteButtonMouseDownEvent).Subscribe(AddressOf Me.OnPFDPaletteButtonMouseDownEvent)
         aggregator.GetEvent(Of CurrentScenarioChangedEvent).Subscribe(AddressOf Me.OnCurrentScenarioChangeEvent)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf Me.OnUpdateDynamicDataEvent)
@@ -494,7 +494,7 @@ Partial Public Class PFDScreen
             Form.AddSourceFromImportSource(args.Name, New PFD.DragItem(args.DragDataType, args.DragDataIcon, 0))
         End If
     End Sub
-    Public Sub OnPFDDeleteSouceFromImportEvent(ByVal args As PFDDeleteSouceFromImportEventArgs)
+    Public Sub OnPFDDeleteSourceFromImportEvent(ByVal args As PFDDeleteSouceFromImportEventArgs)
         If Me.GetIsPresented() Then
             Form.DeleteSourceFromImportSource(args.UO)
         End If
@@ -699,14 +699,11 @@ Partial Public Class PFDScreen
                     Exit Sub
                 End If
             Else
-                ' borderNodes comes back ordered left, top, right, bottom, so these local names do
-                ' not match their contents. topestNode holds the leftmost node and drives X.
-                ' rightestNode holds the topmost node and drives Y. mostLeftNode holds the
-                ' rightmost node. mostLowerNode holds the lowest node.
-                Dim topestNode As Lassalle.Flow.Node = borderNodes(0)
-                Dim rightestNode As Lassalle.Flow.Node = borderNodes(1)
-                Dim mostLeftNode As Lassalle.Flow.Node = borderNodes(2)
-                Dim mostLowerNode As Lassalle.Flow.Node = borderNodes(3)
+                ' borderNodes comes back ordered left, top, right, bottom.
+                Dim leftNode As Lassalle.Flow.Node = borderNodes(0)
+                Dim topNode As Lassalle.Flow.Node = borderNodes(1)
+                Dim rightNode As Lassalle.Flow.Node = borderNodes(2)
+                Dim bottomNode As Lassalle.Flow.Node = borderNodes(3)
                 Dim horizontalMaximum As Integer = currentAddFlow.HorizontalScroll.Maximum
                 Dim verticalMaximum As Integer = currentAddFlow.VerticalScroll.Maximum
 
@@ -735,7 +732,7 @@ Partial Public Class PFDScreen
 
                 If currentAddFlow.HorizontalScroll.Visible Then
                     Dim scrollPosX As Integer = currentAddFlow.ScrollPosition.X
-                    scrollPosX += topestNode.Location.X * zoomFactor / scrollBarStepX
+                    scrollPosX += leftNode.Location.X * zoomFactor / scrollBarStepX
                     currentAddFlow.ScrollPosition = New System.Drawing.Point(scrollPosX - 10, currentAddFlow.ScrollPosition.Y)
 
                 End If
@@ -743,9 +740,9 @@ Partial Public Class PFDScreen
                 If currentAddFlow.VerticalScroll.Visible Then
                     Dim scrollPosY As Integer = currentAddFlow.ScrollPosition.Y
                     If scrollBarStepY <> 0 Then
-                        scrollPosY += rightestNode.Location.Y * zoomFactor / scrollBarStepY
+                        scrollPosY += topNode.Location.Y * zoomFactor / scrollBarStepY
                     Else
-                        scrollPosY += rightestNode.Location.Y * zoomFactor
+                        scrollPosY += topNode.Location.Y * zoomFactor
                     End If
                     currentAddFlow.ScrollPosition = New System.Drawing.Point(currentAddFlow.ScrollPosition.X, scrollPosY - 10)
                 End If
@@ -754,9 +751,9 @@ Partial Public Class PFDScreen
                 nodeOffsetY = CInt(currentAddFlow.VerticalScroll.Value * scrollBarStepY)
 
                 'this is the move value that make the node at the center
-                nodeOffsetX = CInt(currentAddFlow.Width / 2 - ((mostLeftNode.Location.X + mostLeftNode.Rect.Width - topestNode.Location.X) * zoomFactor / 2 + topestNode.Location.X * zoomFactor - nodeOffsetX))
+                nodeOffsetX = CInt(currentAddFlow.Width / 2 - ((rightNode.Location.X + rightNode.Rect.Width - leftNode.Location.X) * zoomFactor / 2 + leftNode.Location.X * zoomFactor - nodeOffsetX))
 
-                nodeOffsetY = CInt(currentAddFlow.Height / 2 - ((mostLowerNode.Location.Y + mostLowerNode.Rect.Height - rightestNode.Location.Y) * zoomFactor / 2 + (rightestNode.Location.Y) * zoomFactor - nodeOffsetY))
+                nodeOffsetY = CInt(currentAddFlow.Height / 2 - ((bottomNode.Location.Y + bottomNode.Rect.Height - topNode.Location.Y) * zoomFactor / 2 + (topNode.Location.Y) * zoomFactor - nodeOffsetY))
                 ' Offsets are in pixels, so dividing by the step turns them into scroll units.
                 ' Continuing the example: scroll 490 is 980 px. If the selection spans X 1000 to
                 ' 1200, its centre sits 120 px from the left edge, so it must move 400 - 120 = 280
@@ -843,16 +840,16 @@ Partial Public Class PFDScreen
         End If
     End Sub
     Private Function GetUsedSize() As System.Windows.Size
-        Dim bordersNode As List(Of Lassalle.Flow.Node) = GetBorderNodes(Form.m_PFDManager.AddFlow1, True)
+        Dim borderNodes As List(Of Lassalle.Flow.Node) = GetBorderNodes(Form.m_PFDManager.AddFlow1, True)
         Dim desiredSize As New System.Windows.Size()
 
-        If bordersNode.Count = 0 Then
+        If borderNodes.Count = 0 Then
             Return desiredSize
         Else
             ' The size spans from the leftmost/topmost node's location to the far edge of the
             ' rightmost/lowest node.
-            desiredSize.Width = bordersNode(2).Location.X + bordersNode(2).Rect.Width - bordersNode(0).Location.X
-            desiredSize.Height = bordersNode(3).Location.Y + bordersNode(3).Rect.Height - bordersNode(1).Location.Y
+            desiredSize.Width = borderNodes(2).Location.X + borderNodes(2).Rect.Width - borderNodes(0).Location.X
+            desiredSize.Height = borderNodes(3).Location.Y + borderNodes(3).Rect.Height - borderNodes(1).Location.Y
             Return desiredSize
         End If
 
@@ -929,7 +926,7 @@ Partial Public Class PFDScreen
                     End If
 
                 Case "PrintPreview"
-                    frm.PrintPreview(Me.ComboBoxPrintOptions.SelectedIndex, LabeTextForPrintPreview, UnitStrForPrintPreview)
+                    frm.PrintPreview(Me.ComboBoxPrintOptions.SelectedIndex, LabelTextForPrintPreview, UnitStrForPrintPreview)
 
                 Case "SaveImage"
                     frm.SaveImage()
@@ -1108,15 +1105,14 @@ Partial Public Class PFDScreen
                     Exit Sub
 
                 Case "DeleteViewPort"
-                    ' This local shadows the Shared currentViewPort field.
-                    Dim currentViewPort = DirectCast(ComboBoxViewPort.SelectedItem, ViewPort)
-                    If currentViewPort Is Nothing Then
+                    Dim selectedViewPort = DirectCast(ComboBoxViewPort.SelectedItem, ViewPort)
+                    If selectedViewPort Is Nothing Then
                         If oldViewPort IsNot Nothing Then
                             FlarenetApplication.Instance.GetPreferences().ViewPortsList.Remove(oldViewPort)
                             Me.ComboBoxViewPort.SelectedIndex = 0
                         End If
                     Else
-                        FlarenetApplication.Instance.GetPreferences().ViewPortsList.Remove(currentViewPort)
+                        FlarenetApplication.Instance.GetPreferences().ViewPortsList.Remove(selectedViewPort)
                         Me.ComboBoxViewPort.SelectedIndex = 0
                     End If
                 Case "FindObject"
@@ -1318,8 +1314,8 @@ Partial Public Class PFDScreen
     ''' </summary>
     Private Function GenerateViewPortName() As String
         Const VIEWPORT_BASE_NAME As String = "View Port "
-        Dim tempValue As Integer = 1
-        Dim viewportName As String = VIEWPORT_BASE_NAME & tempValue
+        Dim viewPortNumber As Integer = 1
+        Dim viewportName As String = VIEWPORT_BASE_NAME & viewPortNumber
 
         ' The outer loop runs Count + 1 passes because a number bumped late in one pass can
         ' collide with an entry scanned earlier. Example: with the list ordered "View Port 2",
@@ -1328,8 +1324,8 @@ Partial Public Class PFDScreen
         For currentIndex As Integer = 0 To FlarenetApplication.Instance.GetPreferences.ViewPortsList.Count()
             For Each existingViewport As ViewPort In FlarenetApplication.Instance.GetPreferences.ViewPortsList
                 If existingViewport.Name = viewportName Then
-                    tempValue += 1
-                    viewportName = VIEWPORT_BASE_NAME & tempValue
+                    viewPortNumber += 1
+                    viewportName = VIEWPORT_BASE_NAME & viewPortNumber
                 End If
             Next
 
@@ -1369,7 +1365,7 @@ Partial Public Class PFDScreen
         Me.ComboBoxViewPort.Text = textName.Text
     End Sub
 #End Region
-#Region "TempFunctions"
+#Region "Diagram Keyboard, Scroll and Mouse Handlers"
 
     Private Sub MainWindow_KeyUP(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs)
         If TypeOf e.OriginalSource Is System.Windows.Controls.Primitives.TextBoxBase Then Return
@@ -1440,8 +1436,8 @@ Partial Public Class PFDScreen
     ''' <summary>
     ''' Setting IsChecked does not raise Click, so this does not loop back into ExecuteCommand.
     ''' </summary>
-    Private Sub OnPanModeChanged(ByVal _panMode As Boolean)
-        Me.PanMode.IsChecked = _panMode
+    Private Sub OnPanModeChanged(ByVal isPanMode As Boolean)
+        Me.PanMode.IsChecked = isPanMode
     End Sub
 
 
@@ -1454,22 +1450,21 @@ Partial Public Class PFDScreen
         Dim btn As Infragistics.Windows.Ribbon.ButtonTool = CType(sender, Infragistics.Windows.Ribbon.ButtonTool)
         For Each vp As ViewPort In FlarenetApplication.Instance.GetPreferences.ViewPortsList
             If (String.Compare(btn.Content.ToString(), vp.Name, True) = 0) Then
-                ' currentViewPort is assigned before RefresheViewport because setting the label
+                ' currentViewPort is assigned before RefreshViewport because setting the label
                 ' combo there runs the label handler. That handler writes DisplayCustomLabel into
                 ' currentViewPort, so the view receives its own label back rather than changing
                 ' another view.
                 currentViewPort = vp
-                RefresheViewport(vp)
+                RefreshViewport(vp)
                 Exit For
             End If
         Next
     End Sub
-    Private Sub RefresheViewport(ByVal curVp As ViewPort)
+    Private Sub RefreshViewport(ByVal vp As ViewPort)
 
-        Dim bSet As Boolean = False
-        If curVp IsNot Nothing Then
+        Dim labelMatched As Boolean = False
+        If vp IsNot Nothing Then
 
-            Dim vp As ViewPort = (curVp)
             ' Zoom is applied before the scroll position because the scrollable range follows the
             ' zoomed diagram size.
             Me.Zoom = vp.ZoomFactor
@@ -1480,14 +1475,14 @@ Partial Public Class PFDScreen
                 ' nothing matches, the first label is chosen, and the label handler then stores
                 ' that label's name in the view.
                 If (String.Compare(label.LabelName, vp.DisplayCustomLabel, True) = 0) Then
-                    bSet = True
+                    labelMatched = True
                     Me.ComboboxFlowsheetLabel.Value = label
                 End If
 
             Next
 
 
-            If Not bSet Then
+            If Not labelMatched Then
                 Me.ComboboxFlowsheetLabel.Value = FlarenetApplication.Instance.GetPreferences.CustomerLabelList(0)
             End If
         End If

@@ -19,7 +19,7 @@ Partial Public Class PipeDetailResultScreen
     Inherits ScreenContentControl
     Private window As CommonShellWindow
     Private scrParent As en_ScreenParent
-    Private strName As String
+    Private pipeName As String
     Private plot As IPlot
     Private plotObj As PlotCtrl
     Private myGraph As IGraph
@@ -43,7 +43,7 @@ Partial Public Class PipeDetailResultScreen
     Public Overrides Sub InitializeScreen(ByVal container As IUnityContainer, ByVal screenSubject As ScreenSubject, ByVal screenState As ScreenState)
         MyBase.InitializeScreen(container, screenSubject, screenState)
 
-        strName = CType(screenSubject, FlarenetScreenSubject).PipeName
+        pipeName = CType(screenSubject, FlarenetScreenSubject).PipeName
         scrParent = CType(screenSubject, FlarenetScreenSubject).ScreenParent
         ' Only the first main window of the shell is used as owner and event source.
         window = CType(UnityContainer.Resolve(Of IShellApplication).MainWindows(0), CommonShellWindow)
@@ -55,13 +55,13 @@ Partial Public Class PipeDetailResultScreen
         ' default, which is visible.
         Select Case scrParent
             Case en_ScreenParent.inputoutput_screen
-                Header = String.Format(FnetResources.Resources.Caption_Compositions_Detail, strName)
+                Header = String.Format(FnetResources.Resources.Caption_Compositions_Detail, pipeName)
                 groupComposition.Visibility = Windows.Visibility.Visible
             Case en_ScreenParent.properties_screen
-                Header = String.Format(FnetResources.Resources.Caption_PhysicalProperty_Detail, strName)
+                Header = String.Format(FnetResources.Resources.Caption_PhysicalProperty_Detail, pipeName)
                 groupComposition.Visibility = Windows.Visibility.Collapsed
             Case en_ScreenParent.pipes_screen
-                Header = String.Format(FnetResources.Resources.Caption_PressureFlow_Detail, strName)
+                Header = String.Format(FnetResources.Resources.Caption_PressureFlow_Detail, pipeName)
                 groupComposition.Visibility = Windows.Visibility.Collapsed
 
         End Select
@@ -76,8 +76,8 @@ Partial Public Class PipeDetailResultScreen
         End If
 
         args.ScrParent = scrParent
-        _FormTabular = New WpfDialogs.PipeDetailResult(strName, scrParent, window)
-        _FormPlot = New WpfDialogs.StripChartOfPipes(strName, scrParent, window, args, Me.Header)
+        _FormTabular = New WpfDialogs.PipeDetailResult(pipeName, scrParent, window)
+        _FormPlot = New WpfDialogs.StripChartOfPipes(pipeName, scrParent, window, args, Me.Header)
         Content = FormTabular
         GeneratePropertyOptions(scrParent)
 
@@ -188,11 +188,11 @@ Partial Public Class PipeDetailResultScreen
     ''' Only the view radios, Switch Phases and Excel follow the flag. The property list and
     ''' composition radios are left as they are.
     ''' </summary>
-    Public Sub DisableControl(ByVal result As Boolean)
-        RadioTabular.IsEnabled = result
-        RadioPlot.IsEnabled = result
-        btnToggleSwitchPhases.IsEnabled = result
-        btExcel.IsEnabled = result
+    Public Sub DisableControl(ByVal enabled As Boolean)
+        RadioTabular.IsEnabled = enabled
+        RadioPlot.IsEnabled = enabled
+        btnToggleSwitchPhases.IsEnabled = enabled
+        btExcel.IsEnabled = enabled
     End Sub
 
     Public Sub OnUpdateDynamicDataEvent(args As UpdateDynamicDataEventArgs)
@@ -242,11 +242,11 @@ Partial Public Class PipeDetailResultScreen
     ''' Each screen keeps its own counter. At 0 it means the auto-scaled axis ranges have not been
     ''' captured yet for the current property; cbtManual_Click captures them once and raises it to 1.
     ''' </summary>
-    Private countFofXY As Integer = 0
+    Private axisRangeSaveCount As Integer = 0
     Private Sub ddlProperty_SelectedItemChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of Object))
         ' Resetting the counter makes the next Manual click capture the ranges of the newly chosen
         ' series instead of the previous one.
-        countFofXY = 0
+        axisRangeSaveCount = 0
         'default is auto scale for plot
         If cbtManual.IsChecked Then
             cbtManual.IsChecked = False
@@ -271,13 +271,13 @@ Partial Public Class PipeDetailResultScreen
         FormPlot.MyArgs = args
         EventAggregator.GetEvent(Of ChangeTheSeriesOfPlot).Publish(args)
         'disbale editing for series
-        Dim ListLineSerieLine As New List(Of AspenTech.Visualisation.Controls.Plot.DataSeries)
+        Dim seriesList As New List(Of AspenTech.Visualisation.Controls.Plot.DataSeries)
         If myGraph.DataSeriesCollection.Count > 0 Then
             For Each item As DataSeries In myGraph.DataSeriesCollection
-                ListLineSerieLine.Add(item)
+                seriesList.Add(item)
             Next
         End If
-        listLine.ItemsSource = ListLineSerieLine
+        listLine.ItemsSource = seriesList
         listLine.DisplayMemberPath = "Label"
         ' The selection is cleared before the editors are reset. Their change handlers then find
         ' no selected series, so no series gets overwritten with black or blank values.
@@ -321,8 +321,7 @@ Partial Public Class PipeDetailResultScreen
         End If
         If screenParent = en_ScreenParent.inputoutput_screen Then
             'generate all of componemt list from FLARENET
-            Dim temps As List(Of Component) = FlarenetApplication.Instance.GetComponents()
-            For Each com As Component In temps
+            For Each com As Component In FlarenetApplication.Instance.GetComponents()
                 cboItems.Add(com.Name.Trim)
             Next
             Me.ddlProperty.ItemsSource = cboItems
@@ -428,24 +427,24 @@ Partial Public Class PipeDetailResultScreen
         graphLayout = plotObj.Plot.Frames(0).GraphLayout
 
         FormatRibbonGroup2.DataContext = plotObj
-        Dim ribbonGroupData As New List(Of String)
-        ribbonGroupData.Add("Axis Labels")
-        ribbonGroupData.Add("Axis Scales")
+        Dim plotElementNames As New List(Of String)
+        plotElementNames.Add("Axis Labels")
+        plotElementNames.Add("Axis Scales")
         ' The element names here are compared as literal strings in the font handlers and in
         ' SetFontSizeBinding. "Lengend" must be spelled the same way in all of them.
-        ribbonGroupData.Add("Lengend")
-        ribbonGroupData.Add("Title")
-        ComboBoxToolPlotTags.ItemsSource = ribbonGroupData
+        plotElementNames.Add("Lengend")
+        plotElementNames.Add("Title")
+        ComboBoxToolPlotTags.ItemsSource = plotElementNames
         ' Setting the selection fires ComboBoxToolPlotTags_SelectedItemChanged, which reads
         ' graphLayout and myGraph. That is why both are assigned at the top of this method.
         ComboBoxToolPlotTags.SelectedItem = "Axis Labels"
 
         ' get the avaibalbe font frmo the machine
-        Dim FontFamliyCollections As List(Of System.Windows.Media.FontFamily) = New List(Of System.Windows.Media.FontFamily)
+        Dim fontFamilies As List(Of System.Windows.Media.FontFamily) = New List(Of System.Windows.Media.FontFamily)
         For Each ff As System.Windows.Media.FontFamily In System.Windows.Media.Fonts.SystemFontFamilies
-            FontFamliyCollections.Add(ff)
+            fontFamilies.Add(ff)
         Next
-        ComboBoxToolFontFamliys.ItemsSource = FontFamliyCollections
+        ComboBoxToolFontFamliys.ItemsSource = fontFamilies
         ComboBoxToolFontFamliys.DisplayMemberPath = "Source"
 
         Dim FontSizeCollections As List(Of Double) = New List(Of Double)
@@ -515,13 +514,13 @@ Partial Public Class PipeDetailResultScreen
         symbolStyles.Add(SymbolStyle.DownSpike)
         cetSymbolStyle.ItemsSource = symbolStyles
 
-        Dim ListLineSerieLine As New List(Of AspenTech.Visualisation.Controls.Plot.DataSeries)
+        Dim seriesList As New List(Of AspenTech.Visualisation.Controls.Plot.DataSeries)
         If myGraph.DataSeriesCollection.Count > 0 Then
             For Each item As DataSeries In myGraph.DataSeriesCollection
-                ListLineSerieLine.Add(item)
+                seriesList.Add(item)
             Next
         End If
-        listLine.ItemsSource = ListLineSerieLine
+        listLine.ItemsSource = seriesList
         listLine.DisplayMemberPath = "Label"
     End Sub
     Private oldMinAxisX As Double
@@ -533,13 +532,13 @@ Partial Public Class PipeDetailResultScreen
         Dim AxisY As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1)
         ' The ranges are captured only on the first click after a property change. Later toggles
         ' then restore the auto-scaled range, not one typed in manually.
-        If countFofXY = 0 Then
+        If axisRangeSaveCount = 0 Then
             ' These read Value directly and ignore the RRangeValue Valid flag.
             oldMinAxisX = AxisX.DataRange.Minimum.Value
             oldMinAxisY = AxisY.DataRange.Minimum.Value
             oldMaxAxisX = AxisX.DataRange.Maximum.Value
             oldMaxAxisY = AxisY.DataRange.Maximum.Value
-            countFofXY += 1
+            axisRangeSaveCount += 1
         End If
 
         If cbtManual.IsChecked Then

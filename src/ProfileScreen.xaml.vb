@@ -266,30 +266,30 @@ Public Class ProfileScreen
     End Sub
 
     Private Sub UltraButtonExcel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim xlversion As Integer = Common.VersionOfExcel()
-        Dim pdf As New DataPresenterExcelExporter
-        Dim settingPDF As New ExportOptions
+        Dim excelVersion As Integer = Common.VersionOfExcel()
+        Dim exporter As New DataPresenterExcelExporter
+        Dim exportOptions As New ExportOptions
         ' Only these Excel versions are exported, as .xlsx in Excel2007 format. Any other
         ' value from VersionOfExcel, apart from 2003 below, makes the button do nothing, with
         ' no message.
-        If xlversion = 2007 Or xlversion = 2010 Or xlversion = 2013 Or xlversion = 2016 Then
-            Dim Fn As String = Common.GetTempFileName(".xlsx")
+        If excelVersion = 2007 Or excelVersion = 2010 Or excelVersion = 2013 Or excelVersion = 2016 Then
+            Dim fileName As String = Common.GetTempFileName(".xlsx")
             ' Only IOException is caught and shown. Any other failure from the export or
             ' Process.Start propagates to the caller.
             Try
-                pdf.Export(CType(_FormDataGrid.ProfileDataGrid, DataPresenterBase), Fn, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, settingPDF)
+                exporter.Export(_FormDataGrid.ProfileDataGrid, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel2007, exportOptions)
                 ' Opens the temporary file with whatever application is associated with its
                 ' extension.
-                Process.Start(Fn)
+                Process.Start(fileName)
             Catch ex As IOException
                 MessageBox.Show(ex.Message)
             End Try
         End If
-        If xlversion = 2003 Then
-            Dim Fn As String = Common.GetTempFileName(".xls")
+        If excelVersion = 2003 Then
+            Dim fileName As String = Common.GetTempFileName(".xls")
             Try
-                pdf.Export(CType(_FormDataGrid.ProfileDataGrid, DataPresenterBase), Fn, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, settingPDF)
-                Process.Start(Fn)
+                exporter.Export(_FormDataGrid.ProfileDataGrid, fileName, Infragistics.Documents.Excel.WorkbookFormat.Excel97To2003, exportOptions)
+                Process.Start(fileName)
             Catch ex As IOException
                 MessageBox.Show(ex.Message)
             End Try

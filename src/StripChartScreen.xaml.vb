@@ -135,12 +135,12 @@ Public Partial Class StripChartScreen
     ComboBoxToolFontSize.ItemsSource = listFontSize
 
     'graph X Type
-    Dim listPlotXAxisTypes As New List(Of String)
-    listPlotXAxisTypes.Add("Mesh")
-    listPlotXAxisTypes.Add("Vertical")
-    listPlotXAxisTypes.Add("Horizontal")
-    listPlotXAxisTypes.Add("No grid")
-    cetType.ItemsSource = listPlotXAxisTypes
+    Dim listGridTypes As New List(Of String)
+    listGridTypes.Add("Mesh")
+    listGridTypes.Add("Vertical")
+    listGridTypes.Add("Horizontal")
+    listGridTypes.Add("No grid")
+    cetType.ItemsSource = listGridTypes
     cetType.SelectedItem = "Mesh"
 
     'graph display types
@@ -263,7 +263,6 @@ Public Partial Class StripChartScreen
     End Get
     Set(value As IEventAggregator)
       If Not _eventAggregator Is value Then
-        Dim oldValue = _eventAggregator
         If Not _eventAggregator Is Nothing Then
           UnregisterEvents(_eventAggregator)
         End If
@@ -303,9 +302,9 @@ Public Partial Class StripChartScreen
   ''' on this screen snapshots the automatic axis range. Later clicks keep that snapshot until
   ''' DynamicStopClicked resets it.
   ''' </summary>
-  Private countFofXY As Integer = 0
+  Private axisRangeSaveCount As Integer = 0
   Private Sub DynamicStopClicked(args As EventArgs)
-    countFofXY = 0
+    axisRangeSaveCount = 0
   End Sub
   Private Sub UpdateToolMenuItem(args As EventArgs)
 
@@ -332,7 +331,7 @@ Public Partial Class StripChartScreen
   End Sub
   Public Sub UpdatePlotLegend(ByVal updateLegendArgs As UpdatePlotLegendEventArgs)
     ' Renames the legend tag on every logged variable whose tag equals the old value.
-    For Each newVar As VariableHistory In CType(myData.VariableHistoryList, Collection(Of VariableHistory))
+    For Each newVar As VariableHistory In myData.VariableHistoryList
       If newVar.VariableReference.TagForPlotLegend = updateLegendArgs.OldValue Then
         newVar.VariableReference.TagForPlotLegend = updateLegendArgs.NewValue
       End If
@@ -356,11 +355,11 @@ Public Partial Class StripChartScreen
     ' The text must have three colon-separated parts, read as hours, minutes and seconds. For
     ' example "01:02:03" gives 3600 + 120 + 3 = 3723 seconds.
     Dim timeInputInSecond As Double = CommonExtension.ToDouble(Convert.ToInt32(times(0)) * 3600 + Convert.ToInt32(times(1)) * 60 + Convert.ToInt32(times(2)))
-    Dim drwaInterval As Double = FlarenetApplication.Instance.GetSolver.Dynamic.Integrator.DisplayInterval.Value
+    Dim drawInterval As Double = FlarenetApplication.Instance.GetSolver.Dynamic.Integrator.DisplayInterval.Value
     ' The interval is snapped to a whole multiple of the integrator display interval. For
     ' example 97 s with a 10 s display interval gives 9.7, which rounds to 10 and yields 100 s.
     ' Math.Round rounds halves to even, so 25 s at 10 s gives 2 and yields 20 s, not 30 s.
-    Dim newInterval As Double = Math.Round(timeInputInSecond / drwaInterval)
+    Dim newInterval As Double = Math.Round(timeInputInSecond / drawInterval)
     ' Inputs shorter than half a display interval would round to zero. They are raised to one
     ' interval, so 3 s at 10 s becomes 10 s.
     If (newInterval < 1.0) Then
@@ -368,7 +367,7 @@ Public Partial Class StripChartScreen
     End If
     ' The snapped value is truncated to whole seconds. A fractional display interval can
     ' therefore give a stored time that is not an exact multiple of it.
-    Dim realTimeInput As Integer = CInt(newInterval * drwaInterval)
+    Dim realTimeInput As Integer = CInt(newInterval * drawInterval)
     Dim resultDraw As String = String.Empty
     ' Builds a zero-padded "hh:mm:ss" string. For example 3723 s becomes "01:02:03". Hours above
     ' 99 print with more than two digits.
@@ -465,7 +464,7 @@ Public Partial Class StripChartScreen
         'Open VariablesNavigator
         Dim variablesNavigate As New WpfDialogs.VariablesNavigator(myData, shellWindow)
         variablesNavigate.FlagAdd = True
-        Dim dialogOwner = CType(shellWindow, Window)
+        Dim dialogOwner = shellWindow
         If Not dialogOwner Is Nothing Then
           variablesNavigate.Owner = dialogOwner
         End If
@@ -502,13 +501,13 @@ Public Partial Class StripChartScreen
         plotObj.Refresh()
       Case "tmiXAxis"
         'get the X Axis
-        Dim currentXaxe As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.XBottom)
+        Dim xAxis As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.XBottom)
         If Me.tmiXAxis.IsChecked = True Then
-          currentXaxe.Title = "Time [seconds]"
+          xAxis.Title = "Time [seconds]"
 
         Else
           ' An empty title removes the axis label.
-          currentXaxe.Title = vbNullString
+          xAxis.Title = vbNullString
         End If
         plotObj.Refresh()
       Case "tmiYAxis"
@@ -523,7 +522,7 @@ Public Partial Class StripChartScreen
         'Open legend text editor
         Dim editLegend As New WpfDialogs.LegendText(myGraph, shellWindow)
 
-        Dim dialogOwner = CType(shellWindow, Window)
+        Dim dialogOwner = shellWindow
         If Not dialogOwner Is Nothing Then
           editLegend.Owner = dialogOwner
         End If
@@ -632,8 +631,8 @@ Public Partial Class StripChartScreen
   Private Sub DeleteDataLogger(ByVal loggerName As String)
     ' Every subscribed strip-chart screen runs this handler. Any screen whose header equals the
     ' deleted logger's name is closed.
-    Dim receScreen = Me.shellWindow.SelectScreens(Function(s) TypeOf s Is StripChartScreen)
-    For Each targetScreen As StripChartScreen In receScreen
+    Dim stripChartScreens = Me.shellWindow.SelectScreens(Function(s) TypeOf s Is StripChartScreen)
+    For Each targetScreen As StripChartScreen In stripChartScreens
 
       If targetScreen.Header = loggerName Then
         shellWindow.CloseScreen(targetScreen)
@@ -761,12 +760,12 @@ Public Partial Class StripChartScreen
 
   End Sub
   Private Sub tetMinY_LostFocus(sender As Object, e As RoutedEventArgs)
-    Dim minx As RRangeValue
+    Dim minY As RRangeValue
     If (IsNumeric(Me.tetMinY.Text)) Then
-      minx = New RRangeValue
-      minx.Value = CommonExtension.ToDouble(Me.tetMinY.Text)
-      minx.Valid = True
-      myGraph.Axes.GetAxis(PlotAxisID.Left).DataRange.Minimum = minx
+      minY = New RRangeValue
+      minY.Value = CommonExtension.ToDouble(Me.tetMinY.Text)
+      minY.Valid = True
+      myGraph.Axes.GetAxis(PlotAxisID.Left).DataRange.Minimum = minY
       plotObj.Refresh()
     Else
       Me.tetMinY.Text = myGraph.Axes.GetAxis(PlotAxisID.Left).DataRange.Minimum.Value.ToString
@@ -802,16 +801,16 @@ Public Partial Class StripChartScreen
 
   Private Sub cbtManual_Click(sender As Object, e As RoutedEventArgs)
     'X axis and Y axis will be set initial value :
-    Dim currentXaxe As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.XBottom)
-    Dim currentYaxe As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.Left)
+    Dim xAxis As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.XBottom)
+    Dim yAxis As IGraphAxis = myGraph.Axes.GetAxis(PlotAxisID.Left)
     ' The snapshot is taken before any manual edit, so unchecking Manual can restore the range
     ' the chart had before.
-    If (countFofXY = 0) Then
-      oldMinAxisX = currentXaxe.DataRange.Minimum.Value
-      oldMinAxisY = currentYaxe.DataRange.Minimum.Value
-      oldMaxAxisX = currentXaxe.DataRange.Maximum.Value
-      oldMaxAxisY = currentYaxe.DataRange.Maximum.Value
-      countFofXY = countFofXY + 1
+    If (axisRangeSaveCount = 0) Then
+      oldMinAxisX = xAxis.DataRange.Minimum.Value
+      oldMinAxisY = yAxis.DataRange.Minimum.Value
+      oldMaxAxisX = xAxis.DataRange.Maximum.Value
+      oldMaxAxisY = yAxis.DataRange.Maximum.Value
+      axisRangeSaveCount = axisRangeSaveCount + 1
     End If
     If (Me.cbtManual.IsChecked) Then
       tetMinX.IsEnabled = True
@@ -821,10 +820,10 @@ Public Partial Class StripChartScreen
       cetScaleX.IsEnabled = True
       cetScaleY.IsEnabled = True
       'Set current x Axis and current Y axis values.
-      tetMinX.Text = currentXaxe.DataRange.Minimum.Value.ToString()
-      tetMinY.Text = currentYaxe.DataRange.Minimum.Value.ToString()
-      tetMaxX.Text = currentXaxe.DataRange.Maximum.Value.ToString()
-      tetMaxY.Text = currentYaxe.DataRange.Maximum.Value.ToString()
+      tetMinX.Text = xAxis.DataRange.Minimum.Value.ToString()
+      tetMinY.Text = yAxis.DataRange.Minimum.Value.ToString()
+      tetMaxX.Text = xAxis.DataRange.Maximum.Value.ToString()
+      tetMaxY.Text = yAxis.DataRange.Maximum.Value.ToString()
 
 
     Else
@@ -840,8 +839,8 @@ Public Partial Class StripChartScreen
       tetMaxX.Text = ""
       tetMaxY.Text = ""
       'return old value 
-      currentXaxe.DataRange.SetAbsolute(oldMinAxisX, oldMaxAxisX, False)
-      currentYaxe.DataRange.SetAbsolute(oldMinAxisY, oldMaxAxisY, False)
+      xAxis.DataRange.SetAbsolute(oldMinAxisX, oldMaxAxisX, False)
+      yAxis.DataRange.SetAbsolute(oldMinAxisY, oldMaxAxisY, False)
 
     End If
     plotObj.Refresh()
