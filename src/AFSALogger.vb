@@ -33,7 +33,7 @@ Public Class AFSALogger
 
 	Public Property HighPrecisionLog As Boolean
 
-	Private ReadOnly Property _DateFormat As String
+	Private ReadOnly Property TimestampFormat As String
 		Get
 			If Not _HighPrecisionLog Then
 				Return _lowPrecisionLogFormat
@@ -95,7 +95,7 @@ Public Class AFSALogger
 		' Null, empty or whitespace-only messages and disabled categories are dropped.
 		If Me.CanLog AndAlso _categories.Contains(category) AndAlso Not String.IsNullOrWhiteSpace(message) Then
 			Try
-				Dim text As String = String.Format("[{0}]:{1}{2}", DateTime.Now.ToString(_DateFormat), message, Environment.NewLine)
+				Dim text As String = String.Format("[{0}]:{1}{2}", DateTime.Now.ToString(TimestampFormat), message, Environment.NewLine)
 				' Write errors are swallowed, so logging never throws into the caller.
 				File.AppendAllText(_filePath, text)
 			Catch ex As Exception

@@ -72,21 +72,21 @@ Public Class DatabaseNavigatorViewModel
 	''' </summary>
 	Private Sub EnableDatabaseNavigatorView(ByVal args As EnableDatabaseNavigatorViewEventArgs)
 
-		Dim actived As Boolean = args.Status
+		Dim enabled As Boolean = args.Status
 
 		Dim componentDB As SimpleNavigatorTreeNode = Children.OfType(Of SimpleNavigatorTreeNode).FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.ComponentsDataBaseScreenKey)
 		If Not componentDB Is Nothing Then
-			componentDB.IsEnabled = actived
+			componentDB.IsEnabled = enabled
 		End If
 
 		Dim pipeScheduleDB As SimpleNavigatorTreeNode = Children.OfType(Of SimpleNavigatorTreeNode).FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeScheduleDataBaseScreenKey)
 		If Not pipeScheduleDB Is Nothing Then
-			pipeScheduleDB.IsEnabled = actived
+			pipeScheduleDB.IsEnabled = enabled
 		End If
 
 		Dim pipeFittingsDB As SimpleNavigatorTreeNode = Children.OfType(Of SimpleNavigatorTreeNode).FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PipeFittingsDataBaseScreenKey)
 		If Not pipeFittingsDB Is Nothing Then
-			pipeFittingsDB.IsEnabled = actived
+			pipeFittingsDB.IsEnabled = enabled
 		End If
 
 	End Sub

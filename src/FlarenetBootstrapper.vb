@@ -20,8 +20,7 @@ Public Class FlarenetBootstrapper
 
     Protected Overrides Function GetModuleCatalog() As IModuleCatalog
         ' The modules loaded at startup come from FlarenetModuleCatalog.
-        Dim moduleCatalog As IModuleCatalog = New FlarenetModuleCatalog()
-        Return moduleCatalog
+        Return New FlarenetModuleCatalog()
     End Function
 
 End Class

@@ -134,7 +134,7 @@ Public Class InputAndResultsNavigatorViewModel
         m_eventAggregator.GetEvent(Of AddDataLoggerChildNodeEvent).Subscribe(AddressOf AddDataLoggerChildNode)
         m_eventAggregator.GetEvent(Of SelectDataLoggerChildNodeEvent).Subscribe(AddressOf SelectDataLoggerChildNode)
         m_eventAggregator.GetEvent(Of DeleteDataLoggerChildNodeEvent).Subscribe(AddressOf DeleteDataLoggerChildNode)
-        m_eventAggregator.GetEvent(Of ExpendDataLoggerNodesEvent).Subscribe(AddressOf ExpendDataLoggerNodes)
+        m_eventAggregator.GetEvent(Of ExpendDataLoggerNodesEvent).Subscribe(AddressOf ExpandDataLoggerNodes)
         m_eventAggregator.GetEvent(Of UpdateDataLoggerNameEvent).Subscribe(AddressOf UpdateDataLoggerName)
         m_eventAggregator.GetEvent(Of DeleteAllDataLoggerNodesEvent).Subscribe(AddressOf DeleteAllDataLoggerNodes)
 
@@ -232,7 +232,7 @@ Public Class InputAndResultsNavigatorViewModel
         End If
 
     End Sub
-    Private Sub ExpendDataLoggerNodes()
+    Private Sub ExpandDataLoggerNodes()
         Dim dataLoggerNode = Children(3).Children.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.DataLoggerScreenKey)
         dataLoggerNode.IsExpanded = True
     End Sub
@@ -257,21 +257,21 @@ Public Class InputAndResultsNavigatorViewModel
         Dim oldName As String = args.OldName
         Dim screenParent As FlarenetFramework.Common.en_ScreenParent
         Dim operation As FlarenetFramework.Common.en_NodeOperator = args.NodeOperation
-        Dim pressureNodes = Me.Children(1).Children
+        Dim resultNodes = Me.Children(1).Children
         ' Hooks ScenarioPropertyChanged to the current scenario, so changing
         ' CollectDetailedResults updates pipe entry visibility.
         AddHandler FlarenetFramework.FlarenetApplication.Instance.CurrentCase.CurrentScenario.PropertyChanged, AddressOf Me.ScenarioPropertyChanged
-        Dim node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
+        Dim node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
 
         screenParent = FlarenetFramework.Common.en_ScreenParent.PhysicalProperty
         UpdateSubNodeInternal(node, m_eventAggregator, pipeName, oldName, FlarenetScreenFactoryKeys.PipeDetailResultScreenKey, screenParent, operation)
 
-        node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PressureFlowSummaryScreenKey)
+        node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PressureFlowSummaryScreenKey)
 
         screenParent = FlarenetFramework.Common.en_ScreenParent.PressureFlowSummary
         UpdateSubNodeInternal(node, m_eventAggregator, pipeName, oldName, FlarenetScreenFactoryKeys.PipeDetailResultScreenKey, screenParent, operation)
 
-        node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.CompositionsScreenKey)
+        node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.CompositionsScreenKey)
 
         screenParent = FlarenetFramework.Common.en_ScreenParent.Composition
         UpdateSubNodeInternal(node, m_eventAggregator, pipeName, oldName, FlarenetScreenFactoryKeys.PipeDetailResultScreenKey, screenParent, operation)
@@ -284,13 +284,13 @@ Public Class InputAndResultsNavigatorViewModel
     ''' They return only when added again.
     ''' </summary>
     Private Sub DeleteAllPipeNodes()
-        Dim pressureNodes = Me.Children(1).Children
+        Dim resultNodes = Me.Children(1).Children
 
-        Dim node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
+        Dim node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
         node.Children.Clear()
-        node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PressureFlowSummaryScreenKey)
+        node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PressureFlowSummaryScreenKey)
         node.Children.Clear()
-        node = pressureNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.CompositionsScreenKey)
+        node = resultNodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.CompositionsScreenKey)
         node.Children.Clear()
 
 
@@ -453,28 +453,28 @@ Public Class InputAndResultsNavigatorViewModel
     ''' The parent is expanded when showing and collapsed when hiding. All three parents must
     ''' exist under Children(1), or the lookup returns Nothing and the next line throws.
     ''' </summary>
-    Private Sub SetPipeNodeStatus(benable As Boolean)
+    Private Sub SetPipeNodeStatus(visible As Boolean)
 
         Dim node As SimpleNavigatorTreeNode = Nothing
         Dim nodes = Children(1).Children
         Dim childnode As NavigatorTreeNode
 
         node = nodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PhysicalPropertiesScreenKey)
-        node.IsExpanded = benable
+        node.IsExpanded = visible
         For Each childnode In node.Children
-            CType(childnode, SimpleNavigatorTreeNode).IsVisible = benable
+            CType(childnode, SimpleNavigatorTreeNode).IsVisible = visible
         Next
 
         node = nodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.PressureFlowSummaryScreenKey)
-        node.IsExpanded = benable
+        node.IsExpanded = visible
         For Each childnode In node.Children
-            CType(childnode, SimpleNavigatorTreeNode).IsVisible = benable
+            CType(childnode, SimpleNavigatorTreeNode).IsVisible = visible
         Next
 
         node = nodes.OfType(Of SimpleNavigatorTreeNode)().FirstOrDefault(Function(p) p.ScreenFactoryKey = FlarenetScreenFactoryKeys.CompositionsScreenKey)
-        node.IsExpanded = benable
+        node.IsExpanded = visible
         For Each childnode In node.Children
-            CType(childnode, SimpleNavigatorTreeNode).IsVisible = benable
+            CType(childnode, SimpleNavigatorTreeNode).IsVisible = visible
         Next
 
 
