@@ -13,7 +13,7 @@ Imports FlarenetFramework.Common
 ''' </summary>
 Public Class CompositionsScreen
     Inherits ScreenContentControl
-    Private m_screentSubject As FlarenetInfrastructure.FlarenetScreenSubject
+    Private m_screenSubject As FlarenetInfrastructure.FlarenetScreenSubject
 
     Public Shared ReadOnly Property FactoryKey() As String
         Get
@@ -46,7 +46,7 @@ Public Class CompositionsScreen
     Public Overloads Overrides Sub InitializeScreen(ByVal container As IUnityContainer, ByVal screenSubject As ScreenSubject, ByVal screenState As ScreenState)
 
         MyBase.InitializeScreen(container, screenSubject, screenState)
-        m_screentSubject = CType(screenSubject, FlarenetInfrastructure.FlarenetScreenSubject)
+        m_screenSubject = CType(screenSubject, FlarenetInfrastructure.FlarenetScreenSubject)
 
     End Sub
 
@@ -79,7 +79,6 @@ Public Class CompositionsScreen
             ' screen from listening on two at once. Setting the same instance again changes
             ' nothing.
             If _eventAggregator IsNot value Then
-                Dim oldValue As IEventAggregator = _eventAggregator
                 If _eventAggregator IsNot Nothing Then
                     UnregisterEvents(_eventAggregator)
                 End If
@@ -171,7 +170,7 @@ Public Class CompositionsScreen
             ' screen's subject stays as it is.
             Dim eventargs As New AspenTech.Visualisation.CommonShell.ShowScreenEventArgs()
             eventargs.ScreenFactoryKey = args.FactoryKey
-            eventargs.ScreenSubject = New FlarenetInfrastructure.FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = en_ScreenParent.Detail}
+            eventargs.ScreenSubject = New FlarenetInfrastructure.FlarenetScreenSubject(m_screenSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = en_ScreenParent.Composition}
             EventAggregator.GetEvent(Of AspenTech.Visualisation.CommonShell.ShowScreenEvent)().Publish(eventargs)
         End If
 

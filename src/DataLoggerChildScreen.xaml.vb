@@ -97,17 +97,17 @@ Public Class DataLoggerChildScreen
     ''' The view is keyed by the logger passed in, which can be a different logger from the one this
     ''' screen shows.
     ''' </summary>
-    Public Sub OnShowHistoricalScreen(ByVal m_data As DataLoggerObject)
+    Public Sub OnShowHistoricalScreen(ByVal logger As DataLoggerObject)
 
         Dim args As New ShowScreenEventArgs()
         args.ScreenFactoryKey = FlarenetInfrastructure.FlarenetScreenFactoryKeys.HistoricalScreenKey
         args.CreateNewTab = True
         args.InitialLocation = AspenTech.Visualisation.CommonShell.ScreenLocation.DockToLeft
-        args.PaneName = "Historical" & m_data.Name.Replace(" ", "").Trim
+        args.PaneName = "Historical" & logger.Name.Replace(" ", "").Trim
         args.InitialSize = New System.Windows.Size(300, 300)
         Dim subject As New FlarenetInfrastructure.FlarenetScreenSubject
-        subject.PipeName = m_data.Name
-        subject.MyDataLogger = m_data
+        subject.PipeName = logger.Name
+        subject.MyDataLogger = logger
         args.ScreenSubject = subject
         window.EventAggregator.GetEvent(Of ShowScreenEvent)().Publish(args)
 
@@ -117,28 +117,28 @@ Public Class DataLoggerChildScreen
     ''' with a new subject, so it reloads the current logger data. The historical pane comes from
     ''' the argument's name and the strip chart from this screen's logger.
     ''' </summary>
-    Public Sub OnRefreshScreen(ByVal m_data As DataLoggerObject)
+    Public Sub OnRefreshScreen(ByVal logger As DataLoggerObject)
         ' find screen
-        Dim screen As ScreenContentControl = window.ScreenManager.FindScreenByPaneName("Historical" & m_data.Name.Replace(" ", "").Trim, False)
-        Dim sc2 As ScreenContentControl = window.ScreenManager.FindScreenByPaneName("StripChart" & myData.Name.Replace(" ", "").Trim, False)
+        Dim historicalScreen As ScreenContentControl = window.ScreenManager.FindScreenByPaneName("Historical" & logger.Name.Replace(" ", "").Trim, False)
+        Dim stripChartScreen As ScreenContentControl = window.ScreenManager.FindScreenByPaneName("StripChart" & myData.Name.Replace(" ", "").Trim, False)
 
-        If Not screen Is Nothing Then
-            window.CloseScreen(screen)
+        If Not historicalScreen Is Nothing Then
+            window.CloseScreen(historicalScreen)
             Dim args As New ShowScreenEventArgs()
             args.ScreenFactoryKey = FlarenetInfrastructure.FlarenetScreenFactoryKeys.HistoricalScreenKey
             args.CreateNewTab = True
-            args.PaneName = "Historical" & m_data.Name.Replace(" ", "").Trim
+            args.PaneName = "Historical" & logger.Name.Replace(" ", "").Trim
             args.InitialLocation = AspenTech.Visualisation.CommonShell.ScreenLocation.DockToLeft
             args.InitialSize = New System.Windows.Size(300, 300)
             Dim subject As New FlarenetInfrastructure.FlarenetScreenSubject
-            subject.MyDataLogger = m_data
+            subject.MyDataLogger = logger
 
             args.ScreenSubject = subject
             window.EventAggregator.GetEvent(Of ShowScreenEvent)().Publish(args)
 
         End If
-        If Not sc2 Is Nothing Then
-            window.CloseScreen(sc2)
+        If Not stripChartScreen Is Nothing Then
+            window.CloseScreen(stripChartScreen)
             Dim args As New ShowScreenEventArgs()
             args.ScreenFactoryKey = FlarenetInfrastructure.FlarenetScreenFactoryKeys.StripChartScreenKey
             args.InitialLocation = AspenTech.Visualisation.CommonShell.ScreenLocation.DockToLeft

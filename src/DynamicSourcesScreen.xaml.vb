@@ -71,7 +71,7 @@ Partial Public Class DynamicSourcesScreen
         aggregator.GetEvent(Of PreferencesEditedEvent).Unsubscribe(AddressOf OnPreferenceUpdatedEvent)
         aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Unsubscribe(AddressOf OnSourceUOIgnoredChanged)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Unsubscribe(AddressOf OnUpdateDynamicDataEvent)
-        aggregator.GetEvent(Of DeleteDynamicDataEvent).Unsubscribe(AddressOf ResetClick)
+        aggregator.GetEvent(Of DeleteDynamicDataEvent).Unsubscribe(AddressOf DeleteDynamicData)
         RemoveHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
         RemoveHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
     End Sub
@@ -81,7 +81,7 @@ Partial Public Class DynamicSourcesScreen
         aggregator.GetEvent(Of PreferencesEditedEvent).Subscribe(AddressOf OnPreferenceUpdatedEvent)
         aggregator.GetEvent(Of SourceUOIgnoredChangedEvent).Subscribe(AddressOf OnSourceUOIgnoredChanged)
         aggregator.GetEvent(Of UpdateDynamicDataEvent).Subscribe(AddressOf OnUpdateDynamicDataEvent)
-        aggregator.GetEvent(Of DeleteDynamicDataEvent).Subscribe(AddressOf ResetClick)
+        aggregator.GetEvent(Of DeleteDynamicDataEvent).Subscribe(AddressOf DeleteDynamicData)
         ' Grid events come and go with the aggregator, as UnregisterEvents removes them.
         AddHandler Form.GridDoubleClick, AddressOf OnGridDoubleClick
         AddHandler Form.NodeUpdatedFromGrid, AddressOf OnNodeUpdatedFromGrid
@@ -170,7 +170,7 @@ Partial Public Class DynamicSourcesScreen
     ''' This reloads the table even when the screen is not presented, unlike every refresh
     ''' handler here.
     ''' </summary>
-    Private Sub ResetClick(args As EventArgs)
+    Private Sub DeleteDynamicData(args As EventArgs)
         Form.ResetDataTable()
     End Sub
 End Class

@@ -56,7 +56,7 @@ Partial Public Class FlowMapScreen
         End If
     End Sub
 
-#Region "Public Methods"
+#Region "Public Properties"
 
     Public ReadOnly Property Form As WPFFlowMap
         Get

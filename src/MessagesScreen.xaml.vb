@@ -57,7 +57,6 @@ Partial Public Class MessagesScreen
             ' The same instance is ignored so handlers never double up. A replacement aggregator
             ' is subscribed only after the old one is unsubscribed.
             If Me._eventAggregator IsNot value Then
-                Dim oldEA As IEventAggregator = Me._eventAggregator
                 If Me._eventAggregator IsNot Nothing Then
                     UnregisterEvents(Me._eventAggregator)
                 End If

@@ -97,7 +97,6 @@ Partial Public Class NodesScreen : Inherits ScreenContentControl
 
     Set(value As IEventAggregator)
       If _eventAggregator IsNot value Then
-        Dim oldValue = _eventAggregator
         If _eventAggregator IsNot Nothing Then
           UnregisterEvents(_eventAggregator)
         End If

@@ -18,7 +18,7 @@ Imports System.Windows
 Partial Public Class PhysicalPropertiesScreen
     Inherits ScreenContentControl
 #Region "|  Fields  |"
-    Private m_screentSubject As FlarenetInfrastructure.FlarenetScreenSubject
+    Private m_screenSubject As FlarenetInfrastructure.FlarenetScreenSubject
     Private _Form As WpfDialogs.PhysicalProperties = Nothing
     Private _eventAggregator As IEventAggregator
 #End Region
@@ -62,7 +62,7 @@ Partial Public Class PhysicalPropertiesScreen
         MyBase.InitializeScreen(container, screenSubject, screenState)
         ' Throws InvalidCastException unless the shell passes a FlarenetScreenSubject. This must
         ' run before any row double-click, which reads the stored subject.
-        m_screentSubject = CType(screenSubject, FlarenetScreenSubject)
+        m_screenSubject = CType(screenSubject, FlarenetScreenSubject)
     End Sub
 
 #End Region
@@ -215,7 +215,7 @@ Partial Public Class PhysicalPropertiesScreen
                 ' screen's subject stays as it is.
                 Dim e As New AspenTech.Visualisation.CommonShell.ShowScreenEventArgs()
                 e.ScreenFactoryKey = args.FactoryKey
-                e.ScreenSubject = New FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = FlarenetFramework.Common.en_ScreenParent.FromGrid}
+                e.ScreenSubject = New FlarenetScreenSubject(m_screenSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = FlarenetFramework.Common.en_ScreenParent.PhysicalProperty}
                 ' Relies on Unity having injected EventAggregator; with none set this throws
                 ' NullReferenceException.
                 Me.EventAggregator.GetEvent(Of ShowScreenEvent).Publish(e)

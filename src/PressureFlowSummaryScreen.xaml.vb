@@ -19,12 +19,12 @@ Partial Public Class PressureFlowSummaryScreen
         End Get
     End Property
 
-    Private m_screentSubject As FlarenetScreenSubject
+    Private m_screenSubject As FlarenetScreenSubject
 
     Public Overrides Sub InitializeScreen(ByVal container As IUnityContainer, ByVal screenSubject As AspenTech.Visualisation.CommonShell.ScreenSubject, ByVal screenState As AspenTech.Visualisation.CommonShell.ScreenState)
         MyBase.InitializeScreen(container, screenSubject, screenState)
         ' CType throws if the subject is not a FlarenetScreenSubject.
-        m_screentSubject = CType(screenSubject, FlarenetScreenSubject)
+        m_screenSubject = CType(screenSubject, FlarenetScreenSubject)
 
     End Sub
 
@@ -136,7 +136,7 @@ Partial Public Class PressureFlowSummaryScreen
             e.ScreenFactoryKey = args.FactoryKey
             ' Each pipe gets a subject of its own, so it opens its own detail screen and this
             ' screen's subject stays as it is.
-            e.ScreenSubject = New FlarenetScreenSubject(m_screentSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = Common.en_ScreenParent.SCP_DETAIL}
+            e.ScreenSubject = New FlarenetScreenSubject(m_screenSubject.GroupKey) With {.PipeName = args.PipeName, .ScreenParent = Common.en_ScreenParent.PressureFlowSummary}
             EventAggregator.GetEvent(Of AspenTech.Visualisation.CommonShell.ShowScreenEvent)().Publish(e)
         End If
 

@@ -60,13 +60,10 @@ Namespace FlarenetFramework
         Public Enum en_ScreenParent
             PressureFlowSummary = 0
             pipes_screen = 0
-            SCP_DETAIL = 0
             PhysicalProperty = 1
             properties_screen = 1
-            FromGrid = 1
             Composition = 2
             inputoutput_screen = 2
-            Detail = 2
         End Enum
 
         Public Enum en_NodeOperator
