@@ -175,12 +175,12 @@ Public Partial Class StripChartScreen
         Dim menuItem As New ToolMenuItem()
         menuItem.IsChecked = True
         menuItem.IsCheckable = True
-        Dim changed As New Binding()
-        changed.Source = item
-        changed.Path = New PropertyPath("Label")
+        Dim labelBinding As New Binding()
+        labelBinding.Source = item
+        labelBinding.Path = New PropertyPath("Label")
         ' The header is bound to the series label, so renaming a legend entry also renames the
         ' menu item.
-        menuItem.SetBinding(HeaderedItemsControl.HeaderProperty, changed)
+        menuItem.SetBinding(HeaderedItemsControl.HeaderProperty, labelBinding)
         AddHandler menuItem.Click, AddressOf OnNewLinesMTClick
         mtVariableLines.Items.Add(menuItem)
       Next
@@ -320,10 +320,10 @@ Public Partial Class StripChartScreen
         menuItem.IsChecked = True
         menuItem.IsCheckable = True
         menuItem.Header = d.Label
-        Dim changed As New Binding()
-        changed.Source = d
-        changed.Path = New PropertyPath("Label")
-        menuItem.SetBinding(HeaderedItemsControl.HeaderProperty, changed)
+        Dim labelBinding As New Binding()
+        labelBinding.Source = d
+        labelBinding.Path = New PropertyPath("Label")
+        menuItem.SetBinding(HeaderedItemsControl.HeaderProperty, labelBinding)
         AddHandler menuItem.Click, AddressOf OnNewLinesMTClick
         mtVariableLines.Items.Add(menuItem)
       Next
@@ -359,74 +359,74 @@ Public Partial Class StripChartScreen
     ' The interval is snapped to a whole multiple of the integrator display interval. For
     ' example 97 s with a 10 s display interval gives 9.7, which rounds to 10 and yields 100 s.
     ' Math.Round rounds halves to even, so 25 s at 10 s gives 2 and yields 20 s, not 30 s.
-    Dim newInterval As Double = Math.Round(timeInputInSecond / drawInterval)
+    Dim intervalCount As Double = Math.Round(timeInputInSecond / drawInterval)
     ' Inputs shorter than half a display interval would round to zero. They are raised to one
     ' interval, so 3 s at 10 s becomes 10 s.
-    If (newInterval < 1.0) Then
-      newInterval = 1.0
+    If (intervalCount < 1.0) Then
+      intervalCount = 1.0
     End If
     ' The snapped value is truncated to whole seconds. A fractional display interval can
     ' therefore give a stored time that is not an exact multiple of it.
-    Dim realTimeInput As Integer = CInt(newInterval * drawInterval)
-    Dim resultDraw As String = String.Empty
+    Dim snappedSeconds As Integer = CInt(intervalCount * drawInterval)
+    Dim intervalText As String = String.Empty
     ' Builds a zero-padded "hh:mm:ss" string. For example 3723 s becomes "01:02:03". Hours above
     ' 99 print with more than two digits.
-    If (realTimeInput < 60) Then 'second
-      If (realTimeInput < 10) Then
-        resultDraw = "00:00:0" + realTimeInput.ToString()
+    If (snappedSeconds < 60) Then 'second
+      If (snappedSeconds < 10) Then
+        intervalText = "00:00:0" + snappedSeconds.ToString()
       Else
-        resultDraw = "00:00:" + realTimeInput.ToString()
+        intervalText = "00:00:" + snappedSeconds.ToString()
       End If
-    ElseIf (realTimeInput > 59 And realTimeInput < 3600) Then 'minute
-      Dim mintemp As Integer = realTimeInput \ 60
-      Dim sectemp As Integer = realTimeInput Mod 60
+    ElseIf (snappedSeconds > 59 And snappedSeconds < 3600) Then 'minute
+      Dim minutes As Integer = snappedSeconds \ 60
+      Dim seconds As Integer = snappedSeconds Mod 60
       Dim minString As String
 
-      If (mintemp < 10) Then
-        minString = "0" + mintemp.ToString()
+      If (minutes < 10) Then
+        minString = "0" + minutes.ToString()
       Else
-        minString = mintemp.ToString()
+        minString = minutes.ToString()
       End If
       Dim secString As String
-      If (sectemp < 10) Then
-        secString = "0" + sectemp.ToString()
+      If (seconds < 10) Then
+        secString = "0" + seconds.ToString()
       Else
-        secString = sectemp.ToString()
+        secString = seconds.ToString()
       End If
-      resultDraw = "00:" + minString + ":" + secString
-    ElseIf (realTimeInput > 3599) Then
-      Dim hourtemp As Integer = realTimeInput \ 3600
-      Dim minsectemp As Integer = realTimeInput Mod 3600
-      Dim mintemp As Integer = minsectemp \ 60
-      Dim sectemp As Integer = minsectemp Mod 60
+      intervalText = "00:" + minString + ":" + secString
+    ElseIf (snappedSeconds > 3599) Then
+      Dim hours As Integer = snappedSeconds \ 3600
+      Dim secondsInHour As Integer = snappedSeconds Mod 3600
+      Dim minutes As Integer = secondsInHour \ 60
+      Dim seconds As Integer = secondsInHour Mod 60
       Dim hourString As String
-      If (hourtemp < 10) Then
-        hourString = "0" + hourtemp.ToString()
+      If (hours < 10) Then
+        hourString = "0" + hours.ToString()
       Else
-        hourString = hourtemp.ToString()
+        hourString = hours.ToString()
       End If
       Dim minString As String
-      If (mintemp < 10) Then
-        minString = "0" + mintemp.ToString()
+      If (minutes < 10) Then
+        minString = "0" + minutes.ToString()
       Else
-        minString = mintemp.ToString()
+        minString = minutes.ToString()
       End If
       Dim secString As String
-      If (sectemp < 10) Then
-        secString = "0" + sectemp.ToString()
+      If (seconds < 10) Then
+        secString = "0" + seconds.ToString()
       Else
-        secString = sectemp.ToString()
+        secString = seconds.ToString()
       End If
-      resultDraw = hourString + ":" + minString + ":" + secString
+      intervalText = hourString + ":" + minString + ":" + secString
 
     End If
 
     ' The text is written back only when it differs, so an unchanged value does not raise
     ' TextChanged again.
-    If (Not Me.metSampleInterval.Text.Equals(resultDraw)) Then
-      Me.metSampleInterval.Text = resultDraw
+    If (Not Me.metSampleInterval.Text.Equals(intervalText)) Then
+      Me.metSampleInterval.Text = intervalText
     End If
-    myData.SampleInterval = resultDraw
+    myData.SampleInterval = intervalText
     ' The stored interval is updated before the event is published, so subscribers read the
     ' snapped value.
     EventAggregator.GetEvent(Of UpdateDataLoggerSampleIntervalEvent).Publish(New EventArgs)
@@ -556,16 +556,16 @@ Public Partial Class StripChartScreen
   ''' <summary>
   ''' One flag serves both the size box and the interval box. Leaving either box clears it.
   ''' </summary>
-  Private IsSizeChanged As Boolean = False
+  Private isTextEdited As Boolean = False
   Private Sub tetSize_TextChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of String))
     If tetSize.OriginalValue.Equals(tetSize.Value) Then  'Text Changed to the original value
-      IsSizeChanged = False
+      isTextEdited = False
     Else
-      IsSizeChanged = True
+      isTextEdited = True
     End If
   End Sub
   Private Sub tetSize_LostFocus(sender As Object, e As RoutedEventArgs)
-    If IsSizeChanged Then
+    If isTextEdited Then
       Dim convertedSampleSize As Integer = 0
       ' TryParse leaves zero on failure, so non-numeric text, zero and negative sizes are all
       ' ignored.
@@ -579,18 +579,18 @@ Public Partial Class StripChartScreen
       End If
     End If
 
-    IsSizeChanged = False
+    isTextEdited = False
   End Sub
 
   Private Sub metSampleInterval_TextChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of String))
     If (metSampleInterval.OriginalValue.Equals(metSampleInterval.Value)) Then  'Text Changed to the original value
-      IsSizeChanged = False
+      isTextEdited = False
     Else
-      IsSizeChanged = True
+      isTextEdited = True
     End If
   End Sub
   Private Sub metSampleInterval_LostFocus(sender As Object, e As RoutedEventArgs)
-    If IsSizeChanged Then
+    If isTextEdited Then
       If (metSampleInterval.IsValueValid) Then
         ' Valid but empty text restores the stored interval instead of snapping.
         If (metSampleInterval.Text <> "") Then
@@ -601,7 +601,7 @@ Public Partial Class StripChartScreen
         End If
       End If
     End If
-    IsSizeChanged = False
+    isTextEdited = False
   End Sub
   Private Sub tetName_LostFocus(sender As Object, e As RoutedEventArgs)
     If (Not String.IsNullOrEmpty(tetName.Text)) Then
