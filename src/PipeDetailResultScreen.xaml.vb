@@ -694,10 +694,10 @@ Partial Public Class PipeDetailResultScreen
     End Sub
     Private Sub tetMinY_LostFocus(sender As Object, e As RoutedEventArgs)
         If IsNumeric(tetMinY.Text) Then
-            Dim xRange As New RRangeValue
-            xRange.Value = tetMinY.Text.ToDouble
-            xRange.Valid = True
-            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Minimum = xRange
+            Dim yRange As New RRangeValue
+            yRange.Value = tetMinY.Text.ToDouble
+            yRange.Valid = True
+            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Minimum = yRange
             plotObj.Refresh()
         Else
             tetMinY.Text = myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Minimum.Value.ToString
@@ -716,10 +716,10 @@ Partial Public Class PipeDetailResultScreen
     End Sub
     Private Sub tetMaxY_LostFocus(sender As Object, e As RoutedEventArgs)
         If IsNumeric(tetMaxY.Text) Then
-            Dim xRange As New RRangeValue
-            xRange.Value = tetMaxY.Text.ToDouble
-            xRange.Valid = True
-            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Maximum = xRange
+            Dim yRange As New RRangeValue
+            yRange.Value = tetMaxY.Text.ToDouble
+            yRange.Valid = True
+            myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Maximum = yRange
             plotObj.Refresh()
         Else
             tetMaxY.Text = myGraph.Axes.GetAxis(PlotAxisID.CustomAxis1).DataRange.Maximum.Value.ToString
