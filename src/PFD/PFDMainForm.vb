@@ -51,7 +51,7 @@ Public Class PFDMainForm
         Controls.Add(Flow)
         _displayLabel = Prefs().DisplayLabel
         RefreshPFDFromPreferences(Prefs())
-        Cs()
+        CurrentCase()
     End Sub
 
     Private Shared Function Prefs() As Preference
@@ -59,7 +59,7 @@ Public Class PFDMainForm
     End Function
 
     ''' <summary>The current case; the diagram is drawn again when another case became current.</summary>
-    Private Function Cs() As FlarenetCase
+    Private Function CurrentCase() As FlarenetCase
         Dim c = FlarenetApplication.Instance.CurrentCase
         If c IsNot _case Then
             _case = c
@@ -155,7 +155,7 @@ Public Class PFDMainForm
             Flow.Nodes.Remove(d)
         Next
         If old IsNot Nothing Then Flow.Links.Remove(old)
-        If Cs() Is Nothing OrElse Not _case.UnitOperations.Contains(p) Then Return
+        If CurrentCase() Is Nothing OrElse Not _case.UnitOperations.Contains(p) Then Return
         Dim org, dst As Node
         If p.Inlets.Count > 0 Then
             org = EndNode(p, True, Nothing)
@@ -185,7 +185,7 @@ Public Class PFDMainForm
 
     ''' <summary>Writes the layout into the case, marking it modified when it changed.</summary>
     Friend Sub SaveLayout()
-        If _drawing OrElse Cs() Is Nothing Then Return
+        If _drawing OrElse CurrentCase() Is Nothing Then Return
         Dim lines As New List(Of String)
         For Each n In Flow.Nodes
             Dim a = TryCast(n.Tag, Annotation)
@@ -256,7 +256,7 @@ Public Class PFDMainForm
     ''' <summary>The value of the property a label names, of the operation, of its data or of its run results in the current scenario, in display units.</summary>
     Private Function LabelValue(op As UnitOperationBase, label As String) As String
         Dim name = label.Replace(" ", "")
-        Dim data As Object = If(TypeOf op Is SourceBase AndAlso Cs()?.CurrentScenario IsNot Nothing, _case.CurrentScenario.GetSourceData(op.UID), Nothing)
+        Dim data As Object = If(TypeOf op Is SourceBase AndAlso CurrentCase()?.CurrentScenario IsNot Nothing, _case.CurrentScenario.GetSourceData(op.UID), Nothing)
         For Each o In New Object() {op, data}
             Dim p = o?.GetType().GetProperty(name)
             If p Is Nothing Then Continue For
@@ -265,7 +265,7 @@ Public Class PFDMainForm
             Return Convert.ToString(v)
         Next
         Dim ref As New VariableReference With {.ObjectUID = op.UID, .PropertyName = name}
-        Dim r = ref.Value(If(Cs()?.CurrentScenario Is Nothing, Nothing, _case.CurrentSolver.GetResults(_case.CurrentScenario)))
+        Dim r = ref.Value(If(CurrentCase()?.CurrentScenario Is Nothing, Nothing, _case.CurrentSolver.GetResults(_case.CurrentScenario)))
         Return If(Double.IsNaN(r), Nothing, UnitConverter.ToDisplay(ref.UnitType, r).ToString("G5"))
     End Function
 
@@ -321,7 +321,7 @@ Public Class PFDMainForm
 
     ''' <summary>Adds a new operation of the item's type at a client point; it stays only when the screen's editor says OK.</summary>
     Friend Sub DropItem(item As DragItem, at As Point)
-        Dim c = Cs()
+        Dim c = CurrentCase()
         If c Is Nothing Then Return
         Dim op = CType(Activator.CreateInstance(item.DataType), UnitOperationBase)
         Dim p = Flow.SnapToGrid(Flow.ClientToDiagram(at))
@@ -349,7 +349,7 @@ Public Class PFDMainForm
 
     ''' <summary>Draws an imported source, adding it to the case (an operation of the item's type) when no operation has that name.</summary>
     Public Sub AddSourceFromImportSource(name As String, item As DragItem)
-        Dim c = Cs()
+        Dim c = CurrentCase()
         If c Is Nothing Then Return
         Dim op = c.FindUnitOperation(name)
         If op Is Nothing Then
@@ -365,7 +365,7 @@ Public Class PFDMainForm
     End Sub
 
     Public Sub DeleteSourceFromImportSource(uo As UnitOperationBase)
-        Cs()?.DeleteUnitOperation(uo, Me)
+        CurrentCase()?.DeleteUnitOperation(uo, Me)
         DeleteNodeForUnitOperation(uo)
         SaveLayout()
     End Sub
@@ -416,12 +416,12 @@ Public Class PFDMainForm
     End Function
 
     Public Function CanPasteObjects() As Boolean
-        Return _clip IsNot Nothing AndAlso Cs() IsNot Nothing
+        Return _clip IsNot Nothing AndAlso CurrentCase() IsNot Nothing
     End Function
 
     ''' <summary>Adds copies of the copied operations, each paste a step lower right, and selects them.</summary>
     Public Sub PasteObjects()
-        Dim c = Cs(), made As New List(Of UnitOperationBase)
+        Dim c = CurrentCase(), made As New List(Of UnitOperationBase)
         For Each ci In _clip
             Dim op = CType(Activator.CreateInstance(ci.Op.GetType()), UnitOperationBase)
             CopyProps(ci.Op, op)
@@ -455,7 +455,7 @@ Public Class PFDMainForm
             Dim op = TryCast(i.Tag, UnitOperationBase)
             If TypeOf i.Tag Is Annotation Then Flow.Nodes.Remove(DirectCast(i, Node))
             If op Is Nothing Then Continue For
-            Cs()?.DeleteUnitOperation(op, Me)
+            CurrentCase()?.DeleteUnitOperation(op, Me)
             DeleteNodeForUnitOperation(op)
         Next
         SelectedAnnotation = Nothing
@@ -508,7 +508,7 @@ Public Class PFDMainForm
     ''' <summary>A link drawn from one node to another becomes a new pipe between them, if the case accepts both connections.</summary>
     Private Sub Flow_LinkAdded(sender As Object, e As ItemEventArgs) Handles Flow.LinkAdded
         e.Cancel = True
-        Dim l = DirectCast(e.Item, Link), c = Cs()
+        Dim l = DirectCast(e.Item, Link), c = CurrentCase()
         Dim a = TryCast(l.Org.Tag, UnitOperationBase), b = TryCast(l.Dst.Tag, UnitOperationBase)
         If a Is Nothing OrElse b Is Nothing OrElse c Is Nothing Then Return
         Dim p As New Pipe
@@ -681,7 +681,7 @@ Public Class PFDMainForm
 
     ''' <summary>Selects a unit operation chosen by name and scrolls it into the middle of the view.</summary>
     Public Sub PopupLocateObjectDialog()
-        If Cs() Is Nothing Then Return
+        If CurrentCase() Is Nothing Then Return
         Dim box As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
         box.Items.AddRange(_case.UnitOperations.OrderBy(Function(o) o.Name).ToArray())
         If box.Items.Count > 0 Then box.SelectedIndex = 0

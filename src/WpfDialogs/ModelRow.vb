@@ -51,7 +51,7 @@ Public Class ModelFields
     End Function
 
     Public Shared Function Caption(obj As Object, key As String, Optional withUnit As Boolean = True) As String
-        Dim text = If(key.StartsWith(Fraction), key.Substring(2), Regex.Replace(key, "(?<=[a-z])(?=[A-Z])", " ")), unit = UnitText(obj, key)
+        Dim text = If(key.StartsWith(Fraction), key.Substring(Fraction.Length), Regex.Replace(key, "(?<=[a-z])(?=[A-Z])", " ")), unit = UnitText(obj, key)
         Return text & If(withUnit AndAlso unit <> "", " [" & unit & "]", "")
     End Function
 
@@ -68,7 +68,7 @@ Public Class ModelFields
     Public Shared Function GetValue(obj As Object, key As String) As Object
         If key.StartsWith(Fraction) Then
             Dim x As Double
-            DirectCast(obj, SourceData).Composition.TryGetValue(key.Substring(2), x)
+            DirectCast(obj, SourceData).Composition.TryGetValue(key.Substring(Fraction.Length), x)
             Return x
         End If
         Dim v = Prop(obj, key).GetValue(obj), q = UnitType(obj, key)
@@ -90,7 +90,7 @@ Public Class ModelFields
     Public Shared Sub SetValue(obj As Object, key As String, value As Object)
         Dim v = Parse(obj, key, value)
         If key.StartsWith(Fraction) Then
-            DirectCast(obj, SourceData).Composition(key.Substring(2)) = CDbl(v)
+            DirectCast(obj, SourceData).Composition(key.Substring(Fraction.Length)) = CDbl(v)
             Dim c = FlarenetApplication.Instance.CurrentCase
             If c IsNot Nothing AndAlso Not c.ScenManager.IsDirtyDisabled Then
                 c.CurrentScenario.Dirty = True

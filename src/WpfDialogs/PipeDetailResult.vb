@@ -11,14 +11,14 @@ Public Class PipeDetailResult
     Inherits UserControl
 
     Private Shared ReadOnly PhaseFree As String() = {"Distance", "Pressure", "Temperature", "Mass Flow"}
-    Private ReadOnly _pipe As String, _parent As en_ScreenParent
+    Private ReadOnly _pipeName As String, _parent As en_ScreenParent
     Private ReadOnly _grid As New ResultGrid
     Private _extended As Boolean
 
     Public Property CompositionNo As Integer
 
     Public Sub New(pipeName As String, parent As en_ScreenParent, window As CommonShellWindow)
-        _pipe = pipeName
+        _pipeName = pipeName
         _parent = parent
         Content = _grid
         Dim ev = window?.EventAggregator?.GetEvent(Of SwitchPhasesClicked)()
@@ -56,7 +56,7 @@ Public Class PipeDetailResult
     End Function
 
     Public Sub RefreshData()
-        Dim p = Result(_pipe), cols As New ResultColumns(GetType(PipeSegmentResult))
+        Dim p = Result(_pipeName), cols As New ResultColumns(GetType(PipeSegmentResult))
         Dim names As New List(Of String) From {"Distance", "Pressure", "Temperature"}
         Select Case _parent
             Case en_ScreenParent.pipes_screen : names.AddRange({"Velocity", "Mach", "Density", "Rho V2", "Mass Flow"})

@@ -29,11 +29,11 @@ Public Class StripChart
                 _series(h) = New DataSeries
                 col.Add(_series(h))
             End If
-            Dim s = _series(h), v = h
+            Dim s = _series(h)
             s.Label = h.VariableReference.TagForPlotLegend
             s.Points.Clear()
             s.Points.AddRange(Enumerable.Range(0, _data.TimeArray.Count).Select(Function(i) New Point(_data.TimeArray(i),
-                UnitConverter.ToDisplay(v.VariableReference.UnitType, LoggedData.ValueAt(_data, v, i)))))
+                UnitConverter.ToDisplay(h.VariableReference.UnitType, LoggedData.ValueAt(_data, h, i)))))
         Next
         plotObj.Refresh()
     End Sub

@@ -10,14 +10,14 @@ Public Class StripChartOfPipes
     Inherits UserControl
 
     Public plotObj As New PlotCtrl
-    Private ReadOnly _pipe As String, _header As Object
+    Private ReadOnly _pipeName As String, _header As Object
     Private ReadOnly _event As ChangeTheSeriesOfPlot
 
     Public Property MyArgs As ChangeTheSeriesOfPlotEventArgs
     Public Property Composition As Integer
 
     Public Sub New(pipeName As String, parent As en_ScreenParent, window As CommonShellWindow, args As ChangeTheSeriesOfPlotEventArgs, header As Object)
-        _pipe = pipeName
+        _pipeName = pipeName
         _header = header
         MyArgs = args
         Content = plotObj
@@ -37,7 +37,7 @@ Public Class StripChartOfPipes
     End Sub
 
     Public Sub RefreshData()
-        Dim name = If(MyArgs?.SelectedProperty, ""), p = PipeDetailResult.Result(_pipe)
+        Dim name = If(MyArgs?.SelectedProperty, ""), p = PipeDetailResult.Result(_pipeName)
         Dim q = If(p Is Nothing OrElse name = "", Nothing, PipeDetailResult.Quantity(name, p, Composition))
         Dim pts As New List(Of Point)
         If q IsNot Nothing Then
@@ -45,7 +45,7 @@ Public Class StripChartOfPipes
                 pts.Add(New Point(UnitConverter.ToDisplay(en_UnitType.Length, pt.Distance), UnitConverter.ToDisplay(q.Item1, CDbl(q.Item2(pt)))))
             Next
         End If
-        Dim title = If(_header, _pipe).ToString() & If(p Is Nothing, " (no results)", If(q Is Nothing AndAlso name <> "", " (" & name & " not calculated)", ""))
+        Dim title = If(_header, _pipeName).ToString() & If(p Is Nothing, " (no results)", If(q Is Nothing AndAlso name <> "", " (" & name & " not calculated)", ""))
         StripChartProfile.ShowSeries(plotObj, title, name, If(q Is Nothing, en_UnitType.None, q.Item1), pts)
     End Sub
 End Class
