@@ -312,7 +312,7 @@ Partial Public Class FlarenetMainWindow
             End If
         End While
 
-        ' slot is the settings slot number (RecentFile1 to RecentFile20). Empty slots are skipped,
+        ' slot numbers the settings RecentFile1 to RecentFile20. Empty slots are skipped,
         ' so key tips can have gaps, e.g. "01", "03".
         Dim slot As Integer = 1
         Dim fileName As String
